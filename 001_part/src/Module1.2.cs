@@ -1,0 +1,1295 @@
+partial class Module1
+{
+    private const int TargetsReadyOffset = 3924;
+    private const int CurrentTargetOffset = 3928;
+    private const int LogMaxOffset = 3932;
+    private const int CurrentLogIdOffset = 3944;
+    private const int ConstructionStateOffset = 3948;
+    private const int DataManagerOffset = 48;
+    private const int FirstTargetsDataOffset = 8;
+    private const int FirstTargetsCountOffset = 12;
+    private const int SecondTargetsDataOffset = 28;
+    private const int SecondTargetsCountOffset = 32;
+    private const int ArrayDataOffset = 4;
+    private const int ArraySizeOffset = 8;
+    private const int ArchiveModeOffset = 24;
+    private const int MainWndHandleOffset = 0x20;
+    private const int TargetInfoSize = 1344;
+
+    /// <summary>
+    /// Returns a pointer to the int stored at the given byte offset from p.
+    /// </summary>
+    unsafe private static int* Field(void* p, int offset)
+    {
+        return (int*)((byte*)p + offset);
+    }
+
+    /// <summary>
+    /// The data manager is embedded at a fixed offset inside the target manager, not held by
+    /// pointer.
+    /// </summary>
+    unsafe private static CDataManager* DataManager(CTargetManager* p)
+    {
+        return (CDataManager*)((byte*)p + DataManagerOffset);
+    }
+
+    /// <summary>
+    /// Reports the combined size of both target lists. For example, 3 in the first and 2 in the
+    /// second gives 5. It fails without touching nCount when the targets are not ready.
+    /// </summary>
+    unsafe internal static int ccg(CTargetManager* p, int* nCount)
+    {
+        if (*Field(p, TargetsReadyOffset) == 0) {
+            return 0;
+        }
+
+        int firstCount = *Field(p, FirstTargetsCountOffset);
+        *nCount = firstCount;
+        *nCount = *Field(p, SecondTargetsCountOffset) + firstCount;
+        return 1;
+    }
+
+    /// <summary>
+    /// The count is always 2 whenever the targets are ready. This matches cck, which returns icons
+    /// only for types 0 and 1.
+    /// </summary>
+    unsafe internal static int ccj(CTargetManager* p, int* nCount)
+    {
+        if (*Field(p, TargetsReadyOffset) == 0) {
+            return 0;
+        }
+
+        *nCount = 2;
+        return 1;
+    }
+
+    /// <summary>
+    /// Types above 4, including negatives after the unsigned cast, give null. Types 2 to 4 also
+    /// give null, because only 0 and 1 have icons.
+    /// </summary>
+    unsafe internal static HICON__* cck(CTargetManager* p, int nType)
+    {
+        if (*Field(p, TargetsReadyOffset) == 0) {
+            return null;
+        }
+        if ((uint)nType > 4u) {
+            return null;
+        }
+        switch (nType) {
+            case 0:
+                AfxGetModuleState();
+                return LoadIconW(AfxFindResourceHandle(144, 14), 144);
+            case 1:
+                AfxGetModuleState();
+                return LoadIconW(AfxFindResourceHandle(145, 14), 145);
+        }
+        return null;
+    }
+
+    /// <summary>
+    /// Reads the stored maximum without checking that the targets are ready.
+    /// </summary>
+    unsafe internal static int ccl(CTargetManager* p, int* nMax)
+    {
+        *nMax = *Field(p, LogMaxOffset);
+        return 1;
+    }
+
+    /// <summary>
+    /// The construction state is cleared before the data manager call runs, so it stays cleared
+    /// even when that call fails.
+    /// </summary>
+    unsafe internal static int ccn(CTargetManager* p, int nLogMaxOpe, int nLogVerCngOpe, long* pnMaxSize, int nExportRatio)
+    {
+        *Field(p, ConstructionStateOffset) = 0;
+        return cjo(DataManager(p), nLogMaxOpe, nLogVerCngOpe, pnMaxSize, nExportRatio);
+    }
+
+    /// <summary>
+    /// The notify window and the global counters are set up before the work is delegated to the
+    /// overload without the window argument.
+    /// </summary>
+    unsafe internal static int cco(CTargetManager* p, CTargetInfo* ti, CDevice* pDev, int* bCanceled, ATL.n* strStatus, ATL.n* strInfo, int* nIconIndex, char* pszExportDir, char* pszJobLogSaveDir, tagUTIL_MFPINFO* mfpInfo, HWND__* hWndNotify)
+    {
+        HWND = hWndNotify;
+        g_iLogFlush = 0;
+        g_iter = 0;
+        return cco(p, ti, pDev, bCanceled, strStatus, strInfo, nIconIndex, pszExportDir, pszJobLogSaveDir, mfpInfo);
+    }
+
+    /// <summary>
+    /// Stores the notify window and resets the iteration counter before the work is delegated.
+    /// </summary>
+    unsafe internal static int ccp(CTargetManager* p, HWND__* hWndNotify)
+    {
+        HWND = hWndNotify;
+        g_iter = 0;
+        return ccp(p);
+    }
+
+    /// <summary>
+    /// Gives the current target index, or -1 when the targets are not ready or both lists are
+    /// empty. Most queries below treat a negative result as "nothing selected" and fail.
+    /// </summary>
+    unsafe internal static int ccu(CTargetManager* p)
+    {
+        int result;
+
+        if (*Field(p, TargetsReadyOffset) == 0) {
+            result = -1;
+        }
+        else {
+            if (*Field(p, SecondTargetsCountOffset) + *Field(p, FirstTargetsCountOffset) <= 0) {
+                result = -1;
+            }
+            else {
+                result = *Field(p, CurrentTargetOffset);
+            }
+        }
+
+        return result;
+    }
+
+    /// <summary>
+    /// Before the new index is selected, the current log id is reset to 0 and then, if a target is
+    /// selected and log index 0 is valid, it is set to the id of log 0. The result reflects only
+    /// whether the selection succeeded.
+    /// </summary>
+    unsafe internal static int ccv(CTargetManager* p, int nIndex)
+    {
+        if (*Field(p, TargetsReadyOffset) == 0) {
+            return 0;
+        }
+        if (nIndex < 0 || nIndex >= *Field(p, SecondTargetsCountOffset) + *Field(p, FirstTargetsCountOffset)) {
+            return 0;
+        }
+
+        *Field(p, CurrentLogIdOffset) = 0;
+        if (ccu(p) >= 0 && cek(p, 0) != 0) {
+            *Field(p, CurrentLogIdOffset) = (int)cjk(DataManager(p), 0);
+        }
+
+        int selected;
+        if (cen(p, nIndex) == 0) {
+            selected = 0;
+        }
+        else {
+            selected = 1;
+        }
+        return selected;
+    }
+
+
+    unsafe internal static int cce(CTargetManager* p, dv* aLogTypeInfo)
+    {
+        return cce(p, *Field(p, CurrentTargetOffset), aLogTypeInfo);
+    }
+
+
+    /// <summary>
+    /// A negative id is rejected without changing anything. Otherwise the id is stored, passed to
+    /// the data manager, and the main window is told to refresh with notice 1010 if it still
+    /// exists.
+    /// </summary>
+    unsafe internal static int ccz(CTargetManager* p, int nLogID)
+    {
+        int result;
+        if (nLogID < 0) {
+            result = 0;
+        }
+        else {
+            *Field(p, CurrentLogIdOffset) = nLogID;
+            cjd(DataManager(p), nLogID, 0);
+            /* Check if HWND is valid */
+            if (IsWindow(*Field(AfxGetMainWnd(), MainWndHandleOffset)) == 1) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1010);
+            }
+            result = 1;
+        }
+        return result;
+    }
+
+    unsafe internal static int cda(CTargetManager* p)
+    {
+        int logId = *Field(p, CurrentLogIdOffset);
+        return logId;
+    }
+
+    /// <summary>
+    /// Keeps only the low 16 bits of the current log id. For example, 0x00012345 gives 0x2345.
+    /// </summary>
+    unsafe internal static int cdb(CTargetManager* p)
+    {
+        return *Field(p, CurrentLogIdOffset) & 65535;
+    }
+
+    unsafe internal static int cdd(CTargetManager* p, CTargetInfo* objTargetInfo)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int found = cel(p, *Field(p, CurrentTargetOffset), objTargetInfo);
+            int success;
+            if (found == 0) {
+                success = 0;
+            }
+            else {
+                success = 1;
+            }
+            result = success;
+        }
+        return result;
+    }
+
+
+    /// <summary>
+    /// The stored record is written back, and notice 1009 goes to the main window only when the
+    /// store reports success.
+    /// </summary>
+    unsafe internal static int cde(CTargetManager* p, CTargetInfo* objTargetInfo)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int stored = cbz(p, *Field(p, CurrentTargetOffset), objTargetInfo);
+            if (stored == 0) {
+                result = 0;
+            }
+            else {
+                if (IsWindow(*Field(AfxGetMainWnd(), MainWndHandleOffset)) == 1) {
+                    SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1009);
+                }
+                result = 1;
+            }
+        }
+        return result;
+    }
+
+    unsafe internal static int cdf(CTargetManager* p, int* nCount)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int count = chx(DataManager(p));
+            *nCount = count;
+            result = 1;
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// A log type index is valid only in the range 0 to typeCount - 1. With no target selected,
+    /// typeCount is 0, so every type is rejected.
+    /// </summary>
+    unsafe internal static int ccf(CTargetManager* p, int nLogType, ATL.n* strName)
+    {
+        int typeCount;
+        int result;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+        if (nLogType < 0 || nLogType >= typeCount) {
+            result = 0;
+        }
+        else {
+            result = chy(DataManager(p), nLogType, strName, 0, 0, 0);
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// Same check as ccf, but the final flag asks the data manager for the menu form of the name.
+    /// </summary>
+    unsafe internal static int cdg(CTargetManager* p, int nLogType, ATL.n* strMenu, int bMenuString)
+    {
+        int typeCount;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+
+        int result;
+        if (nLogType < 0 || nLogType >= typeCount) {
+            result = 0;
+        }
+        else {
+            result = chy(DataManager(p), nLogType, strMenu, bMenuString, 0, 1);
+        }
+        return result;
+    }
+
+    unsafe internal static int cdh(CTargetManager* p, int nLogType, int* tmFrom, int* tmTo)
+    {
+        int typeCount;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+
+        int result;
+        if (nLogType < 0 || nLogType >= typeCount) {
+            result = 0;
+        }
+        else {
+            int found = chz(DataManager(p), nLogType, tmFrom, tmTo);
+            if (found == 0) {
+                result = 0;
+            }
+            else {
+                result = 1;
+            }
+        }
+        return result;
+    }
+
+    unsafe internal static HICON__* cdi(CTargetManager* p, int nLogType)
+    {
+        int typeCount;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+
+        HICON__* result;
+        if (nLogType < 0 || nLogType >= typeCount) {
+            result = null;
+        }
+        else {
+            result = cib(DataManager(p), nLogType);
+        }
+        return result;
+    }
+
+    unsafe internal static int cdj(CTargetManager* p, int nLogType, int* nCount)
+    {
+        int typeCount;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+
+        int result;
+        if (nLogType < 0 || nLogType >= typeCount) {
+            result = 0;
+        }
+        else {
+            int itemCount = cie(DataManager(p), nLogType);
+            *nCount = itemCount;
+            result = 1;
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// The item id must also be valid for this specific log type, not just for any type.
+    /// </summary>
+    unsafe internal static int cdk(CTargetManager* p, int nLogType, int nLogItemID, ATL.n* strName, int bAccel)
+    {
+        int typeCount;
+        if (ccu(p) >= 0) {
+            typeCount = chx(DataManager(p));
+        }
+        else {
+            typeCount = 0;
+        }
+
+        int result;
+        if (nLogType >= 0 && nLogType < typeCount && cej(p, nLogItemID, nLogType) != 0) {
+            result = cif(DataManager(p), nLogType, nLogItemID, strName, bAccel);
+        }
+        else {
+            result = 0;
+        }
+
+        return result;
+    }
+
+    unsafe internal static int cdp(CTargetManager* p, int* nCount)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            result = cjc(DataManager(p), nCount, 0, -1, 0, uint.MaxValue);
+        }
+        return result;
+    }
+
+    unsafe internal static int cdq(CTargetManager* p, int* nCount)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int count = cix(DataManager(p));
+            *nCount = count;
+            result = 1;
+        }
+        return result;
+    }
+
+    unsafe internal static int cdr(CTargetManager* p, int* nCount)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int count = ciy(DataManager(p));
+            *nCount = count;
+            result = 1;
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// A null output pointer is rejected before anything else. The item id is checked against all
+    /// types, using -1 as the type.
+    /// </summary>
+    unsafe internal static int cds(CTargetManager* p, int nLogIndex, int nLogItemID, char** ppszString)
+    {
+        int result;
+        if (ppszString == null) {
+            result = 0;
+        }
+        else {
+            if (ccu(p) < 0) {
+                result = 0;
+            }
+            else {
+                if (cek(p, nLogIndex) == 0 || cej(p, nLogItemID, -1) == 0) {
+                    result = 0;
+                }
+                else {
+                    result = cjj(DataManager(p), nLogIndex, nLogItemID, ppszString);
+                }
+            }
+        }
+
+        return result;
+    }
+
+    /// <summary>
+    /// Returns success without checking that a target is selected, unlike cdv, which does check
+    /// before indexing icons.
+    /// </summary>
+    unsafe internal static int cdu(CTargetManager* p, int* nCount)
+    {
+        int count = cjg(DataManager(p));
+        *nCount = count;
+        return 1;
+    }
+
+    /// <summary>
+    /// The icon index must lie in the range 0 to iconCount - 1. Otherwise null is returned.
+    /// </summary>
+    unsafe internal static HICON__* cdv(CTargetManager* p, int nIconIndex)
+    {
+        HICON__* result;
+        if (ccu(p) < 0) {
+            result = null;
+        }
+        else {
+            int iconCount = cjg(DataManager(p));
+            if (nIconIndex >= 0 && nIconIndex < iconCount) {
+                result = cjh(DataManager(p), nIconIndex);
+            }
+            else {
+                result = null;
+            }
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// A null status string is rejected before the data manager is asked for an icon index.
+    /// </summary>
+    unsafe internal static int cdw(CTargetManager* p, sbyte* pszStaus, int* nIconIndex)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            if (pszStaus == null) {
+                result = 0;
+            }
+            else {
+                int iconIndex = cji(DataManager(p), pszStaus);
+                *nIconIndex = iconIndex;
+                result = 1;
+            }
+        }
+        return result;
+    }
+
+    unsafe internal static int cdx(CTargetManager* p, int nLogIndex, int* nLogID)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            if (cek(p, nLogIndex) == 0) {
+                result = 0;
+            }
+            else {
+                int logId = (int)cjk(DataManager(p), nLogIndex);
+                *nLogID = logId;
+                result = 1;
+            }
+        }
+        return result;
+    }
+
+    unsafe internal static int cdy(CTargetManager* p, int nLogIndex, int* nIndent)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            if (cek(p, nLogIndex) == 0) {
+                result = 0;
+            }
+            else {
+                int indent = cjl(DataManager(p), nLogIndex);
+                *nIndent = indent;
+                result = 1;
+            }
+        }
+        return result;
+    }
+
+    unsafe internal static int cec(CTargetManager* p)
+    {
+        return chu(DataManager(p));
+    }
+
+    unsafe internal static int ced(CTargetManager* p, int* nPageNo)
+    {
+        int result;
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int pageNo = cjb(DataManager(p));
+            *nPageNo = pageNo;
+            result = 1;
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// The total is written even when it is zero, but the call returns success only when it is
+    /// positive.
+    /// </summary>
+    unsafe internal static int cef(CTargetManager* p, int* nTotal)
+    {
+        int result;
+
+        if (ccu(p) < 0) {
+            result = 0;
+        }
+        else {
+            int total = ciz(DataManager(p));
+            *nTotal = total;
+            if (total > 0) {
+                result = 1;
+            }
+            else {
+                result = 0;
+            }
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// Targets are split across two arrays and addressed as one index space. Indices below the
+    /// first count map into the first array, and the rest map to nIndex - firstCount in the second.
+    /// For example, with counts 3 and 2, index 4 is second-array entry 1. The record is copied out
+    /// into objTargetInfo.
+    /// </summary>
+    unsafe internal static int cel(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
+    {
+        if (nIndex < 0) {
+            return 0;
+        }
+        int firstCount = *Field(p, FirstTargetsCountOffset);
+        if (nIndex >= *Field(p, SecondTargetsCountOffset) + firstCount) {
+            return 0;
+        }
+        if (nIndex < firstCount) {
+            if (nIndex < *Field(p, FirstTargetsCountOffset)) {
+                cae(objTargetInfo, (CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)));
+                return 1;
+            }
+            AfxThrowInvalidArgException();
+        }
+        int secondIndex = nIndex - firstCount;
+        if (secondIndex < 0 || secondIndex >= *Field(p, SecondTargetsCountOffset)) {
+            AfxThrowInvalidArgException();
+            return 0;
+        }
+        cae(objTargetInfo, (CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)));
+        return 1;
+    }
+
+    /// <summary>
+    /// Mirror of cel that copies objTargetInfo into the stored record at the same combined index.
+    /// </summary>
+    unsafe internal static int cbz(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
+    {
+        if (nIndex < 0) {
+            return 1;
+        }
+        int firstCount = *Field(p, FirstTargetsCountOffset);
+        if (nIndex >= *Field(p, SecondTargetsCountOffset) + firstCount) {
+            return 1;
+        }
+        if (nIndex < firstCount) {
+            if (nIndex < *Field(p, FirstTargetsCountOffset)) {
+                cae((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)), objTargetInfo);
+                return 1;
+            }
+            AfxThrowInvalidArgException();
+        }
+        int secondIndex = nIndex - firstCount;
+        if (secondIndex < 0 || secondIndex >= *Field(p, SecondTargetsCountOffset)) {
+            AfxThrowInvalidArgException();
+            return 0;
+        }
+        cae((CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)), objTargetInfo);
+        return 1;
+    }
+
+    /// <summary>
+    /// Each high flag bit sends its own refresh notice to the main window, in this order:
+    /// 0x80000000 gives 1007, 0x40000000 gives 1008, 0x20000000 gives 1009, 0x10000000 gives 1013,
+    /// and 0x08000000 gives 1014. Several bits set means several messages are sent. The call
+    /// returns 1 even when no window exists.
+    /// </summary>
+    unsafe internal static int ceu(CTargetManager* p, uint dwUpdateType)
+    {
+        /* Check if HWND is valid */
+        if (IsWindow(*Field(AfxGetMainWnd(), MainWndHandleOffset)) == 1) {
+            if ((dwUpdateType & 2147483648u) != 0u) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1007);
+            }
+            if ((dwUpdateType & 1073741824u) != 0u) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1008);
+            }
+            if ((dwUpdateType & 536870912u) != 0u) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1009);
+            }
+            if ((dwUpdateType & 268435456u) != 0u) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1013);
+            }
+            if ((dwUpdateType & 134217728u) != 0u) {
+                SendMessageW(*Field(AfxGetMainWnd(), MainWndHandleOffset), 2003u, 0u, 1014);
+            }
+        }
+        return 1;
+    }
+
+    /// <summary>
+    /// Bit 0x20000 is ORed into the id before it is passed on. For example, id 5 becomes 0x20005.
+    /// </summary>
+    unsafe internal static int cez(uint uiID)
+    {
+        dje(*Field(AfxGetModuleState(), 4), 15u, uiID | 131072u);
+        return 1;
+    }
+
+    /// <summary>
+    /// Bit 0 of the archive mode word picks the direction. When it is clear, the element count is
+    /// written first. When it is set, the count is read and the array is resized to it before the
+    /// raw elements are streamed, so the data pointer below is read only after the resize.
+    /// </summary>
+    unsafe internal static void cff(v* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgf(p, (int)count, -1);
+        }
+        cgi(A_0, (int*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    /// <summary>
+    /// Removes nCount ints starting at nIndex and shifts the tail down. For example, with size 10,
+    /// nIndex 2 and nCount 3, the 5 elements from index 5 move to index 2 and the size becomes 7.
+    /// Removing nothing only rechecks the bounds.
+    /// </summary>
+    unsafe internal static void cfh(x* p, int nIndex, int nCount)
+    {
+        int end = nIndex + nCount;
+        if (nIndex >= 0 && nCount >= 0)
+        {
+            int size = *Field(p, ArraySizeOffset);
+            // The two checks against nIndex and nCount catch a sum that wrapped negative, as well
+            // as a range running past the end.
+            if (end <= size && end >= nIndex && end >= nCount)
+            {
+                int moveCount = size - end;
+                if (moveCount != 0)
+                {
+                    int data = *Field(p, ArrayDataOffset);
+                    void* pSrc = (void*)(end * 4 + data);
+                    void* pDest = (void*)(nIndex * 4 + data);
+                    uint cxLen = (uint)(moveCount * 4);
+                    // Source and destination may overlap, so a move is needed here rather than a
+                    // copy.
+                    int error = memmove_s(pDest, cxLen, pSrc, cxLen);
+                    // Error 12 is reported as out of memory, and error 80 is let through. Any
+                    // other nonzero result counts as a bad argument.
+                    if (error == 12)
+                    {
+                        AfxThrowMemoryException();
+                    }
+                    else if (error != 0 && error != 80)
+                    {
+                        AfxThrowInvalidArgException();
+                    }
+                }
+                *Field(p, ArraySizeOffset) -= nCount;
+                return;
+            }
+        }
+        AfxThrowInvalidArgException();
+    }
+
+    unsafe internal static void cfj(x* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgj(p, (int)count, -1);
+        }
+        cgk(A_0, (ad**)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    /// <summary>
+    /// The element stride is 8 bytes. An index out of range throws rather than returning null to
+    /// the caller.
+    /// </summary>
+    unsafe internal static tagUTIL_SORTINFO* cfk(y* p, int nIndex)
+    {
+        if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
+        {
+            return (tagUTIL_SORTINFO*)(nIndex * 8 + *Field(p, ArrayDataOffset));
+        }
+        AfxThrowInvalidArgException();
+        return null;
+    }
+
+    unsafe internal static void cfn(y* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgl(p, (int)count, -1);
+        }
+        cgm(A_0, (tagUTIL_SORTINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    /// <summary>
+    /// Appends a copy of newElement and returns its index, which is the old size. The array grows
+    /// by one before the copy, so the slot exists.
+    /// </summary>
+    unsafe internal static int cfo(z* p, CTargetInfo* newElement)
+    {
+        int nSize = *Field(p, ArraySizeOffset);
+        if (nSize < 0)
+        {
+            AfxThrowInvalidArgException();
+        }
+        cgn(p, nSize + 1, -1);
+        cae((CTargetInfo*)(nSize * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
+        return nSize;
+    }
+
+    unsafe internal static void cfr(z* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgn(p, (int)count, -1);
+        }
+        cgq(A_0, (CTargetInfo*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    /// <summary>
+    /// The element stride is 20 bytes. An index out of range throws.
+    /// </summary>
+    unsafe internal static tagUTIL_LOGITEMINFO* cfs(ad* p, int nIndex)
+    {
+        if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
+        {
+            return (tagUTIL_LOGITEMINFO*)(nIndex * 20 + *Field(p, ArrayDataOffset));
+        }
+        AfxThrowInvalidArgException();
+        return null;
+    }
+
+    unsafe internal static void cfw(ad* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgr(p, (int)count, -1);
+        }
+        cgs(A_0, (tagUTIL_LOGITEMINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    unsafe internal static void cfy(dv* p, CArchive* A_0)
+    {
+        if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
+        {
+            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+        }
+        else
+        {
+            uint count = eds(A_0);
+            cgt(p, (int)count, -1);
+        }
+        cgv(A_0, (tagUTIL_LOGTYPEINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+    }
+
+    /// <summary>
+    /// The element stride is 4 bytes. An index out of range throws.
+    /// </summary>
+    unsafe internal static int* cgg(v* p, int nIndex)
+    {
+        if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
+        {
+            return (int*)(nIndex * 4 + *Field(p, ArrayDataOffset));
+        }
+        AfxThrowInvalidArgException();
+        return null;
+    }
+
+    /// <summary>
+    /// Streams nCount 4-byte elements raw. A null buffer is rejected only when there is something
+    /// to stream, so (null, 0) is accepted. On load, a short read raises an archive exception
+    /// instead of leaving a partly filled array.
+    /// </summary>
+    unsafe internal static void cgi(CArchive* ar, int* pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            int* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    // Chunks are capped so that chunk * 4 stays below 2^31: 536870911 * 4 =
+                    // 2147483644. The byte count passed to each read or write call therefore never
+                    // wraps.
+                    if (remaining >= 536870911u)
+                        chunk = 536870911u;
+                    else
+                        chunk = remaining;
+                    edr(ar, ptr, chunk * 4u);
+                    remaining -= chunk;
+                    ptr = (int*)((byte*)ptr + chunk * 4u);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            int* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 536870911u)
+                        chunk = 536870911u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 4u;
+                    if (edq(ar, ptr, bytes) != bytes)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (int*)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+    unsafe internal static void cgk(CArchive* ar, ad** pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            ad** ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 536870911u)
+                        chunk = 536870911u;
+                    else
+                        chunk = remaining;
+                    edr(ar, ptr, chunk * 4u);
+                    remaining -= chunk;
+                    ptr = (ad**)((byte*)ptr + chunk * 4u);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            ad** ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 536870911u)
+                        chunk = 536870911u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 4u;
+                    if (edq(ar, ptr, bytes) != bytes)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (ad**)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+
+    unsafe internal static void cgm(CArchive* ar, tagUTIL_SORTINFO* pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_SORTINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    // The cap of 268435455 elements of 8 bytes gives 2147483640 bytes, which keeps
+                    // each chunk below 2^31.
+                    if (remaining >= 268435455u)
+                        chunk = 268435455u;
+                    else
+                        chunk = remaining;
+                    edr(ar, ptr, chunk * 8u);
+                    remaining -= chunk;
+                    ptr = (tagUTIL_SORTINFO*)((byte*)ptr + chunk * 8u);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_SORTINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 268435455u)
+                        chunk = 268435455u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 8u;
+                    if (edq(ar, ptr, bytes) != bytes)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (tagUTIL_SORTINFO*)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+    /// <summary>
+    /// The element stride is TargetInfoSize, which is 1344 bytes. An index out of range throws.
+    /// </summary>
+    unsafe internal static CTargetInfo* cgo(z* p, int nIndex)
+    {
+        if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
+        {
+            return (CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, ArrayDataOffset));
+        }
+        AfxThrowInvalidArgException();
+        return null;
+    }
+
+    /// <summary>
+    /// Writing past the end grows the array to nIndex + 1 first. Writing inside it overwrites the
+    /// record in place.
+    /// </summary>
+    unsafe internal static void cgp(z* p, int nIndex, CTargetInfo* newElement)
+    {
+        if (nIndex < 0)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if (nIndex >= *Field(p, ArraySizeOffset))
+        {
+            cgn(p, nIndex + 1, -1);
+        }
+        cae((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
+    }
+
+    unsafe internal static void cgq(CArchive* ar, CTargetInfo* pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            CTargetInfo* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    // The cap of 1597830 records of 1344 bytes gives 2147483520 bytes, the largest
+                    // whole-record chunk below 2^31.
+                    if (remaining >= 1597830u)
+                        chunk = 1597830u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 1344u;
+                    edr(ar, ptr, bytes);
+                    remaining -= chunk;
+                    ptr = (CTargetInfo*)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            CTargetInfo* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 1597830u)
+                        chunk = 1597830u;
+                    else
+                        chunk = remaining;
+                    uint cxLen = chunk * 1344u;
+                    if (edq(ar, ptr, cxLen) != cxLen)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (CTargetInfo*)((byte*)ptr + cxLen);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+    unsafe internal static void cgs(CArchive* ar, tagUTIL_LOGITEMINFO* pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_LOGITEMINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    // The cap of 107374182 items of 20 bytes gives 2147483640 bytes, which keeps
+                    // each chunk below 2^31.
+                    if (remaining >= 107374182u)
+                        chunk = 107374182u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 20u;
+                    edr(ar, ptr, bytes);
+                    remaining -= chunk;
+                    ptr = (tagUTIL_LOGITEMINFO*)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_LOGITEMINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 107374182u)
+                        chunk = 107374182u;
+                    else
+                        chunk = remaining;
+                    uint cxLen = chunk * 20u;
+                    if (edq(ar, ptr, cxLen) != cxLen)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (tagUTIL_LOGITEMINFO*)((byte*)ptr + cxLen);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+    /// <summary>
+    /// The element stride is 4128 bytes. An index out of range throws.
+    /// </summary>
+    unsafe internal static tagUTIL_LOGTYPEINFO* cgu(dv* p, int nIndex)
+    {
+        if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
+        {
+            return (tagUTIL_LOGTYPEINFO*)(nIndex * 4128 + *Field(p, ArrayDataOffset));
+        }
+        AfxThrowInvalidArgException();
+        return null;
+    }
+
+    unsafe internal static void cgv(CArchive* ar, tagUTIL_LOGTYPEINFO* pElements, int nCount)
+    {
+        if (nCount != 0 && pElements == null)
+        {
+            AfxThrowInvalidArgException();
+        }
+        if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_LOGTYPEINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    // The cap of 520223 records of 4128 bytes gives 2147480544 bytes, which keeps
+                    // each chunk below 2^31.
+                    if (remaining >= 520223u)
+                        chunk = 520223u;
+                    else
+                        chunk = remaining;
+                    uint bytes = chunk * 4128u;
+                    edr(ar, ptr, bytes);
+                    remaining -= chunk;
+                    ptr = (tagUTIL_LOGTYPEINFO*)((byte*)ptr + bytes);
+                }
+                while (remaining > 0u);
+            }
+        }
+        else
+        {
+            uint remaining = (uint)nCount;
+            tagUTIL_LOGTYPEINFO* ptr = pElements;
+            if ((uint)nCount > 0u)
+            {
+                do
+                {
+                    uint chunk;
+                    if (remaining >= 520223u)
+                        chunk = 520223u;
+                    else
+                        chunk = remaining;
+                    uint cxLen = chunk * 4128u;
+                    if (edq(ar, ptr, cxLen) != cxLen)
+                    {
+                        AfxThrowArchiveException(3, 0);
+                        return;
+                    }
+                    remaining -= chunk;
+                    ptr = (tagUTIL_LOGTYPEINFO*)((byte*)ptr + cxLen);
+                }
+                while (remaining > 0u);
+            }
+        }
+    }
+
+    unsafe internal static void delete(void* A_0, void* A_1)
+    {
+    }
+}

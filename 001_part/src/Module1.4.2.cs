@@ -1,0 +1,9 @@
+using ATL;
+
+unsafe partial class Module1 {
+    /// <summary>
+    /// Returns the runtime class through emk.
+    /// </summary>
+    internal static unsafe CRuntimeClass* dpq() =>
+        emk();
+}

@@ -1,0 +1,45 @@
+unsafe partial class Module1 {
+    /// <summary>
+    /// Subclasses the parent window; bda keeps the old procedure for chaining, so it must be set
+    /// before dpw runs.
+    /// </summary>
+    internal static unsafe int dpv(CFileDialogEx* p) {
+        CWnd* parent = eft(GetParent(*(int*)((byte*)(p)+32)));
+        int parentHwnd;
+        if (parent != null) {
+            parentHwnd = *(int*)((byte*)(parent)+32);
+        } else {
+            parentHwnd = 0;
+        }
+        bda = SetWindowLongW(parentHwnd, -4, bdq);
+        int result;
+        if (bda != null) {
+            result = 1;
+        } else {
+            result = 0;
+        }
+        return result;
+    }
+
+    /// <summary>
+    /// Input, focus and menu messages count as activity that restarts the idle lock; every message
+    /// is still passed to the old procedure.
+    /// </summary>
+    internal static unsafe int dpw(HWND__* hWnd, uint message, uint wParam, int lParam) {
+        CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState())+4);
+        switch (message) {
+        case 3:
+        case 123:
+        case 256:
+        case 260:
+        case 273:
+        case 513:
+        case 515:
+        case 516:
+        case 518:
+            djh(app);
+            break;
+        }
+        return CallWindowProcW(bda, hWnd, message, wParam, lParam);
+    }
+}
