@@ -21,7 +21,8 @@ namespace DRADEVIO.bt.psda.Plugin
 		LMUExport,
 		LMUSelectedRecv,
 		LMUPeriodicalRecv,
-		LMUOption		//2016-01-08 add #20518対応
+		LMUOption,		//2016-01-08 add #20518対応
+		LMUStoreFld = 7
 	}
 
 	/// <summary>
@@ -36,7 +37,20 @@ namespace DRADEVIO.bt.psda.Plugin
 		ActivateWindow,
 		UpdateDeviceInfo,
 		DoQuit,
-		Exit
+		Exit,
+		ExecuteApp = ExecuteFunction,
+		AppContext = UpdateAppContext,
+		Activate = ActivateWindow,
+		UpdateInfo = UpdateDeviceInfo,
+		ForceExit = DoQuit
+	}
+
+	/// <summary>
+	/// The NotificationID the runtime sends in OnNotifyMessage when it closes.
+	/// </summary>
+	public enum V4NotifyMessage
+	{
+		NOTIFYSYSTEMCLOSE = NotificationID.Exit
 	}
 
 	public enum ExecuteError
@@ -87,7 +101,10 @@ namespace DRADEVIO.bt.psda.Plugin
 	{
 		NotExecuted,
 		Idle,
-		Busy
+		Busy,
+		NotExecute = NotExecuted,
+		Viewing = Idle,
+		Execute = Busy
 	}
 
 	/// <summary>

@@ -1,0 +1,18 @@
+#!/usr/bin/env bash
+# Builds everything in LMU.sln and runs every test assembly under tests/ with xunit's console
+# runner under mono and Xvfb. Ends with the line "N passed, N failed".
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build LMU.sln -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
+runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+assemblies=$(ls tests/*/bin/Debug/net48/*.Tests.dll)
+log=$(mktemp)
+timeout 2400 xvfb-run -a mono "$runner" $assemblies -noshadow -parallel none 2>&1 | tee "$log"
+rc=${PIPESTATUS[0]}
+read total failed errors skipped < <(awk '/Total: [0-9]+, Errors/ { gsub(/,/, ""); for (i = 1; i <= NF; i++) { if ($i == "Total:") t += $(i+1); if ($i == "Failed:") f += $(i+1); if ($i == "Errors:") e += $(i+1); if ($i == "Skipped:") s += $(i+1) } } END { print t+0, f+0, e+0, s+0 }' "$log")
+rm -f "$log"
+passed=$((total - failed - skipped))
+failed=$((failed + errors))
+if [ "$rc" -ne 0 ] && [ "$failed" -eq 0 ]; then failed=1; fi
+echo "$passed passed, $failed failed"
+[ "$rc" -eq 0 ] && [ "$failed" -eq 0 ]
