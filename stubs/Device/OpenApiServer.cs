@@ -1,0 +1,9 @@
+namespace Stubs.Device
+{
+	public static class OpenApiServer
+	{
+		public static void Start(DeviceSettings settings)
+		{
+		}
+	}
+}
