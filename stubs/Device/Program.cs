@@ -1,7 +1,7 @@
 // Stand-in for a multifunction printer on this machine (a plain stand-in, not the device's
 // firmware): one program that serves the OpenAPI, the HDD-full socket protocol and an SNMP v1
 // agent on one loopback address, with its settings on the command line as --name value pairs.
-// It runs until its standard input reads "quit" or ends.
+// It runs until its standard input reads "quit" or the process is ended.
 using System;
 using System.Collections.Generic;
 
@@ -48,8 +48,12 @@ namespace Stubs.Device
 			Console.WriteLine("device ready on " + settings.Address);
 
 			string sLine;
-			while ((sLine = Console.ReadLine()) != null && sLine.Trim() != "quit")
+			while ((sLine = Console.ReadLine()) != "quit")
 			{
+				if (sLine == null)
+				{
+					System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
+				}
 			}
 			return 0;
 		}
