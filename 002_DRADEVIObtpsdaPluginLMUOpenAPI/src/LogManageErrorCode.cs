@@ -81,6 +81,21 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
         /// <summary>REQUESTリクエストに失敗した</summary>
         RequestFailure = 24,
+
+        /// <summary>ログファイル作成中</summary>
+        JobLogCreating = 25,
+
+        /// <summary>成功（SSL証明書の検証エラーあり）</summary>
+        SuccessSSLValidationErr = 26,
+        #endregion
+
+        #region 別名
+        InvalidFuncVer = FunctionVersionError,
+        LoginNameErr = OpenAPIAuthFailure,
+        LoginMethodNotCorrect = AdminAuthFailure,
+        PortNotListening = ConnectFailure,
+        InvalidSolutionKey = SolutionKeyError,
+        ExistBlackList = RegisteredInBlackList,
         #endregion
     }
 }

@@ -5,6 +5,7 @@ using System.Net.Sockets;
 using System.Collections.Generic;
 using System.Threading;
 using System.ComponentModel;
+using System.Security;
 using System.Security.Cryptography.X509Certificates;
 using System.Diagnostics;
 using System.Xml;
@@ -661,8 +662,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
         /// <summary>
         /// strText goes into the markup without escaping, so it must already be valid XML content.
-        /// A '&lt;' or '&amp;' in a user name, password or name changes the document, and LoadXml
-        /// then throws XmlException.
+        /// A '&lt;' or '&amp;' in a name changes the document, and LoadXml then throws
+        /// XmlException. The login user name and password are escaped before they get here.
         /// </summary>
         private string CreateTag(string strTagName, string strText)
         {
@@ -728,7 +729,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                                     CreateTag(TAG_USERNAME, "{0}") +
                                     CreateTag(TAG_USERPASSWORD, "{1}") +
                                     CreateTagEnd(TAG_OPERATORINF),
-                                    strUserName, strUserPassword);
+                                    SecurityElement.Escape(strUserName), SecurityElement.Escape(strUserPassword));
         }
         /// <summary>
         /// The No-only form identifies an existing registration for delete, detail setting and
