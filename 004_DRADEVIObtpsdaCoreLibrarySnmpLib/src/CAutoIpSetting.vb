@@ -108,6 +108,10 @@ Public Class CAutoIpSetting
             RemoveHandler m_Snmpmgr.OnResponse, AddressOf m_Snmpmgr_OnSetipResponse
 
             '端末のsysobjectIDを取得しておく
+            m_Snmpmgr.Objects.Clear()
+            m_Snmpmgr.Objects.Add(New SNMPObject With {.Oid = CMibDefine.OID_MIB2_SYSOID})
+            m_Snmpmgr.SendGetRequest()
+            m_getSysOID = m_Snmpmgr.Objects.Item(0).Value
             oGetSysNameSetting = createSetRequest()
             ' Fills Objects with the OIDs to read. The Fiery implementation also sets Timeout to
             ' three seconds on this shared manager.

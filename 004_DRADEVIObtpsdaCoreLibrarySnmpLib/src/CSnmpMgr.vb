@@ -73,6 +73,7 @@ Public Class CSnmpMgr
         m_Snmpmgr.Objects.Clear()
         m_Snmpmgr.Objects.Add(obj)
 
+        AddHandler m_Snmpmgr.OnResponse, AddressOf Me.m_Snmpmgr_OnSetipResponse
         m_Snmpmgr.SendSetRequest()
         Return
     End Sub
