@@ -5,8 +5,9 @@
 // badValue for a wrong type or value, and nothing at all for a wrong community.
 // The address it holds is only stored: the agent keeps listening where it started.
 // Settings: --community (default public; gets and sets), --writecommunity (default: community),
-// --sysobjectid, --sysname, --syslocation, --ip, --subnet, --gateway, --bootprotocol,
-// --ipversion, --ipv6auto, --ipv6global, --ipv6local, --ipv6router, --ipv6prefix.
+// --sysobjectid, --sysname, --syslocation, --ip, --subnet, --gateway, --useboot, --bootprotocol,
+// --ipversion, --ipv6auto, --ipv6global, --ipv6local, --ipv6router, --ipv6prefix; --ipv6 off
+// leaves the IPv6 objects out (a device without IPv6 answers noSuchName for them).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -74,6 +75,10 @@ namespace Stubs.Device
 				Add(sRow + "5.1", TAG_IPADDRESS, IPAddress.Parse(settings.Get("gateway", "127.0.0.254")).GetAddressBytes(), ipv4);
 				Add(sRow + "6.1", TAG_INTEGER, IntContent(settings.GetInt("useboot", 0)), byteValue);
 				Add(sRow + "7.1", TAG_INTEGER, IntContent(settings.GetInt("bootprotocol", 17)), byteValue);
+			}
+			if (settings.Get("ipv6", "on") == "off")
+			{
+				return;
 			}
 			string sV6 = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.";
 			Add(sV6 + "3.0", TAG_INTEGER, IntContent(settings.GetInt("ipversion", 3)), null);
