@@ -128,8 +128,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             // Remove event handlers
                             (m_Plugin as pluginInterface.IPlugin).OnCommandRecv -= new OnCommandRecvEventHandler(OnCommandRecv);
                             // This mirrors Execute, which only attaches OnDevInfoChanged for
-                            // ACTION_CONFLMU.
-                            if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.ACTION_CONFLMU)
+                            // the periodical receive.
+                            if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.LMUPeriodicalRecv)
                             {
                                 (m_Plugin as pluginInterface.IPlugin).OnDevInfoChanged -= new OnDevInfoChangedEventHandler(OnDevInfoChanged);
                             }
@@ -455,7 +455,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // Add event handler
             (m_Plugin as pluginInterface.IPlugin).OnCommandRecv += new OnCommandRecvEventHandler(OnCommandRecv);
 
-            if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.ACTION_CONFLMU)
+            if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.LMUPeriodicalRecv)
             {
                 (m_Plugin as pluginInterface.IPlugin).OnDevInfoChanged += new OnDevInfoChangedEventHandler(OnDevInfoChanged);
             }
@@ -490,7 +490,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                 // Remove event handlers
                 (m_Plugin as pluginInterface.IPlugin).OnCommandRecv -= new OnCommandRecvEventHandler(OnCommandRecv);
-                if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.ACTION_CONFLMU)
+                if (V4CommandHelper.StringToV4Action(ActionId) == V4Action.LMUPeriodicalRecv)
                 {
                     (m_Plugin as pluginInterface.IPlugin).OnDevInfoChanged -= new OnDevInfoChangedEventHandler(OnDevInfoChanged);
                 }

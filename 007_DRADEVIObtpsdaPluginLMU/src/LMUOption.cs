@@ -74,20 +74,20 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         /// </returns>
         public bool Execute(Form parent)
         {
-            // The dialog must not open while any counter or point download or get is running, so
-            // all six action states are collected first.
+            // The dialog must not open while any LMU action is running, so all six action states
+            // are collected first.
             List<ActionState> actionStates = new List<ActionState>();
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.DownloadCounter));
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.GetCounter));
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.DownloadBUAppCounter));
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.GetBUAppCounter));
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.DownloadPoint));
-            actionStates.Add(V4CommandHelper.GetActionState(V4Action.GetPoint));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMUViewer));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMURecv));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMUStoreFld));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMUExport));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMUSelectedRecv));
+            actionStates.Add(V4CommandHelper.GetActionState(V4Action.LMUPeriodicalRecv));
             foreach (ActionState state in actionStates)
             {
-                // Any state other than OK stops the dialog from opening. True is still returned,
+                // Any state other than NotExecute stops the dialog from opening. True is still returned,
                 // so the caller treats the action as handled.
-                if (state != ActionState.OK)
+                if (state != ActionState.NotExecute)
                 {
                     MessageBox.Show(Message.Option_LMU_Executing,
                             Application.ProductName,

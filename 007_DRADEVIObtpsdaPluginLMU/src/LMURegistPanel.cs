@@ -20,7 +20,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
     /// UpdateTargetData writes them back. IsOpenAPIDev picks the OpenAPI path or the socket path
     /// for each device, and the fields below carry state from Load to UpdateTargetData.
     /// </summary>
-    public class LMURegistPanel : UserControl, Core.PluginAppInterface.pluginInterface.IDeviceRegistPanel
+    public partial class LMURegistPanel : UserControl, Core.PluginAppInterface.pluginInterface.IDeviceRegistPanel
     {
         /// <summary>
         /// Appended to the shown message, as in "&lt;message&gt; (20000)".
@@ -142,8 +142,19 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         /// <param name="Handle">入力を可能または不可にするウィンドウのハンドル</param>
         /// <param name="bEnable">入力を可能にするかどうか</param>
         /// <returns>規定</returns>
-        [DllImport("User32.dll")]
-        private static extern bool EnableWindow(IntPtr Handle, bool bEnable);
+        private static bool EnableWindow(IntPtr Handle, bool bEnable)
+        {
+            // Managed body (user32 is not there under Mono); returns whether the window was
+            // disabled before, as the Windows function does.
+            Control control = Control.FromHandle(Handle);
+            if (control == null)
+            {
+                return false;
+            }
+            bool bWasDisabled = !control.Enabled;
+            control.Enabled = bEnable;
+            return bWasDisabled;
+        }
 
         #endregion
         #region コンストラクタ
@@ -230,33 +241,33 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         switch (m_eErrCodeThrd)
                         {
                             case THREAD_ERR.InvalidJobLogVersion:   //ログバージョン不一致
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_Invalid_JobLogVersion;
+                                strErrMsg = Message.V12_RegistPanel_Invalid_JobLogVersion;
                                 break;
                             case THREAD_ERR.JobLogCreating:         //ログファイル生成中
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V122_RegistPanel_JobLogCreating;
+                                strErrMsg = Message.V122_RegistPanel_JobLogCreating;
                                 break;
                             case THREAD_ERR.InvalidFuncVer:         //機能バージョン不足
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V122_RegistPanel_InvalidMfp;
+                                strErrMsg = Message.V122_RegistPanel_InvalidMfp;
                                 break;
                             case THREAD_ERR.InvalidSolutionKey:     //ソリューションキー不正
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedGetSetting;
+                                strErrMsg = Message.V12_RegistPanel_FailedGetSetting;
                                 strErrCode = String.Format(" ({0})", ERRCODE_DISP_INVALID_SOLUTIONKEY);
                                 strErrMsg += strErrCode;
                                 break;
                             case THREAD_ERR.ExistBlackList:         //ブラックリスト問題あり
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedGetSetting;
+                                strErrMsg = Message.V12_RegistPanel_FailedGetSetting;
                                 strErrCode = String.Format(" ({0})", ERRCODE_DISP_EXIST_BLACKLIST);
                                 strErrMsg += strErrCode;
                                 break;
                             default:
-                                strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedGetSetting;
+                                strErrMsg = Message.V12_RegistPanel_FailedGetSetting;
                                 break;
                         }
                         MessageBox.Show(strErrMsg, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     }
                     else
                     {
-                        MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedGetSetting,
+                        MessageBox.Show(Message.V12_RegistPanel_FailedGetSetting,
                                         Application.ProductName,
                                         MessageBoxButtons.OK,
                                         MessageBoxIcon.Exclamation);
@@ -338,31 +349,31 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             switch (m_eErrCodeThrd)
                             {
                                 case THREAD_ERR.InvalidJobLogVersion:   //ログバージョン不一致
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_Invalid_JobLogVersion;
+                                    strErrMsg = Message.V12_RegistPanel_Invalid_JobLogVersion;
                                     break;
                                 case THREAD_ERR.JobLogCreating:         //ログファイル生成中
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V122_RegistPanel_JobLogCreating;
+                                    strErrMsg = Message.V122_RegistPanel_JobLogCreating;
                                     break;
                                 case THREAD_ERR.InvalidFuncVer:         //機能バージョン不足
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V122_RegistPanel_InvalidMfp;
+                                    strErrMsg = Message.V122_RegistPanel_InvalidMfp;
                                     break;
                                 case THREAD_ERR.InvalidSolutionKey:     //ソリューションキー不正
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedSetting;
+                                    strErrMsg = Message.V12_RegistPanel_FailedSetting;
                                     strErrCode = String.Format(" ({0})", ERRCODE_DISP_INVALID_SOLUTIONKEY);
                                     strErrMsg += strErrCode;
                                     break;
                                 case THREAD_ERR.ExistBlackList:         //ブラックリスト問題あり
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedSetting;
+                                    strErrMsg = Message.V12_RegistPanel_FailedSetting;
                                     strErrCode = String.Format(" ({0})", ERRCODE_DISP_EXIST_BLACKLIST);
                                     strErrMsg += strErrCode;
                                     break;
                                 case THREAD_ERR.HddNotInstalled:        //HDD未搭載
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V122_RegistPanel_InvalidMfp;
+                                    strErrMsg = Message.V122_RegistPanel_InvalidMfp;
                                     strErrCode = String.Format(" ({0})", ERRCODE_DISP_HDD_NOT_INSTALLED);
                                     strErrMsg += strErrCode;
                                     break;
                                 default:
-                                    strErrMsg = Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedSetting;
+                                    strErrMsg = Message.V12_RegistPanel_FailedSetting;
                                     break;
                             }
                             MessageBox.Show(strErrMsg,
@@ -372,7 +383,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         }
                         else
                         {
-                            MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.V12_RegistPanel_FailedSetting,
+                            MessageBox.Show(Message.V12_RegistPanel_FailedSetting,
                                         Application.ProductName,
                                         MessageBoxButtons.OK,
                                         MessageBoxIcon.Exclamation);
@@ -918,7 +929,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         if (nRetryOpenApiPass > 0)
                         {
                             //- 初回は表示しない
-                            MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.V12_OpenAPIAuth_OwnGen_IncorrectNameOrPass, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                            MessageBox.Show(Message.V12_OpenAPIAuth_OwnGen_IncorrectNameOrPass, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         }
 
                         //-- 認証失敗(規定回数でストップ)
@@ -945,7 +956,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         if (nRetryAdminPass > 0)
                         {
                             //- 初回は表示しない
-                            MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.V12_AdminPass_IncorrectPass, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                            MessageBox.Show(Message.V12_AdminPass_IncorrectPass, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         }
 
                         //-----認証失敗(規定回数でストップ)
@@ -1424,7 +1435,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             if (iRet == 0)
             {
                 m_bInitKMComFulWrapper = false;
-                MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.RegistPanel_FailedGetHDDFull,
+                MessageBox.Show(Message.RegistPanel_FailedGetHDDFull,
                                 Application.ProductName,
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation);
@@ -1473,14 +1484,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                     uint tErrCode = KMComFulWrapper.KMCF_GetErrCode();
                     if ((tErrCode == 220u) || (tErrCode == 9110u))
                     {
-                        MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.RegistPanel_InvalidLogVersion,
+                        MessageBox.Show(Message.RegistPanel_InvalidLogVersion,
                                         Application.ProductName,
                                         MessageBoxButtons.OK,
                                         MessageBoxIcon.Exclamation);
                     }
                     else
                     {
-                        MessageBox.Show(Core.PluginAppInterface.pluginInterface.Message.RegistPanel_FailedGetHDDFull,
+                        MessageBox.Show(Message.RegistPanel_FailedGetHDDFull,
                                         Application.ProductName,
                                         MessageBoxButtons.OK,
                                         MessageBoxIcon.Exclamation);
@@ -1622,7 +1633,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             {
                 // Without a successful initialize the device cannot be written. The caller finds
                 // the message and the group box through GetErrorMessage and GetErrorControl.
-                m_sErrMsg = Core.PluginAppInterface.pluginInterface.Message.RegistPanel_FailedSetHDDFull;
+                m_sErrMsg = Message.RegistPanel_FailedSetHDDFull;
                 m_ErrControl = groupBoxHDDFull;
 
                 //-- change operation
@@ -1687,18 +1698,18 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                     // returned with m_sErrMsg still null. iError 1 means no HDD.
                     if (iError == 1)
                     {
-                        m_sErrMsg = Core.PluginAppInterface.pluginInterface.Message.RegistPanel_FailedSetHDDFull_NoHDD;
+                        m_sErrMsg = Message.RegistPanel_FailedSetHDDFull_NoHDD;
                     }
                     else
                     {
                         uint tErrCode = KMComFulWrapper.KMCF_GetErrCode();
                         if ((tErrCode == 220u) || (tErrCode == 9110u))
                         {
-                            m_sErrMsg = Core.PluginAppInterface.pluginInterface.Message.RegistPanel_InvalidLogVersion;
+                            m_sErrMsg = Message.RegistPanel_InvalidLogVersion;
                         }
                         else
                         {
-                            m_sErrMsg = Core.PluginAppInterface.pluginInterface.Message.RegistPanel_FailedSetHDDFull;
+                            m_sErrMsg = Message.RegistPanel_FailedSetHDDFull;
                         }
                     }
                     m_ErrControl = groupBoxHDDFull;
