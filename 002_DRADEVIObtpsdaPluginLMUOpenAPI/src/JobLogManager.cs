@@ -897,6 +897,9 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			LogManageErrorCode rtn = LogManageErrorCode.Success;
 			string strAuthKey = "";								// 認証キー
 
+			m_objOpenAPICom.OpenAPIUserName = strOpenAPIUserName;
+			m_objOpenAPICom.OpenAPIPassword = strOpenAPIPassword;
+
 			// ログイン
 			if (m_objOpenAPICom.AppReqExtLogin(UserName_Admin, strAdminPassword, true, ref strAuthKey) == false)
 			{
@@ -934,6 +937,9 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			// replaces the read result.
 			LogManageErrorCode rtn = LogManageErrorCode.Success;
 			string strAuthKey = "";								// 認証キー
+
+			m_objOpenAPICom.OpenAPIUserName = strOpenAPIUserName;
+			m_objOpenAPICom.OpenAPIPassword = strOpenAPIPassword;
 
 			// ログイン
 			if (m_objOpenAPICom.AppReqExtLogin(UserName_Admin, strAdminPassword, false, ref strAuthKey) == false)
