@@ -18,7 +18,7 @@ internal class AdminPasswordDialog : Form
 		StartPosition = FormStartPosition.CenterParent;
 		ClientSize = new System.Drawing.Size(320, 130);
 		Label label = new Label { Text = "The device " + sDevice + " refused the administrator password. Enter it:", Left = 10, Top = 10, Width = 300, Height = 30 };
-		m_textPass = new TextBox { Name = "textBoxPassword", Left = 10, Top = 42, Width = 300, UseSystemPasswordChar = true };
+		m_textPass = new TextBox { Name = "textBoxPass", Left = 10, Top = 42, Width = 300, UseSystemPasswordChar = true };
 		m_checkSave = new CheckBox { Name = "checkBoxSave", Text = "Save the password", Left = 10, Top = 68, Width = 200, Checked = bSave };
 		Button buttonOk = new Button { Name = "buttonOK", Text = "OK", Left = 150, Top = 96, Width = 75, DialogResult = DialogResult.OK };
 		Button buttonCancel = new Button { Name = "buttonCancel", Text = "Cancel", Left = 235, Top = 96, Width = 75, DialogResult = DialogResult.Cancel };
