@@ -90,9 +90,11 @@ namespace Examples.Host
             switch (sMode)
             {
                 case "option": return RunOption(args);
+                case "action": return RunAction(args);
                 case "istarget": return RunIsTarget(args);
                 case "delete": return RunDelete(args);
                 case "import": return RunImport(args);
+                case "panel": return RunPanel(args);
                 default:
                     Console.Error.WriteLine("unknown mode: " + sMode);
                     return 2;

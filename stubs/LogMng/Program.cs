@@ -12,6 +12,9 @@
 // where <device> is a zero-based index into the devices it read, or a device Key.
 // Closing sends OnNotifyMessage with NOTIFYSYSTEMCLOSE for the running action and ends the program.
 using System;
+using System.IO;
+using System.Reflection;
+using System.Runtime.CompilerServices;
 
 namespace Stubs.LogMng
 {
@@ -19,11 +22,25 @@ namespace Stubs.LogMng
     {
         public static int Main(string[] args)
         {
+            // Started by a path written with backslashes, Mono takes the folder above the
+            // program's as its base, so the protocol assembly beside it is looked up here.
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                string sDir = Path.GetDirectoryName(typeof(Program).Assembly.Location.Replace('\\', '/'));
+                string sFile = Path.Combine(sDir, new AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(sFile) ? Assembly.LoadFrom(sFile) : null;
+            };
+            return Run(args);
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private static int Run(string[] args)
+        {
             // The plug-in passes /"<version>" /"<document folder>" /v4 /<language> [/G].
             string[] sValues = new string[args.Length];
             for (int i = 0; i < args.Length; i++)
             {
-                sValues[i] = args[i].TrimStart('/').Trim('"');
+                sValues[i] = (args[i].StartsWith("/") ? args[i].Substring(1) : args[i]).Trim('"');
             }
             Runtime.Log("started: version {0}, document folder {1}, protocol {2}, language {3}{4}",
                 sValues.Length > 0 ? sValues[0] : "", sValues.Length > 1 ? sValues[1] : "",

@@ -287,14 +287,18 @@ namespace Stubs.LogMng
             Log("{0} started, holding mutex {1}", action, V4CommandHelper.GetMutexName(action));
             AskAppContext(action);
             ReadDevices(action);
-            foreach (XMLCommandParser device in m_Devices.ToArray())
-            {
-                string sKey = (string)device.Arguments["Key"];
-                Send(action, "OnAccessStart", "Key", sKey, "StartDatetime", DateTime.Now);
-                Send(action, "OnAccessEnd", "Key", sKey, "EndDatetime", DateTime.Now, "Status", 0,
-                    "Description1", action.ToString(), "Description2", device.Arguments["HostAddress"] ?? "");
-            }
-            Log("{0} done with {1} device(s); waiting (info/openapi/quit on standard input)", action, m_Devices.Count);
+            Log("{0}: {1} device(s) accessed; waiting (info/openapi/quit on standard input)", action, m_Devices.Count);
+        }
+
+        /// <summary>
+        /// One access of one device, as the runtime's receive does it: start and end.
+        /// </summary>
+        private void Access(V4Action action, XMLCommandParser device)
+        {
+            string sKey = (string)device.Arguments["Key"];
+            Send(action, "OnAccessStart", "Key", sKey, "StartDatetime", DateTime.Now);
+            Send(action, "OnAccessEnd", "Key", sKey, "EndDatetime", DateTime.Now, "Status", 0,
+                "Description1", action.ToString(), "Description2", device.Arguments["HostAddress"] ?? "");
         }
 
         private void AskAppContext(V4Action action)
@@ -319,7 +323,17 @@ namespace Stubs.LogMng
                     devices.Add(reply);
                 }
             }
+            List<XMLCommandParser> before = m_Devices;
             m_Devices = devices;
+            // Devices new to the list (the first read, or a target added while running) are
+            // accessed once.
+            foreach (XMLCommandParser device in devices)
+            {
+                if (!before.Exists(d => (string)d.Arguments["Key"] == (string)device.Arguments["Key"]))
+                {
+                    Access(action, device);
+                }
+            }
         }
 
         private void SendDeviceChange(string sCommand, string sDevice, params object[] nameValues)
