@@ -19,20 +19,28 @@ Public MustInherit Class DeviceProcess
         info.RedirectStandardInput = True
         info.RedirectStandardOutput = True
         Dim ready As New ManualResetEvent(False)
+        Dim sAgentLine As String = Nothing
         m_Process = New Process()
         m_Process.StartInfo = info
         AddHandler m_Process.OutputDataReceived, Sub(sender, e)
-                                                     If e.Data IsNot Nothing AndAlso e.Data.StartsWith("snmp agent on udp") Then ready.Set()
+                                                     If e.Data IsNot Nothing AndAlso e.Data.StartsWith("snmp agent") Then
+                                                         sAgentLine = e.Data
+                                                         ready.Set()
+                                                     End If
                                                  End Sub
         m_Process.Start()
         m_Process.BeginOutputReadLine()
-        If Not ready.WaitOne(30000) Then
+        Dim deadline As DateTime = DateTime.UtcNow.AddSeconds(30)
+        While Not ready.WaitOne(100) AndAlso Not m_Process.HasExited AndAlso DateTime.UtcNow < deadline
+        End While
+        If sAgentLine Is Nothing OrElse Not sAgentLine.StartsWith("snmp agent on udp") Then
             Dispose()
-            Throw New TimeoutException("the device's SNMP agent did not start")
+            Throw New InvalidOperationException("the device's SNMP agent did not start: " & sAgentLine)
         End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If m_Process.HasExited Then Return
         Try
             m_Process.StandardInput.WriteLine("quit")
             m_Process.StandardInput.Flush()
