@@ -161,7 +161,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             deviceInfo.SetValue("AdministratorPassword", listResponse[(object)"AdministratorPassword"]);
                             deviceInfo.SetValue("IsAdminPasswordSaved", listResponse[(object)"IsAdminPasswordSaved"]);
 
-                            if (OnAccess != null)
+                            if (OnDeviceInfoChanged != null)
                             {
                                 DeviceInfoChangedEventArgs deviceInfoChangedEventArgs = new DeviceInfoChangedEventArgs(deviceInfo, modifyItemsName);
                                 OnDeviceInfoChanged(this, deviceInfoChangedEventArgs);
@@ -197,7 +197,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             deviceInfo.GetValueAsBean("OpenAPI").SetValue("OpenApiPassword", listResponse[(object)"OpenApiPassword"]);
                             deviceInfo.GetValueAsBean("OpenAPI").SetValue("IsOpenApiPasswordSaved", listResponse[(object)"IsOpenApiPasswordSaved"]);
 
-                            if (OnAccess != null)
+                            if (OnDeviceInfoChanged != null)
                             {
                                 DeviceInfoChangedEventArgs deviceInfoChangedEventArgs = new DeviceInfoChangedEventArgs(deviceInfo, modifyItemsName);
                                 OnDeviceInfoChanged(this, deviceInfoChangedEventArgs);

@@ -655,6 +655,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // 起動プロセスが落ちるのを待つ
             m_lmuProcess.WaitForExit();
             m_lmuProcess = null;
+            m_bExecute = false;
 
             // Exitイベントをシグナル状態に変更
             m_ExitEvent.Set();
@@ -726,8 +727,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // ビューア・取得プロセスを起動してない場合、処理せず、終了する。
             if (!m_bExecute)
             {
-                // m_bExecute is set only by a successful ExecuteLMU. A call before any launch, or
-                // after a failed one, returns without touching the pipe.
+                // m_bExecute is set only by a successful ExecuteLMU. A call before any launch,
+                // after a failed one or after the runtime closed returns without touching the pipe.
                 return true;
             }
 
