@@ -198,7 +198,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.Tests
 			Assert.Equal(new[] { "A" }, action.TargetDeviceList.Cast<string>());
 			HostRecorder host = new HostRecorder(action);
 
-			Assert.True(action.Execute(null), action.GetLastErrorMessage());
+			// Bounded: a runtime that never announces itself would keep Execute waiting.
+			bool bExecuted = false;
+			Thread execute = new Thread(() => bExecuted = action.Execute(null));
+			execute.IsBackground = true;
+			execute.Start();
+			Assert.True(execute.Join(60000), "Execute did not return");
+			Assert.True(bExecuted, action.GetLastErrorMessage());
 			Assert.True(host.Has("lock A"));
 			// The runtime read the device over GetDeviceInfo: its host address comes back.
 			host.WaitFor("start A LMUPeriodicalRecv");
