@@ -69,7 +69,7 @@ namespace Plugin.Tests
         /// Runs the options dialog through the action, as the host does; onShown gets the open
         /// dialog and its three panels.
         /// </summary>
-        private void RunOptionDialog(Action<Form, Control[]> onShown)
+        private void RunOptionDialog(Action<Form, Control[]> onShown, Action<FolderSelectForm> onFolderDialog = null)
         {
             List<IAction> actions = Plugin.GetAction("LMU", "LMUOption", new List<Bean>(), new StringCollection());
             IAction action = actions.Single();
@@ -79,6 +79,12 @@ namespace Plugin.Tests
             {
                 timer.Tick += (sender, e) =>
                 {
+                    FolderSelectForm folderDialog = Application.OpenForms.OfType<FolderSelectForm>().FirstOrDefault(form => form.Visible);
+                    if (folderDialog != null && onFolderDialog != null)
+                    {
+                        onFolderDialog(folderDialog);
+                        return;
+                    }
                     Form dialog = Application.OpenForms.OfType<LMUOption>().FirstOrDefault(form => form.Visible);
                     if (dialog == null)
                     {
@@ -234,6 +240,36 @@ namespace Plugin.Tests
             finally
             {
                 Directory.Delete(sLogDir, true);
+            }
+        }
+
+        [Fact]
+        public void OptionDialog_UnwritableExportFolder_AsksForAnotherFirst()
+        {
+            string sFile = Path.Combine(m_fixture.Root, "export-file");
+            File.WriteAllText(sFile, "");
+            string sNewDir = Path.Combine(m_fixture.Root, "export-new");
+            ProfIO.SetFileName(IniFile);
+            ProfIO.Write("AutoExport", "AutoExport.Enable", 1);
+            ProfIO.Write("AutoExport", "AutoExport.Dir", Path.Combine(sFile, "sub"));
+            List<string> shown = new List<string>();
+            try
+            {
+                RunOptionDialog((dialog, panels) =>
+                {
+                    shown.Add("options " + Find<TextBox>(panels[1], "textBoxDir").Text);
+                }, folderDialog =>
+                {
+                    shown.Add(folderDialog.GetType().Name);
+                    Find<TextBox>(folderDialog, "textBoxDir").Text = sNewDir;
+                    Find<Button>(folderDialog, "buttonOK").PerformClick();
+                });
+                Assert.Equal(new[] { "AutoExportDirAccessDeny", "options " + sNewDir }, shown);
+                Assert.Equal(sNewDir, ReadIni(IniFile, "AutoExport", "AutoExport.Dir"));
+            }
+            finally
+            {
+                LogFoldersReset();
             }
         }
 
