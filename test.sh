@@ -9,7 +9,7 @@ assemblies=$(ls tests/*/bin/Debug/net48/*.Tests.dll)
 log=$(mktemp)
 timeout 2400 xvfb-run -a mono "$runner" $assemblies -noshadow -parallel none 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
-read total failed errors skipped < <(awk '/Total: [0-9]+, Errors/ { gsub(/,/, ""); for (i = 1; i <= NF; i++) { if ($i == "Total:") t += $(i+1); if ($i == "Failed:") f += $(i+1); if ($i == "Errors:") e += $(i+1); if ($i == "Skipped:") s += $(i+1) } } END { print t+0, f+0, e+0, s+0 }' "$log")
+read total failed errors skipped < <(sed -n 's/.*Total: *\([0-9]*\), Errors: *\([0-9]*\), Failed: *\([0-9]*\), Skipped: *\([0-9]*\).*/\1 \3 \2 \4/p' "$log" | awk '{ t += $1; f += $2; e += $3; s += $4 } END { print t+0, f+0, e+0, s+0 }')
 rm -f "$log"
 passed=$((total - failed - skipped))
 failed=$((failed + errors))
