@@ -37,23 +37,11 @@ namespace Stubs.LogMng
         }
 
         /// <summary>
-        /// Serves pipe B, connects to pipe A and announces itself. Nonzero is the exit code of a
-        /// failed start.
+        /// Connects to pipe A, checks whose it is, serves pipe B and announces itself. Nonzero is
+        /// the exit code of a failed start.
         /// </summary>
         public int Start()
         {
-            m_ServerB = new PipeServer();
-            if (!m_ServerB.Create(V4CommandHelper.GetPipeNameB()))
-            {
-                Log("cannot create pipe B");
-                return (int)ExecuteError.FailedCreatePipeB;
-            }
-            m_ServerB.OnRecv += OnRecvB;
-            if (!m_ServerB.StartRecvThread())
-            {
-                return (int)ExecuteError.FailedStartServer;
-            }
-
             m_ClientA = new PipeClient();
             if (!m_ClientA.Open(V4CommandHelper.GetPipeNameA()))
             {
@@ -86,6 +74,27 @@ namespace Stubs.LogMng
             {
                 return (int)ExecuteError.FailedGetProcess;
             }
+            // Pipe names are per user: a pipe A served by another host than the one that started
+            // this runtime is not ours.
+            int nParent = GetParentId();
+            if (nParent > 0 && nParent != host.Id)
+            {
+                Log("pipe A is served by process {0}, not by the host {1} that started this runtime", host.Id, nParent);
+                return (int)ExecuteError.FailedGetProcess;
+            }
+
+            m_ServerB = new PipeServer();
+            if (!m_ServerB.Create(V4CommandHelper.GetPipeNameB()))
+            {
+                Log("cannot create pipe B");
+                return (int)ExecuteError.FailedCreatePipeB;
+            }
+            m_ServerB.OnRecv += OnRecvB;
+            if (!m_ServerB.StartRecvThread())
+            {
+                return (int)ExecuteError.FailedStartServer;
+            }
+
             Thread watch = new Thread(() =>
             {
                 while (!host.HasExited && !m_EndEvent.WaitOne(1000))
@@ -105,6 +114,22 @@ namespace Stubs.LogMng
                 return (int)ExecuteError.FailedNotifyExecute;
             }
             return 0;
+        }
+
+        /// <summary>
+        /// The process that started this one where the system tells it (/proc), else 0.
+        /// </summary>
+        private static int GetParentId()
+        {
+            try
+            {
+                string sStat = System.IO.File.ReadAllText("/proc/self/stat");
+                return int.Parse(sStat.Substring(sStat.LastIndexOf(')') + 1).Trim().Split(' ')[1]);
+            }
+            catch (Exception)
+            {
+                return 0;
+            }
         }
 
         /// <summary>
