@@ -740,6 +740,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // WaitForExit has no timeout. The pipe client is closed only after the runtime has
             // gone.
             m_lmuProcess = null;
+            m_bExecute = false;
 
             // パイプクライアントクローズ
             if (m_PipeClient != null)
