@@ -50,6 +50,10 @@ namespace Examples.Host
             bool bEnded = false;
             action.OnExit += (sender, e) =>
             {
+                Bean info = e.AccessInfo;
+                Console.WriteLine("Exit access bean: Key={0} actionid={1} StartDatetime={2} EndDatetime={3} Status={4} Description1={5} Description2={6}",
+                    info.GetValueAsString("Key"), info.GetValueAsString("actionid"), info.GetValueAsString("StartDatetime"), info.GetValueAsString("EndDatetime"),
+                    info.GetValueAsString("Status"), info.GetValueAsString("Description1"), info.GetValueAsString("Description2"));
                 // The runtime closed on its own: the host window goes too.
                 if (!bEnded)
                 {
