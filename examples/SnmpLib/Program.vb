@@ -130,8 +130,13 @@ Module Program
 
             Case "ipcheck"
                 Dim check As New IPCheck(Arg("ip", sAddress))
-                Console.WriteLine("IPCheck.CheckFormat: " & check.CheckFormat())
-                Console.WriteLine("IPCheck.CheckExist: " & check.CheckExist())
+                bOk = check.CheckFormat()
+                Console.WriteLine("IPCheck.CheckFormat: " & bOk)
+                ' Only a well-formed address is pinged, so no host name is looked up.
+                If bOk Then
+                    bOk = check.CheckExist()
+                    Console.WriteLine("IPCheck.CheckExist: " & bOk)
+                End If
 
             Case Else
                 Console.WriteLine("unknown job " & args(0))

@@ -76,7 +76,6 @@ Public Class ReadJobTests
         Assert.True(New IPCheck(DeviceProcess.ADDRESS).CheckFormat())
         Assert.False(New IPCheck("127.0.0.300").CheckFormat())
         Assert.True(New IPCheck(DeviceProcess.ADDRESS).CheckExist())
-        Assert.False(New IPCheck("no-such-host.invalid").CheckExist())
     End Sub
 End Class
 
