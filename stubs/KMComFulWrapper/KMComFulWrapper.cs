@@ -14,12 +14,12 @@ using System.Text;
 public static class KMComFulWrapper
 {
 	// Error codes kept for KMCF_GetErrCode.
-	public const uint ERR_NONE = 0;
-	public const uint ERR_CONNECT = 1;
-	public const uint ERR_AUTH = 2;
-	public const uint ERR_NOHDD = 3;
-	public const uint ERR_PROTOCOL = 4;
-	public const uint ERR_NOTINITIALIZED = 5;
+	private const uint ERR_NONE = 0;
+	private const uint ERR_CONNECT = 1;
+	private const uint ERR_AUTH = 2;
+	private const uint ERR_NOHDD = 3;
+	private const uint ERR_PROTOCOL = 4;
+	private const uint ERR_NOTINITIALIZED = 5;
 
 	private const int CONNECT_TIMEOUT_MS = 5000;
 	private const int IO_TIMEOUT_MS = 10000;
