@@ -21,12 +21,6 @@ namespace Stubs.Device
 		private static readonly object s_Lock = new object();
 		private static int s_nOperation;
 
-		/// <summary>The HDD-full operation the device holds now.</summary>
-		public static int Operation
-		{
-			get { lock (s_Lock) { return s_nOperation; } }
-		}
-
 		public static void Start(DeviceSettings settings)
 		{
 			s_nOperation = settings.GetInt("hddfull", 0);
