@@ -170,6 +170,7 @@ public class RegistPanelTests : IClassFixture<RegistPanelTests.PluginFixture>, I
 		info.UseShellExecute = false;
 		info.RedirectStandardInput = true;
 		info.RedirectStandardOutput = true;
+		info.RedirectStandardError = true;
 		StopDevice();
 		m_device = Process.Start(info);
 		string sLine;
@@ -180,6 +181,7 @@ public class RegistPanelTests : IClassFixture<RegistPanelTests.PluginFixture>, I
 		// The rest of its output is read and dropped so the device never blocks on a full pipe.
 		Process device = m_device;
 		new System.Threading.Thread(() => { while (device.StandardOutput.ReadLine() != null) { } }) { IsBackground = true }.Start();
+		new System.Threading.Thread(() => { while (device.StandardError.ReadLine() != null) { } }) { IsBackground = true }.Start();
 	}
 
 	private static Bean SocketDevice(string sPass, bool bSaved)
