@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Security.Cryptography.X509Certificates;
 using DRADEVIO.bt.psda.Plugin.LMU.OpenAPI;
+using Tests;
 using Xunit;
 
 namespace OpenAPI.Tests
@@ -12,6 +13,8 @@ namespace OpenAPI.Tests
 	/// </summary>
 	public class JobLogManagerTests
 	{
+		/// <summary>The tests' loopback address, where the device stand-in listens.</summary>
+		private const string ADDRESS = "127.0.0.11";
 		private const string USER = "openapi";
 		private const string PASSWORD = "openapi00";
 		private const string ADMIN = "admin00";
@@ -24,8 +27,8 @@ namespace OpenAPI.Tests
 			bool bSsl = true;
 			int nPort = 0;
 			int nSslPort = 0;
-			Assert.True(manager.GetOpenApiConfig(DeviceProcess.ADDRESS, TIMEOUT_MS, ref bSsl, ref nPort, ref nSslPort));
-			Assert.True(manager.SetMfpInfo(DeviceProcess.ADDRESS, nPort, bSsl, TIMEOUT_MS));
+			Assert.True(manager.GetOpenApiConfig(ADDRESS, TIMEOUT_MS, ref bSsl, ref nPort, ref nSslPort));
+			Assert.True(manager.SetMfpInfo(ADDRESS, nPort, bSsl, TIMEOUT_MS));
 			Assert.Equal(LogManageErrorCode.Success, manager.Initialize());
 			return manager;
 		}
@@ -33,17 +36,17 @@ namespace OpenAPI.Tests
 		[Fact]
 		public void GetOpenApiConfig_And_Initialize_ReadTheCapabilityDocument()
 		{
-			using (new DeviceProcess("--openapiport 9190 --openapisslport 9191"))
+			using (new DeviceProcess(ADDRESS, "--openapiport 9190 --openapisslport 9191"))
 			{
 				JobLogManager manager = new JobLogManager();
 				bool bSsl = true;
 				int nPort = 0;
 				int nSslPort = 0;
-				Assert.True(manager.GetOpenApiConfig(DeviceProcess.ADDRESS, TIMEOUT_MS, ref bSsl, ref nPort, ref nSslPort));
+				Assert.True(manager.GetOpenApiConfig(ADDRESS, TIMEOUT_MS, ref bSsl, ref nPort, ref nSslPort));
 				Assert.False(bSsl);
 				Assert.Equal(9190, nPort);
 				Assert.Equal(9191, nSslPort);
-				manager.SetMfpInfo(DeviceProcess.ADDRESS, nPort, bSsl, TIMEOUT_MS);
+				manager.SetMfpInfo(ADDRESS, nPort, bSsl, TIMEOUT_MS);
 				Assert.Equal(LogManageErrorCode.Success, manager.Initialize());
 			}
 		}
@@ -53,7 +56,7 @@ namespace OpenAPI.Tests
 		{
 			// Markup characters in the admin password go into the Login request escaped.
 			const string MARKUP_ADMIN = "a<&>b";
-			using (new DeviceProcess("--adminpass \"" + MARKUP_ADMIN + "\""))
+			using (new DeviceProcess(ADDRESS, "--adminpass \"" + MARKUP_ADMIN + "\""))
 			{
 				JobLogManager manager = Connect();
 				X509Certificate cert = null;
@@ -67,7 +70,7 @@ namespace OpenAPI.Tests
 		[Fact]
 		public void SetApplication_SearchJobApp_DeleteApplications_Register()
 		{
-			using (new DeviceProcess(""))
+			using (new DeviceProcess(ADDRESS, ""))
 			{
 				JobLogManager manager = Connect();
 				bool bExist = true;
@@ -92,7 +95,7 @@ namespace OpenAPI.Tests
 		[Fact]
 		public void SetDeviceSetting_GetDeviceSetting_RoundTrip()
 		{
-			using (new DeviceProcess(""))
+			using (new DeviceProcess(ADDRESS, ""))
 			{
 				JobLogManager manager = Connect();
 				Assert.Equal(LogManageErrorCode.Success, manager.SetDeviceSetting(USER, PASSWORD, ADMIN, true, 2, false, true, false));
@@ -114,7 +117,7 @@ namespace OpenAPI.Tests
 		[Fact]
 		public void GetJobLogVersion_ReadsTheDeviceInformation()
 		{
-			using (new DeviceProcess("--logmajor 2 --logminor 3"))
+			using (new DeviceProcess(ADDRESS, "--logmajor 2 --logminor 3"))
 			{
 				JobLogManager manager = Connect();
 				int nMajor = 0;
@@ -132,7 +135,7 @@ namespace OpenAPI.Tests
 			Directory.CreateDirectory(sDir);
 			try
 			{
-				using (new DeviceProcess("--joblogs 3"))
+				using (new DeviceProcess(ADDRESS, "--joblogs 3"))
 				{
 					JobLogManager manager = Connect();
 					Assert.Equal(LogManageErrorCode.Success, manager.SetApplication(USER, PASSWORD, ADMIN));
@@ -166,7 +169,7 @@ namespace OpenAPI.Tests
 		public void GetLogFile_WithoutJobLog_GivesNoLogRecord()
 		{
 			string sDir = Path.GetTempPath();
-			using (new DeviceProcess("--joblogs 0"))
+			using (new DeviceProcess(ADDRESS, "--joblogs 0"))
 			{
 				JobLogManager manager = Connect();
 				Assert.Equal(LogManageErrorCode.Success, manager.SetApplication(USER, PASSWORD, ADMIN));
@@ -180,7 +183,7 @@ namespace OpenAPI.Tests
 		public void DeviceNotListening_GivesConnectFailure()
 		{
 			JobLogManager manager = new JobLogManager();
-			manager.SetMfpInfo(DeviceProcess.ADDRESS, 9099, false, TIMEOUT_MS);
+			manager.SetMfpInfo(ADDRESS, 9099, false, TIMEOUT_MS);
 			bool bExist = false;
 			bool bOwner = false;
 			Assert.Equal(LogManageErrorCode.ConnectFailure, manager.SearchJobApp(USER, PASSWORD, ref bExist, ref bOwner));

@@ -1,12 +1,12 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Resources;
 using System.Windows.Forms;
 using DRADEVIO.bt.psda.Core.DataContainer.BeanDefine;
 using DRADEVIO.bt.psda.Plugin.LMU;
+using Tests;
 using Xunit;
 
 // The device registration panel (GetRegistDevicePanel("LMURegPanel")) against the device
@@ -40,7 +40,7 @@ public class RegistPanelTests : IClassFixture<RegistPanelTests.PluginFixture>, I
 
 	private readonly string m_sDocs;
 	private readonly LMUPlugin m_plugin;
-	private Process m_device;
+	private DeviceProcess m_device;
 	private Form m_form;
 	// Answers for the password dialogs by dialog type, each used once ("user:pass" for the OpenAPI
 	// login; no answer cancels); the type names of every dialog that appeared.
@@ -68,11 +68,7 @@ public class RegistPanelTests : IClassFixture<RegistPanelTests.PluginFixture>, I
 	{
 		if (m_device != null)
 		{
-			m_device.StandardInput.WriteLine("quit");
-			if (!m_device.WaitForExit(5000))
-			{
-				m_device.Kill();
-			}
+			m_device.Dispose();
 			m_device = null;
 		}
 	}
@@ -164,24 +160,8 @@ public class RegistPanelTests : IClassFixture<RegistPanelTests.PluginFixture>, I
 
 	private void StartDevice(params string[] asArgs)
 	{
-		ProcessStartInfo info = new ProcessStartInfo("mono");
-		info.Arguments = "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Device.exe") + "\" --address " + ADDRESS +
-			" --socketport " + SOCKET_PORT + " " + string.Join(" ", asArgs);
-		info.UseShellExecute = false;
-		info.RedirectStandardInput = true;
-		info.RedirectStandardOutput = true;
-		info.RedirectStandardError = true;
 		StopDevice();
-		m_device = Process.Start(info);
-		string sLine;
-		while ((sLine = m_device.StandardOutput.ReadLine()) != null && !sLine.StartsWith("device ready"))
-		{
-		}
-		Assert.NotNull(sLine);
-		// The rest of its output is read and dropped so the device never blocks on a full pipe.
-		Process device = m_device;
-		new System.Threading.Thread(() => { while (device.StandardOutput.ReadLine() != null) { } }) { IsBackground = true }.Start();
-		new System.Threading.Thread(() => { while (device.StandardError.ReadLine() != null) { } }) { IsBackground = true }.Start();
+		m_device = new DeviceProcess(ADDRESS, "--socketport " + SOCKET_PORT + " " + string.Join(" ", asArgs));
 	}
 
 	private static Bean SocketDevice(string sPass, bool bSaved)

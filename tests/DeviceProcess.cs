@@ -3,19 +3,17 @@ using System.Diagnostics;
 using System.IO;
 using System.Threading;
 
-namespace OpenAPI.Tests
+namespace Tests
 {
-	/// <summary>The device stand-in (Device.exe under mono) on the tests' loopback address.</summary>
+	/// <summary>The device stand-in (Device.exe under mono) on a test's loopback address.</summary>
 	internal sealed class DeviceProcess : IDisposable
 	{
-		public const string ADDRESS = "127.0.0.11";
-
 		private readonly Process m_Process;
 
-		public DeviceProcess(string sArgs)
+		public DeviceProcess(string sAddress, string sArgs)
 		{
 			string sExe = Path.Combine(Path.GetDirectoryName(new Uri(typeof(DeviceProcess).Assembly.CodeBase).LocalPath), "Device.exe");
-			ProcessStartInfo info = new ProcessStartInfo("mono", "\"" + sExe + "\" --address " + ADDRESS + " " + sArgs);
+			ProcessStartInfo info = new ProcessStartInfo("mono", "\"" + sExe + "\" --address " + sAddress + " " + sArgs);
 			info.UseShellExecute = false;
 			info.RedirectStandardInput = true;
 			info.RedirectStandardOutput = true;
