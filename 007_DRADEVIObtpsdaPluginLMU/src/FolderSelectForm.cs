@@ -69,15 +69,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
         private void buttonBrowse_Click(object sender, EventArgs e)
         {
-            using (FolderBrowserDialog dialog = new FolderBrowserDialog())
-            {
-                dialog.Description = BrowseDescription;
-                dialog.SelectedPath = textBoxDir.Text;
-                if (dialog.ShowDialog(this) == DialogResult.OK)
-                {
-                    textBoxDir.Text = dialog.SelectedPath;
-                }
-            }
+            LogFolders.BrowseFolder(this, textBoxDir, BrowseDescription);
         }
 
         private void buttonOK_Click(object sender, EventArgs e)

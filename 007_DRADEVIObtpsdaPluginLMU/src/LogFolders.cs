@@ -135,7 +135,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             string sLower = sFormat.ToLowerInvariant();
             return !(sLower.Contains("fat") || sLower == "msdos");
         }
-            /// <summary>
+
+        /// <summary>
         /// Why the folder cannot be created or written, or null when it can: one file is written
         /// and removed again.
         /// </summary>
@@ -196,6 +197,22 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 return ShowError(owner, string.Format(Message.Common_Folder_AccessDeny, sDir, sError));
             }
             return true;
+        }
+
+        /// <summary>
+        /// Lets the user pick a folder, starting at the one in the text box; OK puts it there.
+        /// </summary>
+        public static void BrowseFolder(IWin32Window owner, TextBox textBoxDir, string sDescription)
+        {
+            using (FolderBrowserDialog dialog = new FolderBrowserDialog())
+            {
+                dialog.Description = sDescription;
+                dialog.SelectedPath = textBoxDir.Text;
+                if (dialog.ShowDialog(owner) == DialogResult.OK)
+                {
+                    textBoxDir.Text = dialog.SelectedPath;
+                }
+            }
         }
 
         private static bool ShowError(IWin32Window owner, string sMessage)

@@ -62,15 +62,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
         private void buttonBrowse_Click(object sender, EventArgs e)
         {
-            using (FolderBrowserDialog dialog = new FolderBrowserDialog())
-            {
-                dialog.Description = Message.Option_RecvLog_FolderSelect;
-                dialog.SelectedPath = textBoxDir.Text;
-                if (dialog.ShowDialog(this) == DialogResult.OK)
-                {
-                    textBoxDir.Text = dialog.SelectedPath;
-                }
-            }
+            LogFolders.BrowseFolder(this, textBoxDir, Message.Option_RecvLog_FolderSelect);
         }
     }
 }
