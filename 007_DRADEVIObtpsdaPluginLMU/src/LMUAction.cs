@@ -374,10 +374,16 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             {
                 if (isLMUTargetDevice == false)
                 {
-                    // Removing the key only drops it from the list; this path requests no lock
-                    // change.
                     m_TargetDeviceList.RemoveAt(i);
                     bUpdate = true;
+
+                    // Release the lock taken for this device, as the exit does (bUserRelease true).
+                    EditLockEventArgs lockargs = new EditLockEventArgs(args.Key, PluginId, ExtensionId, ActionId, true);
+                    OnDeviceInfoEditLock(this, lockargs);
+                    if (lockargs.Result == false)
+                    {
+                        throw new System.ApplicationException();
+                    }
                 }
             }
             // In the case of non-target device
@@ -387,16 +393,16 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 {
                     m_TargetDeviceList.Add(args.Key);
                     bUpdate = true;
-                }
 
-                // Executes the OnDeviceInfoEditLock event
-                // Specify false for the last argument (bUserRelease) in EditLockEventArgs.
-                // If the Result property of EditLockEventArgs is false, treat it as an error
-                EditLockEventArgs lockargs = new EditLockEventArgs(args.Key, PluginId, ExtensionId, ActionId, false);
-                OnDeviceInfoEditLock(this, lockargs);
-                if (lockargs.Result == false) 
-                {
-                    throw new System.ApplicationException();
+                    // Executes the OnDeviceInfoEditLock event
+                    // Specify false for the last argument (bUserRelease) in EditLockEventArgs.
+                    // If the Result property of EditLockEventArgs is false, treat it as an error
+                    EditLockEventArgs lockargs = new EditLockEventArgs(args.Key, PluginId, ExtensionId, ActionId, false);
+                    OnDeviceInfoEditLock(this, lockargs);
+                    if (lockargs.Result == false) 
+                    {
+                        throw new System.ApplicationException();
+                    }
                 }
             }
 

@@ -109,15 +109,23 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.Tests
 			}
 		}
 
-		public void WaitFor(string sEvent)
+		public int Count(string sEvent)
 		{
-			for (int i = 0; i < 300 && !Has(sEvent); i++)
+			lock (Events)
+			{
+				return Events.Count(e => e == sEvent);
+			}
+		}
+
+		public void WaitFor(string sEvent, int nTimes = 1)
+		{
+			for (int i = 0; i < 300 && Count(sEvent) < nTimes; i++)
 			{
 				Thread.Sleep(100);
 			}
 			lock (Events)
 			{
-				Assert.True(Has(sEvent), sEvent + " not in: " + string.Join(" | ", Events));
+				Assert.True(Count(sEvent) >= nTimes, sEvent + " not in: " + string.Join(" | ", Events));
 			}
 		}
 	}
@@ -193,10 +201,19 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.Tests
 		[Fact]
 		public void PeriodicalReceiveRunsThroughTheRuntimeAndFollowsSetDeviceInfo()
 		{
-			List<Bean> devices = new List<Bean> { Device("A", "mfp-a", true), Device("B", "mfp-b", false) };
+			List<Bean> devices = new List<Bean> { Device("A", "mfp-a", true), Device("B", "mfp-b", false), Device("C", "mfp-c", false) };
 			IAction action = GetAction("LMUPeriodicalRecv", devices);
 			Assert.Equal(new[] { "A" }, action.TargetDeviceList.Cast<string>());
 			HostRecorder host = new HostRecorder(action);
+			// Each time the runtime reads the list, the count it is given.
+			OnCommandRecvEventHandler onRead = (s, e) =>
+			{
+				if (e.XMLCommandParser.CommandName == "GetDeviceCount")
+				{
+					host.Add("read " + action.TargetDeviceList.Count);
+				}
+			};
+			m_Plugin.OnCommandRecv += onRead;
 
 			// Bounded: a runtime that never announces itself would keep Execute waiting.
 			bool bExecuted = false;
@@ -219,10 +236,29 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.Tests
 			Assert.True(host.Has("lock B"));
 			host.WaitFor("end B LMUPeriodicalRecv mfp-b");
 
+			// Device A is dropped: released at once, and the runtime reads the list again.
+			changed = devices[0].Copy();
+			changed.SetValue("IsLMUTargetDevice", false);
+			m_Plugin.SetDeviceInfo(changed);
+			Assert.Equal(new[] { "B" }, action.TargetDeviceList.Cast<string>());
+			Assert.True(host.Has("release A"));
+			host.WaitFor("read 1", 2);
+
+			// Device C is neither listed nor a target: no lock is asked for it.
+			m_Plugin.SetDeviceInfo(devices[2].Copy());
+			Assert.Equal(new[] { "B" }, action.TargetDeviceList.Cast<string>());
+
 			action.DoQuit();
 			Assert.True(host.Exited.WaitOne(20000));
-			host.WaitFor("release A");
+			m_Plugin.OnCommandRecv -= onRead;
 			host.WaitFor("release B");
+			// Every lock asked for is released exactly once.
+			Assert.False(host.Has("lock C"));
+			foreach (string sKey in new[] { "A", "B" })
+			{
+				Assert.Equal(1, host.Count("lock " + sKey));
+				Assert.Equal(1, host.Count("release " + sKey));
+			}
 			// The runtime has gone: a second quit sends nothing.
 			action.DoQuit();
 		}
