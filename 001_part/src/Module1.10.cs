@@ -734,6 +734,10 @@ internal partial class Module1
                 CloseClipboard();
                 result = 1;
             }
+            else
+            {
+                GlobalFree(clipData);
+            }
         }
         return result;
     }

@@ -174,7 +174,7 @@ internal partial class Module1
 			{
 				dju(9041U, 28402U, 0, 0);
 			}
-			result = 1;
+			result = 0;
 		}
 		else
 		{
@@ -1280,7 +1280,7 @@ internal partial class Module1
 			}
 			else
 			{
-				delete((void*)null);
+				delete((void*)fromTime);
 				result = 0;
 				return result;
 			}

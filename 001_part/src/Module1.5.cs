@@ -29,6 +29,8 @@ unsafe partial class Module1 {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState())+4);
         switch (message) {
         case 3:
+        case 6:
+        case 7:
         case 123:
         case 256:
         case 260:

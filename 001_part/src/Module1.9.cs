@@ -19,10 +19,12 @@ unsafe partial class Module1 {
 
     /// <summary>
     /// Takes the deny-list mutex without waiting; the zero timeout means the call returns at once,
-    /// so the result is ignored and the main window is still told with message 2013.
+    /// so if the mutex is held elsewhere 0 is returned and the main window is not told with 2013.
     /// </summary>
     internal static unsafe int diy(CLogMngApp* p) {
-        WaitForSingleObject(*(int*)((byte*)(p) + 4664), 0);
+        if (WaitForSingleObject(*(int*)((byte*)(p) + 4664), 0) != 0) {
+            return 0;
+        }
         SendMessageW(*(int*)((byte*)(AfxGetMainWnd()) + 32), 2013, 0, 5);
         return 1;
     }

@@ -1024,7 +1024,7 @@ internal partial class Module1
         }
 
         *(int*)(nFileType * 4 + (nint)p + 52) = bDel;
-        return 0;
+        return 1;
     }
 
     internal static unsafe int AppDataGetSizeCheckState(CAppData* p, int* nState)

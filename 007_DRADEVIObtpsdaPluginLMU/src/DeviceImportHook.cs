@@ -24,6 +24,11 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             m_MfpImport = new MfpImport();
         }
 
+        ~DeviceImportHook()
+        {
+            m_MfpImport.Dispose();
+        }
+
         /// <summary>
         /// 初期化
         /// </summary>

@@ -379,10 +379,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                     // Release the lock taken for this device, as the exit does (bUserRelease true).
                     EditLockEventArgs lockargs = new EditLockEventArgs(args.Key, PluginId, ExtensionId, ActionId, true);
-                    OnDeviceInfoEditLock(this, lockargs);
-                    if (lockargs.Result == false)
+                    if (OnDeviceInfoEditLock != null)
                     {
-                        throw new System.ApplicationException();
+                        OnDeviceInfoEditLock(this, lockargs);
+                        if (lockargs.Result == false)
+                        {
+                            throw new System.ApplicationException();
+                        }
                     }
                 }
             }
@@ -398,10 +401,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                     // Specify false for the last argument (bUserRelease) in EditLockEventArgs.
                     // If the Result property of EditLockEventArgs is false, treat it as an error
                     EditLockEventArgs lockargs = new EditLockEventArgs(args.Key, PluginId, ExtensionId, ActionId, false);
-                    OnDeviceInfoEditLock(this, lockargs);
-                    if (lockargs.Result == false) 
+                    if (OnDeviceInfoEditLock != null)
                     {
-                        throw new System.ApplicationException();
+                        OnDeviceInfoEditLock(this, lockargs);
+                        if (lockargs.Result == false) 
+                        {
+                            throw new System.ApplicationException();
+                        }
                     }
                 }
             }
@@ -445,14 +451,18 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // The lock of, including any change device management
             if (OnDeviceInfoEditLock != null)
             {
-                // A failed lock throws with the earlier devices still locked and no handlers
-                // attached yet.
+                // A failed lock releases the earlier devices and throws, with no handlers attached
+                // yet.
                 foreach (string Key in m_TargetDeviceList)
                 {
                     EditLockEventArgs lockargs = new EditLockEventArgs(Key, PluginId, ExtensionId, ActionId, false);
                     OnDeviceInfoEditLock(this, lockargs);
                     if (lockargs.Result == false)
                     {
+                        for (int i = 0; i < m_TargetDeviceList.IndexOf(Key); i++)
+                        {
+                            OnDeviceInfoEditLock(this, new EditLockEventArgs(m_TargetDeviceList[i], PluginId, ExtensionId, ActionId, true));
+                        }
                         throw new System.ApplicationException();
                     }
                 }

@@ -155,7 +155,18 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 }
 
                 // デバイスに対応した設定ファイル削除
-                File.Delete(m_lmuPlugin.GetInternalDeviceSettingFileName(device));
+                try
+                {
+                    File.Delete(m_lmuPlugin.GetInternalDeviceSettingFileName(device));
+                }
+                catch (System.SystemException)
+                {
+                    MessageBox.Show(Message.DeleteHook_Failed_Delete, 
+                        Application.ProductName, 
+                        MessageBoxButtons.OK, 
+                        MessageBoxIcon.Exclamation);
+                    return false;
+                }
             }
             // This is reached only when every matching device was cleaned up without a failure.
             return true;

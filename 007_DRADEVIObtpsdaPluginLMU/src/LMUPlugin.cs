@@ -707,7 +707,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 return false;
             }
 
-            if (V4CommandHelper.GetActionState(V4Action.LMUPeriodicalRecv) != ActionState.Execute)
+            if (V4CommandHelper.GetActionState(V4Action.LMUPeriodicalRecv) == ActionState.Execute)
             {
                 return true;
             }
@@ -759,7 +759,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         {
             ActionState v4State = V4CommandHelper.GetActionState(V4CommandHelper.StringToV4Action(sActionId));
 
-            if (ActionState.NotExecute == v4State)
+            if (ActionState.NotExecute != v4State)
             {
                 return true;
             }

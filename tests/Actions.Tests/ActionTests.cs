@@ -327,21 +327,35 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.Tests
 		}
 
 		[Fact]
-		public void ConfirmQuitAsksOnlyForAnIdlePeriodicalReceive()
+		public void ConfirmQuitAndIsAliveFollowARunningPeriodicalReceive()
 		{
 			List<Bean> devices = new List<Bean> { Device("A", "mfp-a", true) };
 			IAction periodical = GetAction("LMUPeriodicalRecv", devices);
 
-			Assert.True(periodical.ConfirmQuit());
-			Assert.False(GetAction("LMUViewer", devices, "A").ConfirmQuit());
-			using (new HeldMutex(V4Action.LMUExport))
-			{
-				Assert.False(periodical.ConfirmQuit());
-			}
+			Assert.False(periodical.ConfirmQuit());
+			Assert.False(periodical.IsAlive());
 			using (new HeldMutex(V4Action.LMUPeriodicalRecv))
 			{
-				Assert.False(periodical.ConfirmQuit());
+				Assert.True(periodical.ConfirmQuit());
+				Assert.True(periodical.IsAlive());
+				Assert.False(GetAction("LMUViewer", devices, "A").ConfirmQuit());
+				using (new HeldMutex(V4Action.LMUExport))
+				{
+					Assert.False(periodical.ConfirmQuit());
+				}
 			}
+		}
+
+		[Fact]
+		public void ARefusedLockReleasesTheDevicesLockedBeforeIt()
+		{
+			List<Bean> devices = new List<Bean> { Device("A", "mfp-a", false), Device("B", "mfp-b", false) };
+			IAction viewer = GetAction("LMUViewer", devices, "A", "B");
+			List<string> events = new List<string>();
+			viewer.OnDeviceInfoEditLock += (s, e) => { events.Add((e.IsRelease ? "release " : "lock ") + e.Key); e.Result = e.Key == "A"; };
+
+			Assert.Throws<ApplicationException>(() => viewer.Execute(null));
+			Assert.Equal(new[] { "lock A", "lock B", "release A" }, events);
 		}
 	}
 }

@@ -322,6 +322,16 @@ namespace Plugin.Tests
             Assert.False(Directory.Exists(sLogDir));
             Assert.False(File.Exists(sSetting));
             Assert.True(File.Exists(sOtherSetting));
+
+            // A settings file that cannot be deleted brings the failure message and false.
+            File.Delete(sOtherSetting);
+            Directory.CreateDirectory(sOtherSetting);
+            using (MessageBoxAnswer answer = new MessageBoxAnswer(DialogResult.OK))
+            {
+                Assert.False(hook.Deleted(new StringCollection { "d2" }));
+                Assert.Equal(1, answer.Count);
+            }
+            Directory.Delete(sOtherSetting);
         }
 
         [Fact]
