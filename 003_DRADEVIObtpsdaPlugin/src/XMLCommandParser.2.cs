@@ -520,8 +520,8 @@ namespace DRADEVIO.bt.psda.Plugin
       while( reader.Read() && reader.NodeType == XmlNodeType.Whitespace );
 
       // Arguments are read until the closing Protocol tag. Each Element branch uses a
-      // ReadElementContentAs call, which already moves the reader past the element; the whitespace
-      // skip below then moves on to the next node.
+      // ReadElementContentAs call, which already moves the reader past the element onto the next
+      // node; only other nodes go through the whitespace skip below.
       while( reader.NodeType != XmlNodeType.EndElement ||
              reader.Name != "Protocol" )
       {
@@ -571,6 +571,7 @@ namespace DRADEVIO.bt.psda.Plugin
             default:
               return false;
           }
+          continue;
         }
 
         // WhitespaceをSkip

@@ -230,6 +230,8 @@ namespace DRADEVIO.bt.psda.Plugin
 					{
 						return false;
 					}
+					// ReadElementContentAs has already moved past the element, onto the next node.
+					continue;
 				}
 				while(xmlTextReader.Read())
 				{

@@ -45,6 +45,13 @@ namespace DRADEVIO.bt.psda.Plugin.Tests
 			Assert.Equal(1.5, read.Arguments["Ratio"]);
 			Assert.Equal(when, read.Arguments["When"]);
 			Assert.Equal(new byte[] { 0, 1, 255 }, (byte[])read.Arguments["Bytes"]);
+
+			// Arguments written without indenting are all read too.
+			XMLCommandParser compact = new XMLCommandParser();
+			Assert.True(compact.ReadFromXML(new MemoryStream(Encoding.UTF8.GetBytes("<?xml version=\"1.0\"?><Protocol name=\"PSDAv4\" version=\"1.0\">" +
+				"<Command name=\"A\" id=\"1\"><X type=\"Int32\">1</X><Y type=\"String\">b</Y></Command></Protocol>"))));
+			Assert.Equal(1, compact.Arguments["X"]);
+			Assert.Equal("b", compact.Arguments["Y"]);
 		}
 
 		[Theory]
