@@ -1836,7 +1836,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         DevInfoAll.DevInfo.strProductID = strValue;
                     }
 
-                    if (GetValueByTag(xelDeviceInformation, TAG_PRODUCTID, ref strValue)) {
+                    if (GetValueByTag(xelDeviceInformation, TAG_DEVID, ref strValue)) {
                         DevInfoAll.DevInfo.strDeviceID = strValue;
                     }
 

@@ -2,13 +2,13 @@ Public Class CConverter
 
     ''' <summary>
     ''' Each character is taken as one byte, so six characters become six pairs such as
-    ''' "00:1A:2B:3C:4D:5E". Non-ASCII characters become 3F.
+    ''' "00:1A:2B:3C:4D:5E". Characters above FF become 3F.
     ''' </summary>
     Public Shared Function GetMacAddress(ByVal value As String) As String
         If value Is Nothing OrElse value.Equals("") = True Then
             Return ""
         End If
-        Dim bmac As Byte() = System.Text.Encoding.ASCII.GetBytes(value)
+        Dim bmac As Byte() = System.Text.Encoding.GetEncoding(28591).GetBytes(value)
         Dim ret As String = ByteArrayToSeparatedOctetString(bmac)
 
         Return ret

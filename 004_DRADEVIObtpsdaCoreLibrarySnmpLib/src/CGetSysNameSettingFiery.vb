@@ -83,8 +83,8 @@ Public Class CGetSysNameSettingFiery
     End Property
 
     ''' <summary>
-    ''' Result becomes True whenever a response arrives, even with a non-zero error status. Values
-    ''' missing from the response keep their previous contents.
+    ''' Result becomes True only for a response with a zero error status. Values missing from the
+    ''' response keep their previous contents.
     ''' </summary>
     Public Sub OnGetIpResponse(ByVal sender As Object, ByVal e As nsoftware.IPWorksSSNMP.SnmpmgrResponseEventArgs) Implements IGetSysNameSetting.OnGetIpResponse
         Dim snmp As Snmpmgr = CType(sender, Snmpmgr)
@@ -118,7 +118,7 @@ Public Class CGetSysNameSettingFiery
             End Select
         Next
 
-        m_Result = True
+        m_Result = (e.ErrorStatus = 0)
     End Sub
 
     Public Property BootProtocolEnable() As Integer Implements IGetSysNameSetting.BootProtocolEnable

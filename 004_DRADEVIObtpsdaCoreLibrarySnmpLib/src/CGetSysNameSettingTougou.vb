@@ -61,6 +61,11 @@ Public Class CGetSysNameSettingTougou
         LocalObj = New IPWorksSSNMP.SNMPObject
         LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1"
         target.Objects.Add(LocalObj)
+
+        'SysOID
+        LocalObj = New IPWorksSSNMP.SNMPObject
+        LocalObj.Oid = "1.3.6.1.2.1.1.2.0"
+        target.Objects.Add(LocalObj)
     End Sub
     Public Property Result() As Boolean Implements IGetSysNameSetting.Result
         Get

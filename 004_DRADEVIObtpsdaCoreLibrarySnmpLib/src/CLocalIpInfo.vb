@@ -34,10 +34,11 @@ Public Class CLocalIpInfo
                 If (ipv4Props.Index < ipv4) Then
                     ipv4 = ipv4Props.Index
                     Me.DeviceIndex = ipv4
-                    Me.IPAddress = ipProps.UnicastAddresses(0).Address.ToString()
-                    Me.Subnet = ipProps.UnicastAddresses(0).IPv4Mask.ToString()
+                    Dim ipv4Addr As UnicastIPAddressInformation = ipProps.UnicastAddresses.FirstOrDefault(Function(u) u.Address.AddressFamily = Sockets.AddressFamily.InterNetwork)
+                    Me.IPAddress = If(ipv4Addr Is Nothing, "", ipv4Addr.Address.ToString())
+                    Me.Subnet = If(ipv4Addr Is Nothing, "", ipv4Addr.IPv4Mask.ToString())
                     Me.MACAddress = GetMacAddress(netIFaceProp.GetPhysicalAddress())
-                    Me.Gateway = ipProps.GatewayAddresses(0).Address.ToString()
+                    Me.Gateway = If(ipProps.GatewayAddresses.Count = 0, "", ipProps.GatewayAddresses(0).Address.ToString())
                 End If
             End If
         Next

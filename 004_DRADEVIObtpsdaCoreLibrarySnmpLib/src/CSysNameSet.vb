@@ -75,6 +75,7 @@ Public Class CSysNameSet
             m_Snmpmgr.Timeout = 10
 
             AddHandler m_Snmpmgr.OnResponse, AddressOf Me.m_Snmpmgr_OnSetipResponse
+            m_Result = False
             LastSettingItem = "sysName"
             Dim obj As New SNMPObject
             ' sysName.0 from MIB-II.
@@ -85,6 +86,8 @@ Public Class CSysNameSet
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(obj)
             m_Snmpmgr.SendSetRequest()
+            Dim bSysNameSet As Boolean = m_Result
+            m_Result = False
 
             LastSettingItem = "sysLocation"
             obj = New SNMPObject
@@ -97,9 +100,8 @@ Public Class CSysNameSet
             m_Snmpmgr.SendSetRequest()
 
             RemoveHandler m_Snmpmgr.OnResponse, AddressOf Me.m_Snmpmgr_OnSetipResponse
-            ' m_Result only turns True in the set handler. Either accepted request therefore
-            ' makes Execute return True.
-            Return m_Result
+            ' m_Result only turns True in the set handler, so both requests must be accepted.
+            Return bSysNameSet AndAlso m_Result
 
         Catch ex As Exception
             Return False

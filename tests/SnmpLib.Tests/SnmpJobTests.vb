@@ -46,6 +46,32 @@ Public Class ReadJobTests
     End Sub
 
     <Fact>
+    Public Sub SysNameReaders_TougouReadsSysOid_Tss2FailsOnErrorStatus()
+        Dim tougou As New CGetSysNameSettingTougou()
+        Dim tss2 As New CGetSysNameSettingTss2()
+        Using snmp As New Snmpmgr()
+            snmp.Community = DeviceProcess.COMMUNITY
+            tougou.SetRequest(DeviceProcess.ADDRESS, snmp)
+            AddHandler snmp.OnResponse, AddressOf tougou.OnGetIpResponse
+            snmp.SendGetRequest()
+            RemoveHandler snmp.OnResponse, AddressOf tougou.OnGetIpResponse
+            Assert.Equal(DeviceProcess.SYSOID, tougou.SysOID)
+
+            ' noSuchName for an object the agent lacks.
+            snmp.Objects.Clear()
+            snmp.Objects.Add(New SNMPObject With {.Oid = "1.3.6.1.4.1.2590.9.0"})
+            AddHandler snmp.OnResponse, AddressOf tss2.OnGetIpResponse
+            Assert.ThrowsAny(Of Exception)(Sub() snmp.SendGetRequest())
+            Assert.False(tss2.Result)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Converter_FormatsMacOctetsAbove7F()
+        Assert.Equal("00:1A:AB:FF", CConverter.GetMacAddress(ChrW(0) & ChrW(&H1A) & ChrW(&HAB) & ChrW(&HFF)))
+    End Sub
+
+    <Fact>
     Public Sub SnmpMgrGetIP_RaisesOnGetIpResponseWithTheAgentsValues()
         Dim mgr As New CSnmpMgr()
         Dim sResult As String = Nothing
