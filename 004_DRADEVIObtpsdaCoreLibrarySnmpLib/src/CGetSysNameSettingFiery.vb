@@ -45,7 +45,7 @@ Public Class CGetSysNameSettingFiery
         target.RemoteHost = ip
         target.Objects.Clear()
         '0個目:sysName、1個目:設置場所、2個目：IP取得方法
-        '3個目:gateway,4個目:プレフィックス
+        '3個目:gateway,4個目:プレフィックス,5個目:sysObjectID
 
         Dim o As New SNMPObject()
         ' MIB-II sysName.0.
@@ -69,6 +69,11 @@ Public Class CGetSysNameSettingFiery
 
         o = New SNMPObject()
         o.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1"
+        target.Objects.Add(o)
+
+        o = New SNMPObject()
+        ' MIB-II sysObjectID.0.
+        o.Oid = "1.3.6.1.2.1.1.2.0"
         target.Objects.Add(o)
 
     End Sub
@@ -111,8 +116,6 @@ Public Class CGetSysNameSettingFiery
                 Case mltNetTcpipUseBootProtocol + ".1"
                     ' Convert.ToInt32 throws on a non-numeric value.
                     m_getBootProtocolEnable = Convert.ToInt32(snmp.Objects.Item(idx).Value)
-                ' sysObjectID.0 is not among the requested OIDs, so SysOID is filled here only if
-                ' a response includes it.
                 Case "1.3.6.1.2.1.1.2.0"
                     m_getSysOID = snmp.Objects.Item(idx).Value
             End Select

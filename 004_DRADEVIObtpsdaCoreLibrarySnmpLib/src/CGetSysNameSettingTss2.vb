@@ -64,6 +64,11 @@ Public Class CGetSysNameSettingTss2
         LocalObj.Oid = "1.3.6.1.4.1.2590.1.1.2.1.5.7.1.1.1.4.1"
         target.Objects.Add(LocalObj)
 
+        'SysOID
+        LocalObj = New IPWorksSSNMP.SNMPObject
+        LocalObj.Oid = "1.3.6.1.2.1.1.2.0"
+        target.Objects.Add(LocalObj)
+
     End Sub
     Public Property Result() As Boolean Implements IGetSysNameSetting.Result
         Get
@@ -108,8 +113,6 @@ Public Class CGetSysNameSettingTss2
                     ' Convert.ToInt32 gives 0 for a Nothing value, which reads as manual. It
                     ' throws FormatException for non-numeric text.
                     m_getBootProtocolEnable = Convert.ToInt32(LocalMgr.Objects(i).Value)
-                ' SetRequest does not add this OID, so SysOID is filled only when the object
-                ' list holds it.
                 Case "1.3.6.1.2.1.1.2.0"   'Retrieve sys OID
                     m_getSysOID = CType(LocalMgr.Objects(i).Value, String)
 
