@@ -117,8 +117,8 @@ Public Class CGetSysNameSettingTigris
 
             End Select
         Next
-        ' Set True on every handled response, whatever ErrorStatus was.
-        m_Result = True
+        ' True only for a response without an error status.
+        m_Result = (e.ErrorStatus = 0)
 
     End Sub
     Public Property BootProtocolEnable() As Integer Implements IGetSysNameSetting.BootProtocolEnable
