@@ -127,8 +127,8 @@ namespace DRADEVIO.bt.psda.Plugin
 		/// </summary>
 		public bool SendNotifyCommand(PipeClient pipeClient, V4Action v4Action, NotificationID notificationID, ref int nResult)
 		{
-			MemoryStream xmlStream1 = new MemoryStream();
-			MemoryStream xmlStream2 = new MemoryStream();
+			MemoryStream sendStream = new MemoryStream();
+			MemoryStream receiveStream = new MemoryStream();
 
 			XMLCommandParser xmlCommandParser = new XMLCommandParser();
 
@@ -142,12 +142,12 @@ namespace DRADEVIO.bt.psda.Plugin
 			// The cast is required because WriteToXML emits only values whose runtime type is
 			// exactly Int32, so a boxed enum would be dropped.
 			xmlCommandParser.Arguments.Add("NotificationID", (int)notificationID);
-			xmlCommandParser.WriteToXML(xmlStream1);
-			if (!pipeClient.ExecuteCommand(xmlStream1, xmlStream2))
+			xmlCommandParser.WriteToXML(sendStream);
+			if (!pipeClient.ExecuteCommand(sendStream, receiveStream))
 			{
 				return false;
 			}
-			xmlCommandParser.ReadFromXML(xmlStream2);
+			xmlCommandParser.ReadFromXML(receiveStream);
 			// Throws if the reply has no "Result" argument or if it is not an Int32.
 			nResult = (int)xmlCommandParser.Arguments["Result"];
 
@@ -159,8 +159,8 @@ namespace DRADEVIO.bt.psda.Plugin
 		/// </summary>
 		public bool ExecuteCommand(PipeClient pipeClient, XMLCommandParser xmlCommandParser)
 		{
-			MemoryStream xmlStream1 = new MemoryStream();
-			MemoryStream xmlStream2 = new MemoryStream();
+			MemoryStream sendStream = new MemoryStream();
+			MemoryStream receiveStream = new MemoryStream();
 
 			if(pipeClient == null ||
 				xmlCommandParser == null)
@@ -168,12 +168,12 @@ namespace DRADEVIO.bt.psda.Plugin
 				throw new ArgumentNullException();
 			}
 
-			xmlCommandParser.WriteToXML(xmlStream1);
-			if(!pipeClient.ExecuteCommand(xmlStream1, xmlStream2))
+			xmlCommandParser.WriteToXML(sendStream);
+			if(!pipeClient.ExecuteCommand(sendStream, receiveStream))
 			{
 				return false;
 			}
-			xmlCommandParser.ReadFromXML(xmlStream2);
+			xmlCommandParser.ReadFromXML(receiveStream);
 
 			return true;
 		}

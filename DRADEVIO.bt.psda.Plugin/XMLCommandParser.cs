@@ -282,14 +282,14 @@ namespace DRADEVIO.bt.psda.Plugin
 					continue;
 				}
 
-				string sValue1 = entry.Value as string;
-				if(sValue1 != null)
+				string sValue = entry.Value as string;
+				if(sValue != null)
 				{
 					xmlTextWriter.WriteStartElement(sKey);
 					xmlTextWriter.WriteStartAttribute("type", null);
 					xmlTextWriter.WriteString("String");
 					xmlTextWriter.WriteEndAttribute();
-					xmlTextWriter.WriteString(sValue1);
+					xmlTextWriter.WriteString(sValue);
 					xmlTextWriter.WriteEndElement();
 					continue;
 				}
