@@ -19,7 +19,6 @@ namespace DRADEVIO.bt.psda.Plugin
         /// </summary>
         public MfpImport()
         {
-            CMfpInfoList* pMfpInfoList;
             // Raw native memory is allocated first and the object is built in place, so a failure
             // during construction can still be freed here; a null allocation leaves the list
             // pointer null.
@@ -27,7 +26,7 @@ namespace DRADEVIO.bt.psda.Plugin
             bool bConstructed = false;
             try
             {
-                pMfpInfoList = (pNew != null) ? CMfpInfoList.Construct(pNew) : null;
+                m_pMfpInfoList = (pNew != null) ? CMfpInfoList.Construct(pNew) : null;
                 bConstructed = true;
             }
             finally
@@ -39,7 +38,6 @@ namespace DRADEVIO.bt.psda.Plugin
                     OperatorDelete(pNew);
                 }
             }
-            m_pMfpInfoList = pMfpInfoList;
 
             //MFP情報リストを初期化する
             ((MfpInfoListHeader*)m_pMfpInfoList)->Init(0, -1);
@@ -76,11 +74,10 @@ namespace DRADEVIO.bt.psda.Plugin
                 return false;
             }
 
-            MfpInfoListHeader* pMfpInfoList = (MfpInfoListHeader*)m_pMfpInfoList;
-            if ((nIndex >= 0) && (nIndex < pMfpInfoList->m_nMfpInfoNum))
+            if ((nIndex >= 0) && (nIndex < m_pMfpInfoList->m_nMfpInfoNum))
             {
                 // Mfp情報の取得
-                tagUTIL_MFPINFO* pUtilMfpInfo = &(((tagUTIL_MFPINFO*)(pMfpInfoList->m_pMfpInfo))[nIndex]);
+                tagUTIL_MFPINFO* pUtilMfpInfo = &(((tagUTIL_MFPINFO*)(m_pMfpInfoList->m_pMfpInfo))[nIndex]);
 
                 // 機器の登録名を取得する
                 bean.SetValue("RegistrationName", Marshal.PtrToStringAnsi(new IntPtr(&(pUtilMfpInfo->tcRegistName))));
