@@ -1566,7 +1566,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
             // false with NoError means the device refused the request. ResultErrorCode and
             // ResultErrorDesc were set by MessageIO.
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1695,7 +1695,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1761,7 +1761,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1826,7 +1826,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1892,7 +1892,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1974,7 +1974,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2147,7 +2147,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2212,7 +2212,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2417,7 +2417,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2488,7 +2488,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2635,7 +2635,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2702,7 +2702,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2868,7 +2868,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
