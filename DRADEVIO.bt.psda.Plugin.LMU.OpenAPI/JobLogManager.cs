@@ -36,7 +36,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// アプリケーション登録情報です。
 		/// </summary>
-		private int		m_nRegType = 1;
+		private int		m_nRegType = (int)OpenAPICode.REGTYPE_AUTO;
 		private string	m_strAppName = APPNAME;
 		private string	m_strAppId = APPID;
 		private string	m_strAppNode = APPNODE;

@@ -1005,7 +1005,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
             // RegistrationType 1 sends the registration without a No element. Every other type
             // includes nAppNo.
-            if (nRegType == 1) {
+            if (nRegType == (int)OpenAPICode.REGTYPE_AUTO) {
                 strAppReg = CreateStructApplicationRegistration(strAppName, strAppId, strAppNode, objFuncVersion);
             } else {
                 strAppReg = CreateStructApplicationRegistration(strAppName, strAppId, strAppNode, nAppNo, objFuncVersion);
@@ -1151,7 +1151,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                             + this.CreateTagStart(MSG_APPREQEXTSETDEVSETTING)
                             + this.CreateStructFunctionVersion(m_objSetupFuncVer)
                             + this.CreateStructOperatorInfo(strAuthKey)
-                            + this.CreateElementSettingType(5)  // SettingType 5:JobLog
+                            + this.CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG)  // SettingType 5:JobLog
                             + this.CreateStructJobLog(bEnableLog, nOperaion, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog)
                             + this.CreateTagEnd(MSG_APPREQEXTSETDEVSETTING);
 
@@ -1173,7 +1173,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                             + this.CreateTagStart(MSG_APPREQEXTGETDEVSETTING)
                             + this.CreateStructFunctionVersion(m_objSetupFuncVer)
                             + this.CreateStructOperatorInfo(strAuthKey)
-                            + this.CreateElementSettingType(5)  // SettingType 5:JobLog
+                            + this.CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG)  // SettingType 5:JobLog
                             + this.CreateTagEnd(MSG_APPREQEXTGETDEVSETTING);
 
             xdoc.LoadXml(strMsg);
@@ -2911,8 +2911,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     // ProgressRate is required only for states 1 and 2. For other states it stays
                     // -1.
                     switch (objLogInfo.nState) {
-                        case 1:
-                        case 2:
+                        case (int)LogState.Creating:
+                        case (int)LogState.Created:
                             // ProgressRate取得
                             if (!GetValueByTag(xelJobLogStatus, TAG_PROGRESSRATE, ref strValue)) {
                                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -2926,7 +2926,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
                     // The log file information is read only in state 2. The V4 and V6 paths are
                     // optional, but OverWrite and FileState must be present.
-                    if (objLogInfo.nState == 2) {   // Exporting
+                    if (objLogInfo.nState == (int)LogState.Created) {   // Exporting
                         // LogFileInfo要素取得
                         if (!GetElementByTag(xelDocument, TAG_LOGFILEINF, ref xelLogFileInfo)) {
                             m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;

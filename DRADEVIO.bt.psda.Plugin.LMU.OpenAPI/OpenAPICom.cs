@@ -879,7 +879,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
 
             // アプリ登録情報設定
-            if (nRegType == 1)
+            if (nRegType == (int)OpenAPICode.REGTYPE_AUTO)
             {
                 strAppRegInf = CreateStructApplicationRegistration(strAppName, strAppId, strAppNode, objFuncVersion);
             }
@@ -980,7 +980,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         CreateTagStart(MSG_APPREQEXTSETDEVSETTING) +
                         CreateStructFunctionVersion(m_objSetupFuncVer) +
                         CreateStructOperatorInfo(strAuthKey) +
-                        CreateElementSettingType(5) +
+                        CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG) +
                         CreateStructJobLog(bEnableLog, nOperaion, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog) +
                         CreateTagEnd(MSG_APPREQEXTSETDEVSETTING);
             XmlDoc.LoadXml(strReqMsg);
@@ -995,7 +995,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         CreateTagStart(MSG_APPREQEXTGETDEVSETTING) +
                         CreateStructFunctionVersion(m_objSetupFuncVer) +
                         CreateStructOperatorInfo(strAuthKey) +
-                        CreateElementSettingType(5) +
+                        CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG) +
                         CreateTagEnd(MSG_APPREQEXTGETDEVSETTING);
             XmlDoc.LoadXml(strReqMsg);
             return XmlDoc;
@@ -2738,8 +2738,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 // nState is set and nProgressRate stays -1.
                 switch (objLogInfo.nState)
                 {
-                    case 1:      // 生成中
-                    case 2:      // 生成完了
+                    case (int)LogState.Creating:      // 生成中
+                    case (int)LogState.Created:      // 生成完了
                         // 進捗率取得
                         if (!GetValueByTag(XmlJobLogStatusElem, TAG_PROGRESSRATE, ref strTmp))
                         {
@@ -2754,7 +2754,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 // LogFileInfo, FilePath, OverWrite and FileState are required only when generation
                 // is complete. The V4 and V6 paths are optional, and a missing one leaves its
                 // address empty.
-                if (objLogInfo.nState == 2)      // 生成完了
+                if (objLogInfo.nState == (int)LogState.Created)      // 生成完了
                 {
                     // ログファイル情報取得
                     if (!GetElementByTag(XmlRootElem, TAG_LOGFILEINF, ref XmlLogFileInfElem))
