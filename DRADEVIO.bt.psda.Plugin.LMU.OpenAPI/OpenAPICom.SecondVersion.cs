@@ -476,8 +476,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 // A SupportVersion entry that lacks any of Major, Minor, Core or DeviceCustomize
                 // is skipped. A non-numeric Major or Minor throws instead, and the whole method
                 // then returns false. Entries added before that point stay in the list.
-                foreach (var xel2 in xelList) {
-                    if (GetElementByTag(xel2, TAG_OPENAPIVERSION, ref xelmOpenAPIVersion)
+                foreach (var xelSupportVersion in xelList) {
+                    if (GetElementByTag(xelSupportVersion, TAG_OPENAPIVERSION, ref xelmOpenAPIVersion)
                         && GetElementByTag(xelmOpenAPIVersion, TAG_PROTOCOLVER, ref xelmProtocolVersion)) {
                         objExVer = new ExVersion(0, 0, new ImplementVersion());
 
@@ -514,13 +514,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
                 // A FunctionInfo entry that lacks Type, FunctionVersion, Major or Minor is
                 // skipped. Special stays null on the entries that are added.
-                foreach (var xel3 in xelList) {
+                foreach (var xelFuncInfo in xelList) {
                     objFuncVer = new FunctionVersion(0, 0, 0, null);
 
                     // FunctionVersionの取得
-                    if (GetValueByTag(xel3, TAG_TYPE, ref strValue)) {
+                    if (GetValueByTag(xelFuncInfo, TAG_TYPE, ref strValue)) {
                         objFuncVer.ApplicationType = int.Parse(strValue);
-                        if (GetElementByTag(xel3, TAG_FUNCVERSION, ref xelmFuncVersion) && GetValueByTag(xelmFuncVersion, TAG_MAJOR, ref strValue)) {
+                        if (GetElementByTag(xelFuncInfo, TAG_FUNCVERSION, ref xelmFuncVersion) && GetValueByTag(xelmFuncVersion, TAG_MAJOR, ref strValue)) {
                             objFuncVer.Major = Int16.Parse(strValue);
                             if (GetValueByTag(xelmFuncVersion, TAG_MINOR, ref strValue)) {
                                 objFuncVer.Minor = Int16.Parse(strValue);
@@ -1144,7 +1144,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
         * <returns>作成したデータ</returns>
         */
         private XmlDocument CreateAppReqExtSetDeviceSettingData(string strAuthKey,
-            bool bEnableLog, int nOperaion, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog) {
+            bool bEnableLog, int nOperation, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog) {
 
             var xdoc = new XmlDocument();
             var strMsg = HEADER
@@ -1152,7 +1152,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                             + this.CreateStructFunctionVersion(m_objSetupFuncVer)
                             + this.CreateStructOperatorInfo(strAuthKey)
                             + this.CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG)  // SettingType 5:JobLog
-                            + this.CreateStructJobLog(bEnableLog, nOperaion, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog)
+                            + this.CreateStructJobLog(bEnableLog, nOperation, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog)
                             + this.CreateTagEnd(MSG_APPREQEXTSETDEVSETTING);
 
             xdoc.LoadXml(strMsg);

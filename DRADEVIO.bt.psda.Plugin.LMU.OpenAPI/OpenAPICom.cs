@@ -969,7 +969,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             return XmlDoc;
         }
         private XmlDocument CreateAppReqExtSetDeviceSettingData(string strAuthKey,
-            bool bEnableLog, int nOperaion, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog)
+            bool bEnableLog, int nOperation, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog)
         {
             XmlDocument XmlDoc = new XmlDocument();
             string strReqMsg;
@@ -981,7 +981,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         CreateStructFunctionVersion(m_objSetupFuncVer) +
                         CreateStructOperatorInfo(strAuthKey) +
                         CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG) +
-                        CreateStructJobLog(bEnableLog, nOperaion, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog) +
+                        CreateStructJobLog(bEnableLog, nOperation, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog) +
                         CreateTagEnd(MSG_APPREQEXTSETDEVSETTING);
             XmlDoc.LoadXml(strReqMsg);
             return XmlDoc;
@@ -1218,7 +1218,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 }
 
                 // 処理結果格納用XmlElement取得
-                XmlElement objResultElem = null;
+                XmlElement xmlErrInfoElem = null;
                 string strResultInf = "";
                 string strErrCode = "";
                 string strErrDesc = "";
@@ -1240,14 +1240,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 }
                 if (strResultInf != ACK_NUM)
                 {
-                    if (!GetElementByTag(xmlResultElem, TAG_ERRINF, ref objResultElem))
+                    if (!GetElementByTag(xmlResultElem, TAG_ERRINF, ref xmlErrInfoElem))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                         return false;
                     }
                     // エラー情報-エラーコード取得
-                    if (!GetValueByTag(objResultElem, TAG_CODE, ref strErrCode))
+                    if (!GetValueByTag(xmlErrInfoElem, TAG_CODE, ref strErrCode))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -1259,7 +1259,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_nResultErrorCode = Convert.ToInt32(strErrCode);
 
                     // エラー情報-詳細情報取得
-                    if (!GetValueByTag(objResultElem, TAG_DESC, ref strErrDesc))
+                    if (!GetValueByTag(xmlErrInfoElem, TAG_DESC, ref strErrDesc))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -1792,7 +1792,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 strAppName, strAppId, strAppNode, nAppNo, m_objJobMngFuncVer);
             XmlDocument XmlResMsg = new XmlDocument();
             string strResultInf = "";
-            string strResult = "";
+            string strAppNo = "";
 
             // 通信処理
             if (!MessageIO(m_objSetupFuncVer, MSG_APPREQEXTSETAPP, XmlReqMsg, ref XmlResMsg))
@@ -1842,13 +1842,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
             // 未設定パラメータ取得
             // アプリ番号
-            if (!GetValueByTag(xmlAppRegElem, TAG_NO, ref strResult))
+            if (!GetValueByTag(xmlAppRegElem, TAG_NO, ref strAppNo))
             {
                 // 無効なXMLファイル形式エラー設定
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            nAppNo = Convert.ToInt32(strResult);
+            nAppNo = Convert.ToInt32(strAppNo);
 
             // 戻り値に成功を設定する  
             return true;
@@ -1858,7 +1858,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             XmlDocument XmlReqMsg = CreateAppReqExtDeleteApplicationData(strAuthKey, nAppNo);
             XmlDocument XmlResMsg = new XmlDocument();
             string strResultInf = "";
-            string strErrCode = "";
+            string strAppNo = "";
 
             // 通信処理
             if (!MessageIO(m_objSetupFuncVer, MSG_APPREQEXTDELAPP, XmlReqMsg, ref XmlResMsg))
@@ -1907,7 +1907,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
 
             // アプリ番号
-            if (!GetValueByTag(XmlAppRegElem, TAG_NO, ref strErrCode))
+            if (!GetValueByTag(XmlAppRegElem, TAG_NO, ref strAppNo))
             {
                 // 無効なXMLファイル形式エラー設定
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
