@@ -1236,7 +1236,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			}
 
 			// OSのバージョン情報をチェックし、XP(5.1)とWindows Server 2003(5.2)のみIPv6リンクローカルアドレスの不正URL化を免れるためスコープを追加する
-			string[] strV6LocalAdresses = null;
+			string[] strDownloadUrls = null;
 			int nCount = 0;
 			bool bIsXP = false;
 			// Only OS versions 5.1 and 5.2 get scoped link-local addresses. All others use the
@@ -1253,7 +1253,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						break;
 				}
 			}
-			List<int> lstIPv6ScpeId = new List<int>();
+			List<int> lstIPv6ScopeId = new List<int>();
 			if (bIsXP)
 			{
 				// IPv6用のスコープIDを取得
@@ -1264,7 +1264,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						// Interfaces without IPv6 throw here and are skipped, so the list holds
 						// only interfaces that have an IPv6 index.
 						int iIPv6Index = netIf.GetIPProperties().GetIPv6Properties().Index;
-						lstIPv6ScpeId.Add(iIPv6Index);
+						lstIPv6ScopeId.Add(iIPv6Index);
 					}
 					catch
 					{
@@ -1273,10 +1273,10 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			}
 			// Slots cover the worst case: one IPv4 entry, one entry per IPv6 scope index, and one
 			// plain link-local fallback. Three plus the scope count therefore never overflows.
-			strV6LocalAdresses = new string[3 + lstIPv6ScpeId.Count]; //IPv4を先に配置するため変換URLは多くの可能性がある
-			for (int curCount = 0; curCount < strV6LocalAdresses.Length; curCount++)
+			strDownloadUrls = new string[3 + lstIPv6ScopeId.Count]; //IPv4を先に配置するため変換URLは多くの可能性がある
+			for (int curCount = 0; curCount < strDownloadUrls.Length; curCount++)
 			{
-				strV6LocalAdresses[curCount] = null;
+				strDownloadUrls[curCount] = null;
 			}
 			if (rtn == LogManageErrorCode.Success)
 			{
@@ -1285,7 +1285,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 					IPAddress objConnectAddr = IPAddress.Parse(m_objOpenAPICom.Address);
 					if (objConnectAddr.AddressFamily == AddressFamily.InterNetwork)
 					{
-						strV6LocalAdresses[nCount] = logInfo.strV4Address;
+						strDownloadUrls[nCount] = logInfo.strV4Address;
 						++nCount;
 					}
 					else if (objConnectAddr.AddressFamily == AddressFamily.InterNetworkV6)
@@ -1295,7 +1295,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						if (logInfo.strV6GlobalAddress != null && logInfo.strV6GlobalAddress.Length > 0)
 						{
 							//グローバルはそのまま使う
-							strV6LocalAdresses[nCount] = logInfo.strV6GlobalAddress;
+							strDownloadUrls[nCount] = logInfo.strV6GlobalAddress;
 							++nCount;
 						}
 						else if (logInfo.strV6LocalAddress != null && logInfo.strV6LocalAddress.Length > 0)
@@ -1304,7 +1304,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 							if (bIsXP)
 							{
 								//Windows XP(5.1)とWindows Server 2003(5.2)
-								foreach (int iIPv6Index in lstIPv6ScpeId)
+								foreach (int iIPv6Index in lstIPv6ScopeId)
 								{
 									string strAddrTmp = logInfo.strV6LocalAddress;
 									try
@@ -1316,7 +1316,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 										int iInsertIdx = strAddrTmp.IndexOf("]/");
 										if (iInsertIdx >= 0)
 										{
-											strV6LocalAdresses[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
+											strDownloadUrls[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
 											++nCount;
 										}
 									}
@@ -1328,14 +1328,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 								// index could be inserted.
 								if (nCount <= 0)
 								{
-									strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+									strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 									++nCount;
 								}
 							}
 							else
 							{
 								//それ以外(Windows 7(6.1)も含む)
-								strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+								strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 								nCount++;
 							}
 						}
@@ -1345,13 +1345,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 				{
 					// The connect address is not a literal IP, so the IPv4 address is tried first
 					// and at most one kind of IPv6 form after it.
-					strV6LocalAdresses[nCount] = logInfo.strV4Address;
+					strDownloadUrls[nCount] = logInfo.strV4Address;
 					++nCount;
 
 					if (logInfo.strV6GlobalAddress != null && logInfo.strV6GlobalAddress.Length > 0)
 					{
 						//グローバルはそのまま使う
-						strV6LocalAdresses[nCount] = logInfo.strV6GlobalAddress;
+						strDownloadUrls[nCount] = logInfo.strV6GlobalAddress;
 						++nCount;
 					}
 					else if (logInfo.strV6LocalAddress != null && logInfo.strV6LocalAddress.Length > 0)
@@ -1360,7 +1360,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						if (bIsXP)
 						{
 							//Windows XP(5.1)とWindows Server 2003(5.2)
-							foreach (int iIPv6Index in lstIPv6ScpeId)
+							foreach (int iIPv6Index in lstIPv6ScopeId)
 							{
 								string strAddrTmp = logInfo.strV6LocalAddress;
 								try
@@ -1368,7 +1368,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 									int iInsertIdx = strAddrTmp.IndexOf("]/");
 									if (iInsertIdx >= 0)
 									{
-										strV6LocalAdresses[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
+										strDownloadUrls[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
 										++nCount;
 									}
 								}
@@ -1381,14 +1381,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 							// form was produced.
 							if (nCount <= 1)
 							{
-								strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+								strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 								++nCount;
 							}
 						}
 						else
 						{
 							//それ以外
-							strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+							strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 							nCount++;
 						}
 					}
@@ -1415,7 +1415,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						bool bFailedConnectToWebDAVServer = false;
 						bool bCanceled = false;
 						//構築するURL：http://<IpAddress or FQDN>/log/<LogFileName(UTF-8%エンコードを行うこと)>
-						if (m_objOpenAPICom.DownloadLogFile(UserName_LogAdmin, strAdminPassword, strV6LocalAdresses[i], strLogFileSavePath, dlgtDownloadLogFile, ref bFailedConnectToWebDAVServer, ref bCanceled))
+						if (m_objOpenAPICom.DownloadLogFile(UserName_LogAdmin, strAdminPassword, strDownloadUrls[i], strLogFileSavePath, dlgtDownloadLogFile, ref bFailedConnectToWebDAVServer, ref bCanceled))
 						{
 							// A cancelled download counts as a finished transfer, so no further
 							// address is tried. The non-success code then deletes the partly
