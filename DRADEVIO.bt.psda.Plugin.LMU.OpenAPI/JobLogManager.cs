@@ -68,7 +68,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// OpenAPIのExVersionの使用値
 		/// </summary>
-		private ExVersion m_ExVersion = new ExVersion((short)EXVERSION_MAJOR, (short)EXVERSION_MINOR, new ImplementVersion());
+		private ExVersion m_ExVersion = new ExVersion(EXVERSION_MAJOR, EXVERSION_MINOR, new ImplementVersion());
 
 		/// <summary>
 		/// OpenAPIのアカウント名定義
@@ -95,8 +95,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// OpenAPIのバージョンの使用値
 		/// </summary>
-		private FunctionVersion m_FuncVersion_Setup = new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)DEF_FUNCVER_SETUP_MINOR, null);
-		private FunctionVersion m_FuncVersion_JobMng = new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)DEF_FUNCVER_JOBMNG_MAJOR, (short)DEF_FUNCVER_JOBMNG_MINOR, null);
+		private FunctionVersion m_FuncVersion_Setup = new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, DEF_FUNCVER_SETUP_MINOR, null);
+		private FunctionVersion m_FuncVersion_JobMng = new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, DEF_FUNCVER_JOBMNG_MAJOR, DEF_FUNCVER_JOBMNG_MINOR, null);
 
 		// ソリューションキー
 		private const string	SOLUTION_KEY = "YOUR_SOLUTION_KEY";
@@ -389,9 +389,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 				//機能バージョン毎に、対象、サポート対象であるかのチェック
 				foreach (FunctionVersion funcVersion in lstFuncVersions)
 				{
-					int nApptType = funcVersion.ApplicationType;
-
-					switch (nApptType)
+					switch (funcVersion.ApplicationType)
 					{
 						case (int)ApplicationTypeEnum.SETUP:
 							foreach (FunctionVersion supportFunc in m_lstSupportFuncVersions)
@@ -449,15 +447,15 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			// Defaults are restored only after the printer answered, so a device-description
 			// failure leaves the previous negotiation in place. Otherwise nothing from an earlier
 			// negotiation carries over.
-			m_ExVersion.Major = (short)EXVERSION_MAJOR;
-			m_ExVersion.Minor = (short)EXVERSION_MINOR;
+			m_ExVersion.Major = EXVERSION_MAJOR;
+			m_ExVersion.Minor = EXVERSION_MINOR;
 			m_ExVersion.ImplementVersion.Core = null;
 			m_ExVersion.ImplementVersion.DeviceCustomize = null;
-			m_FuncVersion_Setup.Major = (short)DEF_FUNCVER_SETUP_MAJOR;
-			m_FuncVersion_Setup.Minor = (short)DEF_FUNCVER_SETUP_MINOR;
+			m_FuncVersion_Setup.Major = DEF_FUNCVER_SETUP_MAJOR;
+			m_FuncVersion_Setup.Minor = DEF_FUNCVER_SETUP_MINOR;
 			m_FuncVersion_Setup.Special = null;
-			m_FuncVersion_JobMng.Major = (short)DEF_FUNCVER_JOBMNG_MAJOR;
-			m_FuncVersion_JobMng.Minor = (short)DEF_FUNCVER_JOBMNG_MINOR;
+			m_FuncVersion_JobMng.Major = DEF_FUNCVER_JOBMNG_MAJOR;
+			m_FuncVersion_JobMng.Minor = DEF_FUNCVER_JOBMNG_MINOR;
 			m_FuncVersion_JobMng.Special = null;
 
 			//サポートしている拡張バージョンから使用するバージョンを検索
@@ -567,19 +565,19 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			m_lstSupportExVersions = new List<ExVersion>();
 			// This is the only accepted extended version and equals the default, so negotiation
 			// can pick 101.0 or keep the default, nothing else.
-			m_lstSupportExVersions.Add(new ExVersion((short)EXVERSION_MAJOR, (short)EXVERSION_MINOR, new ImplementVersion()));
+			m_lstSupportExVersions.Add(new ExVersion(EXVERSION_MAJOR, EXVERSION_MINOR, new ImplementVersion()));
 
 			m_lstSupportFuncVersions = new List<FunctionVersion>();
 			//設定
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)DEF_FUNCVER_SETUP_MINOR, null));						// 設計v2.0
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, DEF_FUNCVER_SETUP_MINOR, null));						// 設計v2.0
 			// Matching is exact, so only these pairs are accepted. For example, a printer offering
 			// setup 2.2 alone leads to FunctionVersionError.
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)1, null));												// 設計v2.1
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)5, null));		// 設計v2.5
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)3, (short)5, null));								// 設計v3.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, 1, null));												// 設計v2.1
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, 5, null));		// 設計v2.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, 3, 5, null));								// 設計v3.5
 			//ジョブ
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)DEF_FUNCVER_JOBMNG_MAJOR, (short)DEF_FUNCVER_JOBMNG_MINOR, null));				// 設計v1.0
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)3, (short)5, null));		// 設計v3.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, DEF_FUNCVER_JOBMNG_MAJOR, DEF_FUNCVER_JOBMNG_MINOR, null));				// 設計v1.0
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, 3, 5, null));		// 設計v3.5
 		}
 
 		/// <summary>
