@@ -36,7 +36,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// アプリケーション登録情報です。
 		/// </summary>
-		private int		m_nRegType = 1;
+		private int		m_nRegType = (int)OpenAPICode.REGTYPE_AUTO;
 		private string	m_strAppName = APPNAME;
 		private string	m_strAppId = APPID;
 		private string	m_strAppNode = APPNODE;
@@ -68,7 +68,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// OpenAPIのExVersionの使用値
 		/// </summary>
-		private ExVersion m_ExVersion = new ExVersion((short)EXVERSION_MAJOR, (short)EXVERSION_MINOR, new ImplementVersion());
+		private ExVersion m_ExVersion = new ExVersion(EXVERSION_MAJOR, EXVERSION_MINOR, new ImplementVersion());
 
 		/// <summary>
 		/// OpenAPIのアカウント名定義
@@ -95,8 +95,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 		/// <summary>
 		/// OpenAPIのバージョンの使用値
 		/// </summary>
-		private FunctionVersion m_FuncVersion_Setup = new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)DEF_FUNCVER_SETUP_MINOR, null);
-		private FunctionVersion m_FuncVersion_JobMng = new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)DEF_FUNCVER_JOBMNG_MAJOR, (short)DEF_FUNCVER_JOBMNG_MINOR, null);
+		private FunctionVersion m_FuncVersion_Setup = new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, DEF_FUNCVER_SETUP_MINOR, null);
+		private FunctionVersion m_FuncVersion_JobMng = new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, DEF_FUNCVER_JOBMNG_MAJOR, DEF_FUNCVER_JOBMNG_MINOR, null);
 
 		// ソリューションキー
 		private const string	SOLUTION_KEY = "YOUR_SOLUTION_KEY";
@@ -389,9 +389,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 				//機能バージョン毎に、対象、サポート対象であるかのチェック
 				foreach (FunctionVersion funcVersion in lstFuncVersions)
 				{
-					int nApptType = funcVersion.ApplicationType;
-
-					switch (nApptType)
+					switch (funcVersion.ApplicationType)
 					{
 						case (int)ApplicationTypeEnum.SETUP:
 							foreach (FunctionVersion supportFunc in m_lstSupportFuncVersions)
@@ -449,15 +447,15 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			// Defaults are restored only after the printer answered, so a device-description
 			// failure leaves the previous negotiation in place. Otherwise nothing from an earlier
 			// negotiation carries over.
-			m_ExVersion.Major = (short)EXVERSION_MAJOR;
-			m_ExVersion.Minor = (short)EXVERSION_MINOR;
+			m_ExVersion.Major = EXVERSION_MAJOR;
+			m_ExVersion.Minor = EXVERSION_MINOR;
 			m_ExVersion.ImplementVersion.Core = null;
 			m_ExVersion.ImplementVersion.DeviceCustomize = null;
-			m_FuncVersion_Setup.Major = (short)DEF_FUNCVER_SETUP_MAJOR;
-			m_FuncVersion_Setup.Minor = (short)DEF_FUNCVER_SETUP_MINOR;
+			m_FuncVersion_Setup.Major = DEF_FUNCVER_SETUP_MAJOR;
+			m_FuncVersion_Setup.Minor = DEF_FUNCVER_SETUP_MINOR;
 			m_FuncVersion_Setup.Special = null;
-			m_FuncVersion_JobMng.Major = (short)DEF_FUNCVER_JOBMNG_MAJOR;
-			m_FuncVersion_JobMng.Minor = (short)DEF_FUNCVER_JOBMNG_MINOR;
+			m_FuncVersion_JobMng.Major = DEF_FUNCVER_JOBMNG_MAJOR;
+			m_FuncVersion_JobMng.Minor = DEF_FUNCVER_JOBMNG_MINOR;
 			m_FuncVersion_JobMng.Special = null;
 
 			//サポートしている拡張バージョンから使用するバージョンを検索
@@ -567,19 +565,19 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			m_lstSupportExVersions = new List<ExVersion>();
 			// This is the only accepted extended version and equals the default, so negotiation
 			// can pick 101.0 or keep the default, nothing else.
-			m_lstSupportExVersions.Add(new ExVersion((short)EXVERSION_MAJOR, (short)EXVERSION_MINOR, new ImplementVersion()));
+			m_lstSupportExVersions.Add(new ExVersion(EXVERSION_MAJOR, EXVERSION_MINOR, new ImplementVersion()));
 
 			m_lstSupportFuncVersions = new List<FunctionVersion>();
 			//設定
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)DEF_FUNCVER_SETUP_MINOR, null));						// 設計v2.0
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, DEF_FUNCVER_SETUP_MINOR, null));						// 設計v2.0
 			// Matching is exact, so only these pairs are accepted. For example, a printer offering
 			// setup 2.2 alone leads to FunctionVersionError.
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)1, null));												// 設計v2.1
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)DEF_FUNCVER_SETUP_MAJOR, (short)5, null));		// 設計v2.5
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, (short)3, (short)5, null));								// 設計v3.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, 1, null));												// 設計v2.1
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, DEF_FUNCVER_SETUP_MAJOR, 5, null));		// 設計v2.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.SETUP, 3, 5, null));								// 設計v3.5
 			//ジョブ
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)DEF_FUNCVER_JOBMNG_MAJOR, (short)DEF_FUNCVER_JOBMNG_MINOR, null));				// 設計v1.0
-			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, (short)3, (short)5, null));		// 設計v3.5
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, DEF_FUNCVER_JOBMNG_MAJOR, DEF_FUNCVER_JOBMNG_MINOR, null));				// 設計v1.0
+			m_lstSupportFuncVersions.Add(new FunctionVersion((int)ApplicationTypeEnum.JOBMANAGE, 3, 5, null));		// 設計v3.5
 		}
 
 		/// <summary>
@@ -1236,7 +1234,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			}
 
 			// OSのバージョン情報をチェックし、XP(5.1)とWindows Server 2003(5.2)のみIPv6リンクローカルアドレスの不正URL化を免れるためスコープを追加する
-			string[] strV6LocalAdresses = null;
+			string[] strDownloadUrls = null;
 			int nCount = 0;
 			bool bIsXP = false;
 			// Only OS versions 5.1 and 5.2 get scoped link-local addresses. All others use the
@@ -1253,7 +1251,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						break;
 				}
 			}
-			List<int> lstIPv6ScpeId = new List<int>();
+			List<int> lstIPv6ScopeId = new List<int>();
 			if (bIsXP)
 			{
 				// IPv6用のスコープIDを取得
@@ -1264,7 +1262,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						// Interfaces without IPv6 throw here and are skipped, so the list holds
 						// only interfaces that have an IPv6 index.
 						int iIPv6Index = netIf.GetIPProperties().GetIPv6Properties().Index;
-						lstIPv6ScpeId.Add(iIPv6Index);
+						lstIPv6ScopeId.Add(iIPv6Index);
 					}
 					catch
 					{
@@ -1273,10 +1271,10 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 			}
 			// Slots cover the worst case: one IPv4 entry, one entry per IPv6 scope index, and one
 			// plain link-local fallback. Three plus the scope count therefore never overflows.
-			strV6LocalAdresses = new string[3 + lstIPv6ScpeId.Count]; //IPv4を先に配置するため変換URLは多くの可能性がある
-			for (int curCount = 0; curCount < strV6LocalAdresses.Length; curCount++)
+			strDownloadUrls = new string[3 + lstIPv6ScopeId.Count]; //IPv4を先に配置するため変換URLは多くの可能性がある
+			for (int curCount = 0; curCount < strDownloadUrls.Length; curCount++)
 			{
-				strV6LocalAdresses[curCount] = null;
+				strDownloadUrls[curCount] = null;
 			}
 			if (rtn == LogManageErrorCode.Success)
 			{
@@ -1285,7 +1283,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 					IPAddress objConnectAddr = IPAddress.Parse(m_objOpenAPICom.Address);
 					if (objConnectAddr.AddressFamily == AddressFamily.InterNetwork)
 					{
-						strV6LocalAdresses[nCount] = logInfo.strV4Address;
+						strDownloadUrls[nCount] = logInfo.strV4Address;
 						++nCount;
 					}
 					else if (objConnectAddr.AddressFamily == AddressFamily.InterNetworkV6)
@@ -1295,7 +1293,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						if (logInfo.strV6GlobalAddress != null && logInfo.strV6GlobalAddress.Length > 0)
 						{
 							//グローバルはそのまま使う
-							strV6LocalAdresses[nCount] = logInfo.strV6GlobalAddress;
+							strDownloadUrls[nCount] = logInfo.strV6GlobalAddress;
 							++nCount;
 						}
 						else if (logInfo.strV6LocalAddress != null && logInfo.strV6LocalAddress.Length > 0)
@@ -1304,7 +1302,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 							if (bIsXP)
 							{
 								//Windows XP(5.1)とWindows Server 2003(5.2)
-								foreach (int iIPv6Index in lstIPv6ScpeId)
+								foreach (int iIPv6Index in lstIPv6ScopeId)
 								{
 									string strAddrTmp = logInfo.strV6LocalAddress;
 									try
@@ -1316,7 +1314,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 										int iInsertIdx = strAddrTmp.IndexOf("]/");
 										if (iInsertIdx >= 0)
 										{
-											strV6LocalAdresses[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
+											strDownloadUrls[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
 											++nCount;
 										}
 									}
@@ -1328,14 +1326,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 								// index could be inserted.
 								if (nCount <= 0)
 								{
-									strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+									strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 									++nCount;
 								}
 							}
 							else
 							{
 								//それ以外(Windows 7(6.1)も含む)
-								strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+								strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 								nCount++;
 							}
 						}
@@ -1345,13 +1343,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 				{
 					// The connect address is not a literal IP, so the IPv4 address is tried first
 					// and at most one kind of IPv6 form after it.
-					strV6LocalAdresses[nCount] = logInfo.strV4Address;
+					strDownloadUrls[nCount] = logInfo.strV4Address;
 					++nCount;
 
 					if (logInfo.strV6GlobalAddress != null && logInfo.strV6GlobalAddress.Length > 0)
 					{
 						//グローバルはそのまま使う
-						strV6LocalAdresses[nCount] = logInfo.strV6GlobalAddress;
+						strDownloadUrls[nCount] = logInfo.strV6GlobalAddress;
 						++nCount;
 					}
 					else if (logInfo.strV6LocalAddress != null && logInfo.strV6LocalAddress.Length > 0)
@@ -1360,7 +1358,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						if (bIsXP)
 						{
 							//Windows XP(5.1)とWindows Server 2003(5.2)
-							foreach (int iIPv6Index in lstIPv6ScpeId)
+							foreach (int iIPv6Index in lstIPv6ScopeId)
 							{
 								string strAddrTmp = logInfo.strV6LocalAddress;
 								try
@@ -1368,7 +1366,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 									int iInsertIdx = strAddrTmp.IndexOf("]/");
 									if (iInsertIdx >= 0)
 									{
-										strV6LocalAdresses[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
+										strDownloadUrls[nCount] = strAddrTmp.Insert(iInsertIdx, "%" + iIPv6Index.ToString());
 										++nCount;
 									}
 								}
@@ -1381,14 +1379,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 							// form was produced.
 							if (nCount <= 1)
 							{
-								strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+								strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 								++nCount;
 							}
 						}
 						else
 						{
 							//それ以外
-							strV6LocalAdresses[nCount] = logInfo.strV6LocalAddress;
+							strDownloadUrls[nCount] = logInfo.strV6LocalAddress;
 							nCount++;
 						}
 					}
@@ -1415,7 +1413,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 						bool bFailedConnectToWebDAVServer = false;
 						bool bCanceled = false;
 						//構築するURL：http://<IpAddress or FQDN>/log/<LogFileName(UTF-8%エンコードを行うこと)>
-						if (m_objOpenAPICom.DownloadLogFile(UserName_LogAdmin, strAdminPassword, strV6LocalAdresses[i], strLogFileSavePath, dlgtDownloadLogFile, ref bFailedConnectToWebDAVServer, ref bCanceled))
+						if (m_objOpenAPICom.DownloadLogFile(UserName_LogAdmin, strAdminPassword, strDownloadUrls[i], strLogFileSavePath, dlgtDownloadLogFile, ref bFailedConnectToWebDAVServer, ref bCanceled))
 						{
 							// A cancelled download counts as a finished transfer, so no further
 							// address is tried. The non-success code then deletes the partly

@@ -879,7 +879,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
 
             // アプリ登録情報設定
-            if (nRegType == 1)
+            if (nRegType == (int)OpenAPICode.REGTYPE_AUTO)
             {
                 strAppRegInf = CreateStructApplicationRegistration(strAppName, strAppId, strAppNode, objFuncVersion);
             }
@@ -969,7 +969,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             return XmlDoc;
         }
         private XmlDocument CreateAppReqExtSetDeviceSettingData(string strAuthKey,
-            bool bEnableLog, int nOperaion, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog)
+            bool bEnableLog, int nOperation, bool bEnableTotalLog, bool bEnableAccountLog, bool bEnableAuditLog)
         {
             XmlDocument XmlDoc = new XmlDocument();
             string strReqMsg;
@@ -980,8 +980,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         CreateTagStart(MSG_APPREQEXTSETDEVSETTING) +
                         CreateStructFunctionVersion(m_objSetupFuncVer) +
                         CreateStructOperatorInfo(strAuthKey) +
-                        CreateElementSettingType(5) +
-                        CreateStructJobLog(bEnableLog, nOperaion, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog) +
+                        CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG) +
+                        CreateStructJobLog(bEnableLog, nOperation, bEnableTotalLog, bEnableAccountLog, bEnableAuditLog) +
                         CreateTagEnd(MSG_APPREQEXTSETDEVSETTING);
             XmlDoc.LoadXml(strReqMsg);
             return XmlDoc;
@@ -995,7 +995,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                         CreateTagStart(MSG_APPREQEXTGETDEVSETTING) +
                         CreateStructFunctionVersion(m_objSetupFuncVer) +
                         CreateStructOperatorInfo(strAuthKey) +
-                        CreateElementSettingType(5) +
+                        CreateElementSettingType((int)OpenAPICode.SETTINGTYPE_JOBLOG) +
                         CreateTagEnd(MSG_APPREQEXTGETDEVSETTING);
             XmlDoc.LoadXml(strReqMsg);
             return XmlDoc;
@@ -1218,7 +1218,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 }
 
                 // 処理結果格納用XmlElement取得
-                XmlElement objResultElem = null;
+                XmlElement xmlErrInfoElem = null;
                 string strResultInf = "";
                 string strErrCode = "";
                 string strErrDesc = "";
@@ -1240,14 +1240,14 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 }
                 if (strResultInf != ACK_NUM)
                 {
-                    if (!GetElementByTag(xmlResultElem, TAG_ERRINF, ref objResultElem))
+                    if (!GetElementByTag(xmlResultElem, TAG_ERRINF, ref xmlErrInfoElem))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                         return false;
                     }
                     // エラー情報-エラーコード取得
-                    if (!GetValueByTag(objResultElem, TAG_CODE, ref strErrCode))
+                    if (!GetValueByTag(xmlErrInfoElem, TAG_CODE, ref strErrCode))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -1259,7 +1259,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_nResultErrorCode = Convert.ToInt32(strErrCode);
 
                     // エラー情報-詳細情報取得
-                    if (!GetValueByTag(objResultElem, TAG_DESC, ref strErrDesc))
+                    if (!GetValueByTag(xmlErrInfoElem, TAG_DESC, ref strErrDesc))
                     {
                         // 無効なXMLファイル形式エラー設定
                         m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -1566,7 +1566,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
             // false with NoError means the device refused the request. ResultErrorCode and
             // ResultErrorDesc were set by MessageIO.
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1695,7 +1695,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1761,7 +1761,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1792,7 +1792,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 strAppName, strAppId, strAppNode, nAppNo, m_objJobMngFuncVer);
             XmlDocument XmlResMsg = new XmlDocument();
             string strResultInf = "";
-            string strResult = "";
+            string strAppNo = "";
 
             // 通信処理
             if (!MessageIO(m_objSetupFuncVer, MSG_APPREQEXTSETAPP, XmlReqMsg, ref XmlResMsg))
@@ -1826,7 +1826,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1842,13 +1842,13 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
 
             // 未設定パラメータ取得
             // アプリ番号
-            if (!GetValueByTag(xmlAppRegElem, TAG_NO, ref strResult))
+            if (!GetValueByTag(xmlAppRegElem, TAG_NO, ref strAppNo))
             {
                 // 無効なXMLファイル形式エラー設定
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            nAppNo = Convert.ToInt32(strResult);
+            nAppNo = Convert.ToInt32(strAppNo);
 
             // 戻り値に成功を設定する  
             return true;
@@ -1858,7 +1858,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             XmlDocument XmlReqMsg = CreateAppReqExtDeleteApplicationData(strAuthKey, nAppNo);
             XmlDocument XmlResMsg = new XmlDocument();
             string strResultInf = "";
-            string strErrCode = "";
+            string strAppNo = "";
 
             // 通信処理
             if (!MessageIO(m_objSetupFuncVer, MSG_APPREQEXTDELAPP, XmlReqMsg, ref XmlResMsg))
@@ -1892,7 +1892,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                 return false;
             }
-            if (strResultInf != "1")
+            if (strResultInf != ACK_NUM)
             {
                 m_eErrorCode = OpenAPIErrorCode.NoError;
                 return false;
@@ -1907,7 +1907,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
             }
 
             // アプリ番号
-            if (!GetValueByTag(XmlAppRegElem, TAG_NO, ref strErrCode))
+            if (!GetValueByTag(XmlAppRegElem, TAG_NO, ref strAppNo))
             {
                 // 無効なXMLファイル形式エラー設定
                 m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
@@ -1974,7 +1974,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2147,7 +2147,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2212,7 +2212,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2417,7 +2417,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2488,7 +2488,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2635,7 +2635,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2702,7 +2702,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
@@ -2738,8 +2738,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 // nState is set and nProgressRate stays -1.
                 switch (objLogInfo.nState)
                 {
-                    case 1:      // 生成中
-                    case 2:      // 生成完了
+                    case (int)LogState.Creating:      // 生成中
+                    case (int)LogState.Created:      // 生成完了
                         // 進捗率取得
                         if (!GetValueByTag(XmlJobLogStatusElem, TAG_PROGRESSRATE, ref strTmp))
                         {
@@ -2754,7 +2754,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                 // LogFileInfo, FilePath, OverWrite and FileState are required only when generation
                 // is complete. The V4 and V6 paths are optional, and a missing one leaves its
                 // address empty.
-                if (objLogInfo.nState == 2)      // 生成完了
+                if (objLogInfo.nState == (int)LogState.Created)      // 生成完了
                 {
                     // ログファイル情報取得
                     if (!GetElementByTag(XmlRootElem, TAG_LOGFILEINF, ref XmlLogFileInfElem))
@@ -2868,7 +2868,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU.OpenAPI
                     m_eErrorCode = OpenAPIErrorCode.InvalidXmlFormat;
                     return false;
                 }
-                if (strResultInf != "1")
+                if (strResultInf != ACK_NUM)
                 {
                     m_eErrorCode = OpenAPIErrorCode.NoError;
                     return false;
