@@ -1,7 +1,6 @@
 using DRADEVIO.bt.psda.Core.DataContainer.BeanDefine;
 using DRADEVIO.bt.psda.Core.PluginAppInterface.pluginInterface;
 using Microsoft.Win32;
-using MfpImport;
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;

@@ -1,6 +1,3 @@
-using MfpImport;
-using OpenAPIComMng;
-
 namespace DRADEVIO.bt.psda.Plugin.LMU
 {
     /// <summary>
