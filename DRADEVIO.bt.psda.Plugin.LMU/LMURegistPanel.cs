@@ -796,18 +796,18 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             int nTimeoutDevCap = this.GetTimeoutDevCap() * 1000;
 
             //-- SSL設定取得、SSL通信有効/無効チェック
-            int iMfpPort = 0;
-            int nOpenApiNonSslPort = 0;
+            int nReportedNonSslPort = 0;
+            int nReportedSslPort = 0;
             bool bUseSsl = false;
             int nUseOpenApiPort = 0;
             bool bLogVerUpMfp = false;
             // When the device reports its OpenAPI config, the port comes from that report.
             // Otherwise the stored SSL port is used with SSL on, and bLogVerUpMfp allows one retry
             // on the stored non-SSL port.
-            if (m_JobLogMng.GetOpenApiConfig(sHostAddr, nTimeoutDevCap, ref bUseSsl, ref iMfpPort, ref nOpenApiNonSslPort))
+            if (m_JobLogMng.GetOpenApiConfig(sHostAddr, nTimeoutDevCap, ref bUseSsl, ref nReportedNonSslPort, ref nReportedSslPort))
             {
                 // -LogVersionUP機の対象ポート選択処理
-                nUseOpenApiPort = (!bUseSsl) ? iMfpPort : nOpenApiNonSslPort;
+                nUseOpenApiPort = (!bUseSsl) ? nReportedNonSslPort : nReportedSslPort;
                 bLogVerUpMfp = false;
             }
             else
