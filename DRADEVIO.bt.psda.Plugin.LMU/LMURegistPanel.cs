@@ -1671,8 +1671,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             StringBuilder builPass = new StringBuilder(target.GetValueAsString("AdministratorPassword"), 1024);
             bool tBool = (!m_target.GetValueAsBoolean("IsAdminPasswordSaved")) ? false : true;
             int iAdminPassFlag = (tBool ? 1 : 0);
-            int tPostmasterPort = target.GetValueAsInteger("TcpSocketPort");
-            int tPostmasterSslPort = target.GetValueAsInteger("TcpSocketSslPort");
+            int tTcpPort = target.GetValueAsInteger("TcpSocketPort");
+            int tTcpSslPort = target.GetValueAsInteger("TcpSocketSslPort");
 
             //-- call API
             int iRet = KMComFulWrapper.KMCF_SetOperationofHDDFull(m_formPar.Handle,
@@ -1684,8 +1684,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                                                                   builPass,
                                                                   builPass.MaxCapacity,
                                                                   ref iAdminPassFlag,
-                                                                  tPostmasterPort,
-                                                                  tPostmasterSslPort,
+                                                                  tTcpPort,
+                                                                  tTcpSslPort,
                                                                   iDevOperation,
                                                                   ref iOperation,
                                                                   ref iError);
