@@ -1214,7 +1214,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
             //-- LogMng.iniからタイムアウト値取得 Get items from INIFile
             Int32 nVal = IniFileIO.GetPrivateProfileInt("OpenAPI", "OpenAPI.Timeout.AppRequest", nTimeout, sTarget);
-            nTimeout = (Int32)nVal;
+            nTimeout = nVal;
             return nTimeout;
         }
 
@@ -1238,7 +1238,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
             //-- LogMng.iniからタイムアウト値取得 Get items from INIFile
             Int32 nVal = IniFileIO.GetPrivateProfileInt("OpenAPI", "OpenAPI.Timeout.GetDevCapability", nTimeout, sTarget);
-            nTimeout = (Int32)nVal;
+            nTimeout = nVal;
             return nTimeout;
         }
         #endregion
