@@ -1279,23 +1279,23 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 using (StreamReader streamReader = new StreamReader(sTarget))
                 {
                     //-- init
-                    string line1 = "";
+                    string line = "";
 
                     // Blank lines, '#' comments and lines without the token are skipped. The first
                     // matching line decides.
-                    while ((line1 = streamReader.ReadLine()) != null)
+                    while ((line = streamReader.ReadLine()) != null)
                     {
                         //Trim
-                        line1 = line1.Trim();
+                        line = line.Trim();
 
                         //不要な行はスキップ
-                        if (line1.StartsWith("#") || line1 == "" || line1.IndexOf(strToken) == -1)
+                        if (line.StartsWith("#") || line == "" || line.IndexOf(strToken) == -1)
                         {
                             continue;
                         }
 
                         //検索トークン以外の文字列を削除
-                        sVal = line1.Remove(0, (strToken.Length));
+                        sVal = line.Remove(0, (strToken.Length));
 
                         //検索対象とする文字を判定
                         if (RegSearch(sVal, strDest))
@@ -1311,21 +1311,21 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 using (StreamReader streamReader = new StreamReader(sTarget))
                 {
                     //-- init
-                    string line1 = "";
+                    string line = "";
 
-                    while ((line1 = streamReader.ReadLine()) != null)
+                    while ((line = streamReader.ReadLine()) != null)
                     {
                         //Trim
-                        line1 = line1.Trim();
+                        line = line.Trim();
 
                         //不要な行はスキップ
-                        if (line1.StartsWith("#") || line1 == "" || line1.IndexOf(strCloseToken) == -1)
+                        if (line.StartsWith("#") || line == "" || line.IndexOf(strCloseToken) == -1)
                         {
                             continue;
                         }
 
                         //検索トークン以外の文字列を削除
-                        sVal = line1.Remove(0, (strCloseToken.Length));
+                        sVal = line.Remove(0, (strCloseToken.Length));
 
                         //検索対象とする文字を判定
                         if (RegSearch(sVal, strDest))
