@@ -307,7 +307,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         string sErrorMessage;
 
                         // 詳細確認用未管理者ダイアログのCANCELボタン押下(exitコード28で終了)時のエラーメッセージはこれ
-                        if (m_lmuProcess.ExitCode == 28)
+                        if (m_lmuProcess.ExitCode == (int)ExecuteError.InvalidUserPrivilege)
                         {
                             sErrorMessage = Message.ExecuteErr_CreateProcess_NoAdmin;
                         }
@@ -344,7 +344,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // with the code appended. Only the process reference is dropped and the runtime is not
             // ended here, so the next ExecuteLMU starts a new one. The client is disposed and the
             // server thread restarted so both pipes start fresh.
-            if (iError == 60)
+            if (iError == (int)ExecuteError.TimeoutOnNotifyMessage)
             {
                 m_sLastErrorMessage = Message.ExecuteErr_ProcessBusy;
                 m_sLastErrorLevel = "I";
