@@ -1122,20 +1122,20 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             }
 
             // パイプが生成出来るかどうか確認するために一旦生成する
-            PipeServer pipeSorver = new PipeServer();
+            PipeServer pipeServer = new PipeServer();
             // A failed create or thread start leaves m_bInitialize false, so a later Init tries
             // again.
-            if (!pipeSorver.Create(V4CommandHelper.GetPipeNameA()))
+            if (!pipeServer.Create(V4CommandHelper.GetPipeNameA()))
             {
                 return false;
             }
 
-            if (!pipeSorver.StartRecvThread())
+            if (!pipeServer.StartRecvThread())
             {
-                pipeSorver.Dispose();
+                pipeServer.Dispose();
                 return false;
             }
-            m_PipeServer = pipeSorver;
+            m_PipeServer = pipeServer;
             m_PipeServer.OnRecv += new RecvEventHandler(OnRecv);
 
             m_bInitialize = true;
@@ -1253,11 +1253,11 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             {
                 // 00:1a:2b:3c:4d:5e becomes 001A2B3C4D5E, the same form
                 // GetInternalSaveJobLogSettingFileName uses.
-                string allergkey = bean.GetValueAsString("MacAddress").ToUpper();
-                allergkey = allergkey.Replace(":", "");
+                string macAddress = bean.GetValueAsString("MacAddress").ToUpper();
+                macAddress = macAddress.Replace(":", "");
 
                 bool sFlag = GetSaveJobLogFlag(bean);
-                LMUAction.m_SaveJobLogList.SetSaveFlag(allergkey, sFlag);
+                LMUAction.m_SaveJobLogList.SetSaveFlag(macAddress, sFlag);
             }
 
             return actionList;
