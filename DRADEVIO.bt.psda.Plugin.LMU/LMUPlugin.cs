@@ -1256,8 +1256,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 string macAddress = bean.GetValueAsString("MacAddress").ToUpper();
                 macAddress = macAddress.Replace(":", "");
 
-                bool sFlag = GetSaveJobLogFlag(bean);
-                LMUAction.m_SaveJobLogList.SetSaveFlag(macAddress, sFlag);
+                bool bSaveJobLog = GetSaveJobLogFlag(bean);
+                LMUAction.m_SaveJobLogList.SetSaveFlag(macAddress, bSaveJobLog);
             }
 
             return actionList;
@@ -1436,7 +1436,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         /// <returns>ジョブ履歴情報の保存の設定値</returns>
         public bool GetSaveJobLogFlag(Bean bean)
         {
-            bool sFlag = false;
+            bool bFlag = false;
             string fileName = GetInternalSaveJobLogSettingFileName(bean);
 
             if (!File.Exists(fileName))
@@ -1465,7 +1465,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             {
                                 // Only the exact lowercase text true counts. Any other text,
                                 // including True, reads as false.
-                                sFlag = xmlReader.ReadString() == "true" ? true : false;
+                                bFlag = xmlReader.ReadString() == "true" ? true : false;
                                 break;
                             }
                         }
@@ -1478,7 +1478,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 return false;
             }
 
-            return sFlag;
+            return bFlag;
         }
 
         /// <summary>
