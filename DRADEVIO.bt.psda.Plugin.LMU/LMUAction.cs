@@ -89,7 +89,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         {
                             // Only the system-close notification is accepted; any other
                             // NotificationID throws before anything is released.
-                            int notificationid = (int)args.XMLCommandParser.Arguments[(object)"NotificationID"];
+                            int notificationid = (int)args.XMLCommandParser.Arguments["NotificationID"];
                             if (notificationid != (int)V4NotifyMessage.NOTIFYSYSTEMCLOSE)
                             {
                                 throw new System.ApplicationException();
@@ -149,7 +149,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             listResponse = args.XMLCommandParser.Arguments;
                             // An unknown key answers false and leaves all device data unchanged.
-                            Bean deviceInfo = m_Plugin.GetDeviceInfo((string)listResponse[(object)"Key"]);
+                            Bean deviceInfo = m_Plugin.GetDeviceInfo((string)listResponse["Key"]);
                             if (deviceInfo == null)
                             {
                                 args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, false);
@@ -158,8 +158,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             // Values are stored exactly as the tool sent them, with no type
                             // conversion.
-                            deviceInfo.SetValue("AdministratorPassword", listResponse[(object)"AdministratorPassword"]);
-                            deviceInfo.SetValue("IsAdminPasswordSaved", listResponse[(object)"IsAdminPasswordSaved"]);
+                            deviceInfo.SetValue("AdministratorPassword", listResponse["AdministratorPassword"]);
+                            deviceInfo.SetValue("IsAdminPasswordSaved", listResponse["IsAdminPasswordSaved"]);
 
                             if (OnDeviceInfoChanged != null)
                             {
@@ -184,7 +184,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             modifyItemsName.Add("IsOpenApiPasswordSaved");
 
                             listResponse = args.XMLCommandParser.Arguments;
-                            Bean deviceInfo = m_Plugin.GetDeviceInfo((string)listResponse[(object)"Key"]);
+                            Bean deviceInfo = m_Plugin.GetDeviceInfo((string)listResponse["Key"]);
                             if (deviceInfo == null)
                             {
                                 args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, false);
@@ -193,9 +193,9 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             // These credentials live in the nested OpenAPI bean, not on the device
                             // bean itself.
-                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("OpenApiLoginName", listResponse[(object)"OpenApiLoginName"]);
-                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("OpenApiPassword", listResponse[(object)"OpenApiPassword"]);
-                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("IsOpenApiPasswordSaved", listResponse[(object)"IsOpenApiPasswordSaved"]);
+                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("OpenApiLoginName", listResponse["OpenApiLoginName"]);
+                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("OpenApiPassword", listResponse["OpenApiPassword"]);
+                            deviceInfo.GetValueAsBean("OpenAPI").SetValue("IsOpenApiPasswordSaved", listResponse["IsOpenApiPasswordSaved"]);
 
                             if (OnDeviceInfoChanged != null)
                             {
@@ -215,7 +215,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             // Response values are added to the request's own argument table.
                             // HybridDictionary.Add throws if the tool already sent a key with the
                             // same name.
-                            args.XMLCommandParser.Arguments.Add((object)"DeviceCount", (object)m_TargetDeviceList.Count);
+                            args.XMLCommandParser.Arguments.Add("DeviceCount", m_TargetDeviceList.Count);
 
                             args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, true);
                             break;
@@ -225,7 +225,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         {
                             // DeviceIndex is a zero-based position in TargetDeviceList; an
                             // out-of-range index answers false instead of throwing.
-                            int index = (int)args.XMLCommandParser.Arguments[(object)"DeviceIndex"];
+                            int index = (int)args.XMLCommandParser.Arguments["DeviceIndex"];
                             if (index < 0 || index >= m_TargetDeviceList.Count)
                             {
                                 args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, false);
@@ -242,30 +242,30 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             }
 
                             listResponse = args.XMLCommandParser.Arguments;
-                            listResponse.Add((object)"Key", (object)bean.GetValueAsString("Key"));
-                            listResponse.Add((object)"RegistrationName", (object)bean.GetValueAsString("RegistrationName"));
-                            listResponse.Add((object)"sysObjectID", (object)bean.GetValueAsString("sysObjectID"));
-                            listResponse.Add((object)"sysName", (object)bean.GetValueAsString("sysName"));
-                            listResponse.Add((object)"ModelName", (object)bean.GetValueAsString("ModelName"));
-                            listResponse.Add((object)"HostAddress", (object)bean.GetValueAsString("HostAddress"));
-                            listResponse.Add((object)"MacAddress", (object)bean.GetValueAsString("MacAddress"));
-                            listResponse.Add((object)"AdministratorPassword", (object)bean.GetValueAsString("AdministratorPassword"));
+                            listResponse.Add("Key", bean.GetValueAsString("Key"));
+                            listResponse.Add("RegistrationName", bean.GetValueAsString("RegistrationName"));
+                            listResponse.Add("sysObjectID", bean.GetValueAsString("sysObjectID"));
+                            listResponse.Add("sysName", bean.GetValueAsString("sysName"));
+                            listResponse.Add("ModelName", bean.GetValueAsString("ModelName"));
+                            listResponse.Add("HostAddress", bean.GetValueAsString("HostAddress"));
+                            listResponse.Add("MacAddress", bean.GetValueAsString("MacAddress"));
+                            listResponse.Add("AdministratorPassword", bean.GetValueAsString("AdministratorPassword"));
                             // The response key is AdminPasswordSaved, unlike the bean field
                             // IsAdminPasswordSaved and the request key read in
                             // OnDeviceInfoChanged.
-                            listResponse.Add((object)"AdminPasswordSaved", (object)bean.GetValueAsBoolean("IsAdminPasswordSaved"));
-                            listResponse.Add((object)"TcpSocketPort", (object)bean.GetValueAsInteger("TcpSocketPort"));
-                            listResponse.Add((object)"TcpSocketSslPort", (object)bean.GetValueAsInteger("TcpSocketSslPort"));
-                            listResponse.Add((object)"RegistrationDateTime", (object)bean.GetValueAsDateTime("RegistrationDateTime"));
-                            listResponse.Add((object)"IsLMUTargetDevice", (object)bean.GetValueAsBoolean("IsLMUTargetDevice"));
+                            listResponse.Add("AdminPasswordSaved", bean.GetValueAsBoolean("IsAdminPasswordSaved"));
+                            listResponse.Add("TcpSocketPort", bean.GetValueAsInteger("TcpSocketPort"));
+                            listResponse.Add("TcpSocketSslPort", bean.GetValueAsInteger("TcpSocketSslPort"));
+                            listResponse.Add("RegistrationDateTime", bean.GetValueAsDateTime("RegistrationDateTime"));
+                            listResponse.Add("IsLMUTargetDevice", bean.GetValueAsBoolean("IsLMUTargetDevice"));
 
                             Bean openapi = bean.GetValueAsBean("OpenAPI");
-                            listResponse.Add((object)"OpenApiLoginName", openapi.GetValueAsString("OpenApiLoginName"));
-                            listResponse.Add((object)"OpenApiPassword", openapi.GetValueAsString("OpenApiPassword"));
-                            listResponse.Add((object)"IsOpenApiPasswordSaved", openapi.GetValueAsBoolean("IsOpenApiPasswordSaved"));
-                            listResponse.Add((object)"SslOn", openapi.GetValueAsBoolean("SslOn"));
-                            listResponse.Add((object)"OpenApiPort", openapi.GetValueAsInteger("OpenApiPort"));
-                            listResponse.Add((object)"OpenApiSslPort", openapi.GetValueAsInteger("OpenApiSslPort"));
+                            listResponse.Add("OpenApiLoginName", openapi.GetValueAsString("OpenApiLoginName"));
+                            listResponse.Add("OpenApiPassword", openapi.GetValueAsString("OpenApiPassword"));
+                            listResponse.Add("IsOpenApiPasswordSaved", openapi.GetValueAsBoolean("IsOpenApiPasswordSaved"));
+                            listResponse.Add("SslOn", openapi.GetValueAsBoolean("SslOn"));
+                            listResponse.Add("OpenApiPort", openapi.GetValueAsInteger("OpenApiPort"));
+                            listResponse.Add("OpenApiSslPort", openapi.GetValueAsInteger("OpenApiSslPort"));
 
                             // JobLog取得
                             string macaddress = bean.GetValueAsString("MacAddress").ToUpper();
@@ -273,7 +273,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             // "001A2B3C4D5E" before being passed to GetSaveFlag.
                             macaddress = macaddress.Replace(":", "");
                             bool IsSaveJobLog = m_SaveJobLogList.GetSaveFlag(macaddress);
-                            listResponse.Add((object)"IsSaveJobLog", (object)IsSaveJobLog);
+                            listResponse.Add("IsSaveJobLog", IsSaveJobLog);
 
                             args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, true);
                             break;
@@ -283,9 +283,9 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         {
                             listResponse = args.XMLCommandParser.Arguments;
 
-                            listResponse.Add((object)"AutoprotectEnable", (object)m_AppContext.GetValueAsBoolean("AutoprotectEnable"));
-                            listResponse.Add((object)"AutoprotectPassword", (object)m_AppContext.GetValueAsString("AutoprotectPassword"));
-                            listResponse.Add((object)"AutoprotectTimeout", (object)m_AppContext.GetValueAsInteger("AutoprotectTimeout"));
+                            listResponse.Add("AutoprotectEnable", m_AppContext.GetValueAsBoolean("AutoprotectEnable"));
+                            listResponse.Add("AutoprotectPassword", m_AppContext.GetValueAsString("AutoprotectPassword"));
+                            listResponse.Add("AutoprotectTimeout", m_AppContext.GetValueAsInteger("AutoprotectTimeout"));
 
                             args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser, true);
                             break;
@@ -297,9 +297,9 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             // Only the start fields are written here; EndDatetime, Status and the
                             // descriptions keep any values from an earlier access end.
-                            m_accessInfoBean.SetValue("Key", listResponse[(object)"Key"]);
-                            m_accessInfoBean.SetValue("actionid", (object)ActionId);
-                            m_accessInfoBean.SetValue("StartDatetime", listResponse[(object)"StartDatetime"]);
+                            m_accessInfoBean.SetValue("Key", listResponse["Key"]);
+                            m_accessInfoBean.SetValue("actionid", ActionId);
+                            m_accessInfoBean.SetValue("StartDatetime", listResponse["StartDatetime"]);
 
                             if (OnAccess != null)
                             {
@@ -318,12 +318,12 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             // Key and actionid are written again because the tool may end access
                             // on a different device than the last start.
-                            m_accessInfoBean.SetValue("Key", listResponse[(object)"Key"]);
-                            m_accessInfoBean.SetValue("actionid", (object)ActionId);
-                            m_accessInfoBean.SetValue("EndDatetime", listResponse[(object)"EndDatetime"]);
-                            m_accessInfoBean.SetValue("Status", listResponse[(object)"Status"]);
-                            m_accessInfoBean.SetValue("Description1", listResponse[(object)"Description1"]);
-                            m_accessInfoBean.SetValue("Description2", listResponse[(object)"Description2"]);
+                            m_accessInfoBean.SetValue("Key", listResponse["Key"]);
+                            m_accessInfoBean.SetValue("actionid", ActionId);
+                            m_accessInfoBean.SetValue("EndDatetime", listResponse["EndDatetime"]);
+                            m_accessInfoBean.SetValue("Status", listResponse["Status"]);
+                            m_accessInfoBean.SetValue("Description1", listResponse["Description1"]);
+                            m_accessInfoBean.SetValue("Description2", listResponse["Description2"]);
 
                             if (OnAccess != null)
                             {
