@@ -303,8 +303,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             if (OnAccess != null)
                             {
-                                DeviceAccessEventArgs args1 = new DeviceAccessEventArgs(m_accessInfoBean);
-                                OnAccess(this, args1);
+                                DeviceAccessEventArgs startargs = new DeviceAccessEventArgs(m_accessInfoBean);
+                                OnAccess(this, startargs);
                             }
                             // This is answered without a result value, whether or not a handler is
                             // attached.
@@ -327,11 +327,11 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
                             if (OnAccess != null)
                             {
-                                DeviceAccessEventArgs args2 = new DeviceAccessEventArgs(m_accessInfoBean);
+                                DeviceAccessEventArgs endargs = new DeviceAccessEventArgs(m_accessInfoBean);
                                 // IsEnd is what separates end from start, since both go through
                                 // OnAccess with the same bean.
-                                args2.IsEnd = true;
-                                OnAccess(this, args2);
+                                endargs.IsEnd = true;
+                                OnAccess(this, endargs);
                             }
                             args.V4CommandHelper.SendResponse(args.PipeServer, args.XMLCommandParser);
                             break;
