@@ -142,12 +142,12 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         }
 
         /// <summary>
-        /// sKey selects the device whose access information decides the sub-directory.
+        /// sKey selects the device whose information decides the sub-directory.
         /// </summary>
         public string GetInternalLogSaveDirSub(string sKey)
         {
-            DRADEVIO.bt.psda.Core.DataContainer.BeanDefine.Bean accessInfoBean = m_lmuPlugin.GetDeviceInfo(sKey);
-            return m_lmuPlugin.GetInternalLogSaveDirSub(accessInfoBean);
+            DRADEVIO.bt.psda.Core.DataContainer.BeanDefine.Bean deviceInfo = m_lmuPlugin.GetDeviceInfo(sKey);
+            return m_lmuPlugin.GetInternalLogSaveDirSub(deviceInfo);
         }
 
         /// <summary>
