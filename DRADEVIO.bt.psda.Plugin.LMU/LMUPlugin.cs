@@ -1,7 +1,6 @@
 using DRADEVIO.bt.psda.Core.DataContainer.BeanDefine;
 using DRADEVIO.bt.psda.Core.PluginAppInterface.pluginInterface;
 using Microsoft.Win32;
-using MfpImport;
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -308,7 +307,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                         string sErrorMessage;
 
                         // 詳細確認用未管理者ダイアログのCANCELボタン押下(exitコード28で終了)時のエラーメッセージはこれ
-                        if (m_lmuProcess.ExitCode == 28)
+                        if (m_lmuProcess.ExitCode == (int)ExecuteError.InvalidUserPrivilege)
                         {
                             sErrorMessage = Message.ExecuteErr_CreateProcess_NoAdmin;
                         }
@@ -345,7 +344,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             // with the code appended. Only the process reference is dropped and the runtime is not
             // ended here, so the next ExecuteLMU starts a new one. The client is disposed and the
             // server thread restarted so both pipes start fresh.
-            if (iError == 60)
+            if (iError == (int)ExecuteError.TimeoutOnNotifyMessage)
             {
                 m_sLastErrorMessage = Message.ExecuteErr_ProcessBusy;
                 m_sLastErrorLevel = "I";
@@ -1123,20 +1122,20 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             }
 
             // パイプが生成出来るかどうか確認するために一旦生成する
-            PipeServer pipeSorver = new PipeServer();
+            PipeServer pipeServer = new PipeServer();
             // A failed create or thread start leaves m_bInitialize false, so a later Init tries
             // again.
-            if (!pipeSorver.Create(V4CommandHelper.GetPipeNameA()))
+            if (!pipeServer.Create(V4CommandHelper.GetPipeNameA()))
             {
                 return false;
             }
 
-            if (!pipeSorver.StartRecvThread())
+            if (!pipeServer.StartRecvThread())
             {
-                pipeSorver.Dispose();
+                pipeServer.Dispose();
                 return false;
             }
-            m_PipeServer = pipeSorver;
+            m_PipeServer = pipeServer;
             m_PipeServer.OnRecv += new RecvEventHandler(OnRecv);
 
             m_bInitialize = true;
@@ -1254,11 +1253,11 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             {
                 // 00:1a:2b:3c:4d:5e becomes 001A2B3C4D5E, the same form
                 // GetInternalSaveJobLogSettingFileName uses.
-                string allergkey = bean.GetValueAsString("MacAddress").ToUpper();
-                allergkey = allergkey.Replace(":", "");
+                string macAddress = bean.GetValueAsString("MacAddress").ToUpper();
+                macAddress = macAddress.Replace(":", "");
 
-                bool sFlag = GetSaveJobLogFlag(bean);
-                LMUAction.m_SaveJobLogList.SetSaveFlag(allergkey, sFlag);
+                bool bSaveJobLog = GetSaveJobLogFlag(bean);
+                LMUAction.m_SaveJobLogList.SetSaveFlag(macAddress, bSaveJobLog);
             }
 
             return actionList;
@@ -1437,7 +1436,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
         /// <returns>ジョブ履歴情報の保存の設定値</returns>
         public bool GetSaveJobLogFlag(Bean bean)
         {
-            bool sFlag = false;
+            bool bFlag = false;
             string fileName = GetInternalSaveJobLogSettingFileName(bean);
 
             if (!File.Exists(fileName))
@@ -1466,7 +1465,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                             {
                                 // Only the exact lowercase text true counts. Any other text,
                                 // including True, reads as false.
-                                sFlag = xmlReader.ReadString() == "true" ? true : false;
+                                bFlag = xmlReader.ReadString() == "true" ? true : false;
                                 break;
                             }
                         }
@@ -1479,7 +1478,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 return false;
             }
 
-            return sFlag;
+            return bFlag;
         }
 
         /// <summary>

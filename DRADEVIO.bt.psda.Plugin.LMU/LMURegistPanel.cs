@@ -796,18 +796,18 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             int nTimeoutDevCap = this.GetTimeoutDevCap() * 1000;
 
             //-- SSL設定取得、SSL通信有効/無効チェック
-            int iMfpPort = 0;
-            int nOpenApiNonSslPort = 0;
+            int nReportedNonSslPort = 0;
+            int nReportedSslPort = 0;
             bool bUseSsl = false;
             int nUseOpenApiPort = 0;
             bool bLogVerUpMfp = false;
             // When the device reports its OpenAPI config, the port comes from that report.
             // Otherwise the stored SSL port is used with SSL on, and bLogVerUpMfp allows one retry
             // on the stored non-SSL port.
-            if (m_JobLogMng.GetOpenApiConfig(sHostAddr, nTimeoutDevCap, ref bUseSsl, ref iMfpPort, ref nOpenApiNonSslPort))
+            if (m_JobLogMng.GetOpenApiConfig(sHostAddr, nTimeoutDevCap, ref bUseSsl, ref nReportedNonSslPort, ref nReportedSslPort))
             {
                 // -LogVersionUP機の対象ポート選択処理
-                nUseOpenApiPort = (!bUseSsl) ? iMfpPort : nOpenApiNonSslPort;
+                nUseOpenApiPort = (!bUseSsl) ? nReportedNonSslPort : nReportedSslPort;
                 bLogVerUpMfp = false;
             }
             else
@@ -1214,7 +1214,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
             //-- LogMng.iniからタイムアウト値取得 Get items from INIFile
             Int32 nVal = IniFileIO.GetPrivateProfileInt("OpenAPI", "OpenAPI.Timeout.AppRequest", nTimeout, sTarget);
-            nTimeout = (Int32)nVal;
+            nTimeout = nVal;
             return nTimeout;
         }
 
@@ -1238,7 +1238,7 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
 
             //-- LogMng.iniからタイムアウト値取得 Get items from INIFile
             Int32 nVal = IniFileIO.GetPrivateProfileInt("OpenAPI", "OpenAPI.Timeout.GetDevCapability", nTimeout, sTarget);
-            nTimeout = (Int32)nVal;
+            nTimeout = nVal;
             return nTimeout;
         }
         #endregion
@@ -1279,23 +1279,23 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 using (StreamReader streamReader = new StreamReader(sTarget))
                 {
                     //-- init
-                    string line1 = "";
+                    string line = "";
 
                     // Blank lines, '#' comments and lines without the token are skipped. The first
                     // matching line decides.
-                    while ((line1 = streamReader.ReadLine()) != null)
+                    while ((line = streamReader.ReadLine()) != null)
                     {
                         //Trim
-                        line1 = line1.Trim();
+                        line = line.Trim();
 
                         //不要な行はスキップ
-                        if (line1.StartsWith("#") || line1 == "" || line1.IndexOf(strToken) == -1)
+                        if (line.StartsWith("#") || line == "" || line.IndexOf(strToken) == -1)
                         {
                             continue;
                         }
 
                         //検索トークン以外の文字列を削除
-                        sVal = line1.Remove(0, (strToken.Length));
+                        sVal = line.Remove(0, (strToken.Length));
 
                         //検索対象とする文字を判定
                         if (RegSearch(sVal, strDest))
@@ -1311,21 +1311,21 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                 using (StreamReader streamReader = new StreamReader(sTarget))
                 {
                     //-- init
-                    string line1 = "";
+                    string line = "";
 
-                    while ((line1 = streamReader.ReadLine()) != null)
+                    while ((line = streamReader.ReadLine()) != null)
                     {
                         //Trim
-                        line1 = line1.Trim();
+                        line = line.Trim();
 
                         //不要な行はスキップ
-                        if (line1.StartsWith("#") || line1 == "" || line1.IndexOf(strCloseToken) == -1)
+                        if (line.StartsWith("#") || line == "" || line.IndexOf(strCloseToken) == -1)
                         {
                             continue;
                         }
 
                         //検索トークン以外の文字列を削除
-                        sVal = line1.Remove(0, (strCloseToken.Length));
+                        sVal = line.Remove(0, (strCloseToken.Length));
 
                         //検索対象とする文字を判定
                         if (RegSearch(sVal, strDest))
@@ -1671,8 +1671,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
             StringBuilder builPass = new StringBuilder(target.GetValueAsString("AdministratorPassword"), 1024);
             bool tBool = (!m_target.GetValueAsBoolean("IsAdminPasswordSaved")) ? false : true;
             int iAdminPassFlag = (tBool ? 1 : 0);
-            int tPostmasterPort = target.GetValueAsInteger("TcpSocketPort");
-            int tPostmasterSslPort = target.GetValueAsInteger("TcpSocketSslPort");
+            int tTcpPort = target.GetValueAsInteger("TcpSocketPort");
+            int tTcpSslPort = target.GetValueAsInteger("TcpSocketSslPort");
 
             //-- call API
             int iRet = KMComFulWrapper.KMCF_SetOperationofHDDFull(m_formPar.Handle,
@@ -1684,8 +1684,8 @@ namespace DRADEVIO.bt.psda.Plugin.LMU
                                                                   builPass,
                                                                   builPass.MaxCapacity,
                                                                   ref iAdminPassFlag,
-                                                                  tPostmasterPort,
-                                                                  tPostmasterSslPort,
+                                                                  tTcpPort,
+                                                                  tTcpSslPort,
                                                                   iDevOperation,
                                                                   ref iOperation,
                                                                   ref iError);
