@@ -4,6 +4,6 @@ unsafe partial class Module1 {
     /// <summary>
     /// Returns the runtime class through emk.
     /// </summary>
-    internal static unsafe CRuntimeClass* dpq() =>
+    internal static unsafe CRuntimeClass* FileDialogExGetBaseClass() =>
         emk();
 }

@@ -1,14 +1,14 @@
 using ATL;
 
 unsafe partial class Module1 {
-    internal static unsafe CRuntimeClass* drd() =>
-        dyr();
+    internal static unsafe CRuntimeClass* LogRecvDlgGetBaseClass() =>
+        BaseDialogGetThisClass();
 
     /// <summary>
     /// Binds ten controls; id 2 is the standard cancel button. The offsets must match each member's
     /// position.
     /// </summary>
-    internal static unsafe void dri(CLogRecvDlg* p, CDataExchange* pDX) {
+    internal static unsafe void LogRecvDlgDoDataExchange(CLogRecvDlg* p, CDataExchange* pDX) {
         DDX_Control(pDX, 2, (CWnd*)((byte*)(p)+156));
         DDX_Control(pDX, 1061, (CWnd*)((byte*)(p)+272));
         DDX_Control(pDX, 1066, (CWnd*)((byte*)(p)+388));

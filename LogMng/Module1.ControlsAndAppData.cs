@@ -87,17 +87,17 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* ToolTipCtrlExGetMessageMap(CToolTipCtrlEx* p)
     {
-        return brq();
+        return ToolTipCtrlExGetThisMessageMap();
     }
 
     internal static unsafe AFX_MSGMAP* ListCtrlToolTipGetMessageMap(CListCtrlToolTip* p)
     {
-        return brw();
+        return ListCtrlToolTipGetThisMessageMap();
     }
 
     internal static unsafe AFX_MSGMAP* SortlessHeaderCtrlGetMessageMap(CSortlessHeaderCtrl* p)
     {
-        return bsj();
+        return SortlessHeaderCtrlGetThisMessageMap();
     }
 
     internal static unsafe CRuntimeClass* HeaderCtrlExGetBaseClass()
@@ -107,28 +107,28 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* HeaderCtrlExGetMessageMap(CHeaderCtrlEx* p)
     {
-        return bss();
+        return HeaderCtrlExGetThisMessageMap();
     }
 
     internal static unsafe void HeaderInfoDestruct(CHeaderCtrlEx.tagHEADERINFO* p)
     {
-        ect((ATL.n*)((nint)p + 4));
+        StringDestruct((ATL.n*)((nint)p + 4));
     }
 
     internal static unsafe void HeaderCtrlExPreSubclassWindow(CHeaderCtrlEx* p)
     {
         efv((CWnd*)p, 1);
-        efx((CWnd*)p);
+        WndPreSubclassWindow((CWnd*)p);
     }
 
     internal static unsafe AFX_MSGMAP* ListCtrlExGetMessageMap(CListCtrlEx* p)
     {
-        return bte();
+        return ListCtrlExGetThisMessageMap();
     }
 
     internal static unsafe int ListCtrlExOnEraseBkgnd(CListCtrlEx* p, CDC* pDC)
     {
-        return ega((CWnd*)p);
+        return WndDefault((CWnd*)p);
     }
 
     internal static unsafe void ListCtrlExOnSize(CListCtrlEx* p, uint nType, int cx, int cy)
@@ -137,7 +137,7 @@ internal partial class Module1
         // are the vertical and horizontal scroll styles.
         if (*(int*)((nint)p + 132) == 0)
         {
-            uint style = efa((CWnd*)p);
+            uint style = WndGetStyle((CWnd*)p);
             if ((style & 2097152u) != 0u)
             {
                 ShowScrollBar(*(int*)((nint)p + 32), 1, 0);
@@ -170,12 +170,12 @@ internal partial class Module1
         }
 
         *(int*)((nint)p + 116) = 0;
-        eex((CWnd*)p, nSBCode, nPos, pScrollBar);
+        WndOnHScroll((CWnd*)p, nSBCode, nPos, pScrollBar);
         if (nSBCode == 4u || nSBCode == 5u)
         {
             // For thumb messages (codes 4 and 5) the list is scrolled by the distance from the
             // current horizontal position, e.g. nPos 120 with the position at 100 scrolls by 20.
-            uint delta = nPos - (uint)eey((CWnd*)p, 0);
+            uint delta = nPos - (uint)WndGetScrollPos((CWnd*)p, 0);
             SendMessageW(*(int*)((nint)p + 32), 4116u, delta, 0);
         }
 
@@ -201,7 +201,7 @@ internal partial class Module1
         }
 
         *(int*)((nint)p + 116) = 0;
-        int result = ega((CWnd*)p);
+        int result = WndDefault((CWnd*)p);
         notifyWnd = (uint)(*(int*)((nint)p + 124));
         if (notifyWnd != 0u)
         {
@@ -230,7 +230,7 @@ internal partial class Module1
             *(int*)((nint)p + 120) = 0;
         }
 
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         // Left and right arrows clear the flag too, and the notify window hears of them only after
         // the default handling has run.
         if (nChar == 37u || nChar == 39u)
@@ -251,7 +251,7 @@ internal partial class Module1
             *(int*)((nint)p + 120) = 1;
         }
 
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
     }
 
     internal static unsafe int ListCtrlExSetNotifyWindow(CListCtrlEx* p, HWND__* hWnd, uint uMessage)
@@ -270,12 +270,12 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* BitmapBtnGetMessageMap(CBitmapBtn* p)
     {
-        return bty();
+        return BitmapBtnGetThisMessageMap();
     }
 
     internal static unsafe uint BitmapBtnOnGetDlgCode(CBitmapBtn* p)
     {
-        int code = ega((CWnd*)p);
+        int code = WndDefault((CWnd*)p);
         if ((SendMessageW(*(int*)((nint)p + 32), 242u, 0u, 0) & 8) != 0)
         {
             // When the button style has bit 8 set, the code drops bit 32 and adds bit 16;
@@ -309,7 +309,7 @@ internal partial class Module1
 
     internal static unsafe void BitmapBtnOnKillFocus(CBitmapBtn* p, CWnd* pNewWnd)
     {
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         // Flat buttons drop their highlight state whenever they lose focus, are deactivated, are
         // disabled or have their mode cancelled. This keeps a stale pressed look from staying
         // drawn.
@@ -322,7 +322,7 @@ internal partial class Module1
 
     internal static unsafe void BitmapBtnOnActivate(CBitmapBtn* p, uint nState, CWnd* pWndOther, int bMinimized)
     {
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         if (nState == 0u && *(int*)((nint)p + 168) != 0 && *(int*)((nint)p + 120) == 1)
         {
             *(int*)((nint)p + 120) = 0;
@@ -332,7 +332,7 @@ internal partial class Module1
 
     internal static unsafe void BitmapBtnOnEnable(CBitmapBtn* p, int bEnable)
     {
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         if (bEnable == 0 && *(int*)((nint)p + 168) != 0 && *(int*)((nint)p + 120) == 1)
         {
             *(int*)((nint)p + 120) = 0;
@@ -342,7 +342,7 @@ internal partial class Module1
 
     internal static unsafe void BitmapBtnOnCancelMode(CBitmapBtn* p)
     {
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         if (*(int*)((nint)p + 168) != 0 && *(int*)((nint)p + 120) == 1)
         {
             *(int*)((nint)p + 120) = 0;
@@ -360,7 +360,7 @@ internal partial class Module1
             InvalidateRect(*(int*)((nint)p + 32), null, 1);
         }
 
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
     }
 
     internal static unsafe void BitmapBtnPreSubclassWindow(CBitmapBtn* p)
@@ -381,14 +381,14 @@ internal partial class Module1
         // The button's style is resent with bits 1, 2 and 8 (11) added. The two flags recorded
         // just above keep what bits 1 and 2 held before.
         SendMessageW(*(int*)((nint)p + 32), 244u, style | 11u, 1);
-        efx((CWnd*)p);
+        WndPreSubclassWindow((CWnd*)p);
     }
 
     internal static unsafe int BitmapBtnPreTranslateMessage(CBitmapBtn* p, tagMSG* pMsg)
     {
-        buq(p);
+        BitmapBtnInitToolTip(p);
         SendMessageW(*(int*)((nint)p + 228), 1031u, 0u, pMsg);
-        return efy((CWnd*)p, pMsg);
+        return WndPreTranslateMessage((CWnd*)p, pMsg);
     }
 
     internal static unsafe int BitmapBtnDefWindowProc(CBitmapBtn* p, uint message, uint wParam, int lParam)
@@ -406,7 +406,7 @@ internal partial class Module1
         }
 
         message = translated;
-        return efz((CWnd*)p, message, wParam, lParam);
+        return WndDefWindowProc((CWnd*)p, message, wParam, lParam);
     }
 
     internal static unsafe int BitmapBtnOnSetCursor(CBitmapBtn* p, CWnd* pWnd, uint nHitTest, uint message)
@@ -419,7 +419,7 @@ internal partial class Module1
             return 1;
         }
 
-        return ega((CWnd*)p);
+        return WndDefault((CWnd*)p);
     }
 
     internal static unsafe HBRUSH__* BitmapBtnCtlColor(CBitmapBtn* p, CDC* pDC, uint nCtlColor)
@@ -431,7 +431,7 @@ internal partial class Module1
 
     internal static unsafe void BitmapBtnOnSysColorChange(CBitmapBtn* p)
     {
-        eej((CWnd*)p);
+        WndOnSysColorChange((CWnd*)p);
         eel((CDC*)((nint)p + 404));
         ecy((CGdiObject*)((nint)p + 420));
         BitmapBtnSetDefaultColors(p, 0);
@@ -447,7 +447,7 @@ internal partial class Module1
         HBITMAP__* bitmapOut;
         HBITMAP__* bitmapIn = (HBITMAP__*)LoadImageW(instance, bitmapId, 0u, 0, 0, 0u);
         bitmapOut = (HBITMAP__*)LoadImageW(instance, (ushort)nBitmapOut, 0u, 0, 0, 0u);
-        return bux(p, bitmapIn, crTransColorIn, bitmapOut, crTransColorOut);
+        return BitmapBtnSetBitmapHandles(p, bitmapIn, crTransColorIn, bitmapOut, crTransColorOut);
     }
 
     internal static unsafe HBITMAP__* BitmapBtnCreateBitmapMask(CBitmapBtn* p, HBITMAP__* hSourceBitmap, uint dwWidth, uint dwHeight, uint crTransColor)
@@ -505,18 +505,18 @@ internal partial class Module1
     internal static unsafe int BitmapBtnEnableWindow(CBitmapBtn* p, int bEnable)
     {
         *(int*)((nint)p + 156) = bEnable;
-        return eei((CWnd*)p, bEnable);
+        return WndEnableWindow((CWnd*)p, bEnable);
     }
 
     internal static unsafe uint BitmapBtnOnDrawBorder(CBitmapBtn* p, CDC* pDC, tagRECT* pRect)
     {
         if (*(int*)((nint)p + 124) != 0)
         {
-            eeh(pDC, pRect, GetSysColor(16), GetSysColor(20));
+            DCDraw3dRect(pDC, pRect, GetSysColor(16), GetSysColor(20));
         }
         else
         {
-            eeh(pDC, pRect, GetSysColor(20), GetSysColor(16));
+            DCDraw3dRect(pDC, pRect, GetSysColor(20), GetSysColor(16));
         }
 
         return 0u;
@@ -524,26 +524,26 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* PageEditGetMessageMap(CPageEdit* p)
     {
-        return bvi();
+        return PageEditGetThisMessageMap();
     }
 
     internal static unsafe void PageEditOnLButtonDblClk(CPageEdit* p, uint nFlags, CPoint point)
     {
         SendMessageW(*(int*)((nint)p + 32), 177u, 0u, -1);
         SendMessageW(*(int*)((nint)p + 32), 183u, 0u, 0);
-        eef((CWnd*)p);
+        WndSetFocus((CWnd*)p);
     }
 
     internal static unsafe void PageEditOnLButtonDown(CPageEdit* p, uint nFlags, CPoint point)
     {
         SendMessageW(*(int*)((nint)p + 32), 177u, 0u, -1);
         SendMessageW(*(int*)((nint)p + 32), 183u, 0u, 0);
-        *(int*)((nint)p + 116) = eef((CWnd*)p);
+        *(int*)((nint)p + 116) = WndSetFocus((CWnd*)p);
     }
 
     internal static unsafe void PageEditOnKillFocus(CPageEdit* p, CWnd* pNewWnd)
     {
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
         bvo(p, *(int*)((nint)p + 120), *(int*)((nint)p + 124));
     }
 
@@ -559,7 +559,7 @@ internal partial class Module1
             return;
         }
 
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
     }
 
     internal static unsafe int PageEditPreTranslateMessage(CPageEdit* p, tagMSG* pMsg)
@@ -578,13 +578,13 @@ internal partial class Module1
                 // Enter checks the text. If valid, focus returns to the earlier window; if not,
                 // all text is selected and the caret is scrolled into view for retyping. In both
                 // cases the check's result is returned.
-                int result = bvq(p);
+                int result = PageEditCheckText(p);
                 if (result != 0)
                 {
                     uint previousFocus = (uint)(*(int*)((nint)p + 116));
                     if (previousFocus != 0u)
                     {
-                        eef(previousFocus);
+                        WndSetFocus(previousFocus);
                     }
                 }
                 else
@@ -597,17 +597,17 @@ internal partial class Module1
             }
         }
 
-        return efy((CWnd*)p, pMsg);
+        return WndPreTranslateMessage((CWnd*)p, pMsg);
     }
 
     internal static unsafe AFX_MSGMAP* PageToolBarGetMessageMap(CPageToolBar* p)
     {
-        return bvv();
+        return PageToolBarGetThisMessageMap();
     }
 
     internal static unsafe int PageToolBarWindowProc(CPageToolBar* p, uint message, uint wParam, int lParam)
     {
-        return edz((CControlBar*)p, message, wParam, lParam);
+        return ControlBarWindowProc((CControlBar*)p, message, wParam, lParam);
     }
 
     internal static unsafe CRuntimeClass* GenericEditGetBaseClass()
@@ -617,7 +617,7 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* GenericEditGetMessageMap(CGenericEdit* p)
     {
-        return bwg();
+        return GenericEditGetThisMessageMap();
     }
 
     internal static unsafe void GenericEditOnKeyDown(CGenericEdit* p, uint nChar, uint nRepCnt, uint nFlags)
@@ -632,7 +632,7 @@ internal partial class Module1
         }
         else
         {
-            ega((CWnd*)p);
+            WndDefault((CWnd*)p);
         }
     }
 
@@ -675,7 +675,7 @@ internal partial class Module1
             return -1;
         }
 
-        dotPos = eda(strValue, '.', 0);
+        dotPos = StringFind(strValue, '.', 0);
         if (dotPos == -1)
         {
             return 0;
@@ -684,18 +684,18 @@ internal partial class Module1
         index = dotPos;
         // The scan starts at the dot itself, which is not a digit, so "12.345" gives 3. Digits
         // before the dot are never counted.
-        if (dotPos < ede((ATL.r*)strValue))
+        if (dotPos < SimpleStringGetLength((ATL.r*)strValue))
         {
             do
             {
-                if (isdigit(edi((ATL.r*)strValue, index)) != 0)
+                if (isdigit(SimpleStringGetAt((ATL.r*)strValue, index)) != 0)
                 {
                     count = count + 1;
                 }
 
                 index = index + 1;
             }
-            while (index < ede((ATL.r*)strValue));
+            while (index < SimpleStringGetLength((ATL.r*)strValue));
         }
 
         return count;
@@ -740,7 +740,7 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* SafePassEditGetMessageMap(CSafePassEdit* p)
     {
-        return bwz();
+        return SafePassEditGetThisMessageMap();
     }
 
     internal static unsafe CRuntimeClass* ComboBoxExToolTipGetBaseClass()
@@ -750,13 +750,13 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* ComboBoxExToolTipGetMessageMap(CComboBoxExToolTip* p)
     {
-        return bxh();
+        return ComboBoxExToolTipGetThisMessageMap();
     }
 
     internal static unsafe void ComboBoxExToolTipPreSubclassWindow(CComboBoxExToolTip* p)
     {
         efv((CWnd*)p, 1);
-        efx((CWnd*)p);
+        WndPreSubclassWindow((CWnd*)p);
     }
 
     internal static unsafe void HeaderInfoArraySetAtGrow(ab* p, int nIndex, CHeaderCtrlEx.tagHEADERINFO* newElement)
@@ -770,14 +770,14 @@ internal partial class Module1
         // 3-element array leaves it with 6 elements.
         if (nIndex >= *(int*)((nint)p + 8))
         {
-            bxm(p, nIndex + 1, -1);
+            HeaderInfoArraySetSize(p, nIndex + 1, -1);
         }
 
         // Each element is 8 bytes: an int is copied as is and the string at +4 is assigned through
         // its own copy routine rather than copied as raw bits.
         CHeaderCtrlEx.tagHEADERINFO* element = (CHeaderCtrlEx.tagHEADERINFO*)(nIndex * 8 + *(int*)((nint)p + 4));
         *(int*)element = *(int*)newElement;
-        eck((ATL.n*)((nint)element + 4), (ATL.n*)((nint)newElement + 4));
+        StringAssign((ATL.n*)((nint)element + 4), (ATL.n*)((nint)newElement + 4));
     }
 
     internal static unsafe void HeaderInfoArraySerialize(ab* p, CArchive* archive)
@@ -786,12 +786,12 @@ internal partial class Module1
         // load it is read back and the array is resized to it before the elements are filled in.
         if ((*(int*)((nint)archive + 24) & 1) == 0)
         {
-            edt(archive, (uint)(*(int*)((nint)p + 8)));
+            ArchiveWriteCount(archive, (uint)(*(int*)((nint)p + 8)));
         }
         else
         {
-            uint size = eds(archive);
-            bxm(p, (int)size, -1);
+            uint size = ArchiveReadCount(archive);
+            HeaderInfoArraySetSize(p, (int)size, -1);
         }
 
         SerializeHeaderInfoElements(archive, (CHeaderCtrlEx.tagHEADERINFO*)*(int*)((nint)p + 4), *(int*)((nint)p + 8));
@@ -827,7 +827,7 @@ internal partial class Module1
 
                 // Writing in chunks of at most 268435455 elements keeps chunk * 8 within a uint
                 // (268435455 * 8 = 2147483640), so the byte count never wraps.
-                edr(ar, (void*)element, chunk * 8u);
+                ArchiveWrite(ar, (void*)element, chunk * 8u);
                 remaining = remaining - chunk;
                 element = (CHeaderCtrlEx.tagHEADERINFO*)((int)(chunk * 8u) + (nint)element);
             }
@@ -850,7 +850,7 @@ internal partial class Module1
                 uint byteCount = chunk * 8u;
                 // A short read means the archive ended before nCount elements arrived; it is
                 // raised as an archive exception, not returned as a partial result.
-                if (edq(ar, (void*)element, byteCount) != byteCount)
+                if (ArchiveRead(ar, (void*)element, byteCount) != byteCount)
                 {
                     AfxThrowArchiveException(3, 0);
                     break;
@@ -868,12 +868,12 @@ internal partial class Module1
         CWnd* result;
         if (owner != 0u)
         {
-            result = eft(owner);
+            result = WndFromHandle(owner);
         }
         else
         {
             // Without an explicit owner, the parent window is used.
-            result = eft(GetParent(*(int*)((nint)p + 32)));
+            result = WndFromHandle(GetParent(*(int*)((nint)p + 32)));
         }
 
         return result;
@@ -909,7 +909,7 @@ internal partial class Module1
 
         // A null tooltip control detaches the current one; the tooltip that was set before is
         // returned.
-        return (CToolTipCtrl*)eft(SendMessageW(*(int*)((nint)p + 32), 4170u, 0u, tipWnd));
+        return (CToolTipCtrl*)WndFromHandle(SendMessageW(*(int*)((nint)p + 32), 4170u, 0u, tipWnd));
     }
 
     internal static unsafe int AppDataInitialize(CAppData* p)
@@ -941,19 +941,19 @@ internal partial class Module1
 
     internal static unsafe int AppDataGetFileName(CAppData* p, ATL.n* strFileName)
     {
-        eck(strFileName, (ATL.n*)((nint)p + 8));
+        StringAssign(strFileName, (ATL.n*)((nint)p + 8));
         return 1;
     }
 
     internal static unsafe int AppDataGetProduct(CAppData* p, ATL.n* strProduct)
     {
-        eck(strProduct, (ATL.n*)((nint)p + 12));
+        StringAssign(strProduct, (ATL.n*)((nint)p + 12));
         return 1;
     }
 
     internal static unsafe int AppDataGetResource(CAppData* p, ATL.n* strRes)
     {
-        eck(strRes, (ATL.n*)((nint)p + 20));
+        StringAssign(strRes, (ATL.n*)((nint)p + 20));
         return 1;
     }
 
@@ -973,23 +973,23 @@ internal partial class Module1
     {
         // A directory is stored only when the check on its text passes; otherwise the old value
         // stays.
-        if (dwd(eci((ATL.r*)strInitDir)) == 0)
+        if (dwd(SimpleStringGetString((ATL.r*)strInitDir)) == 0)
         {
             return 0;
         }
 
-        eck((ATL.n*)((nint)p + 40), strInitDir);
+        StringAssign((ATL.n*)((nint)p + 40), strInitDir);
         return 1;
     }
 
     internal static unsafe int AppDataSetExportDir(CAppData* p, ATL.n* strExportDir)
     {
-        if (dwd(eci((ATL.r*)strExportDir)) == 0)
+        if (dwd(SimpleStringGetString((ATL.r*)strExportDir)) == 0)
         {
             return 0;
         }
 
-        eck((ATL.n*)((nint)p + 44), strExportDir);
+        StringAssign((ATL.n*)((nint)p + 44), strExportDir);
         return 1;
     }
 
@@ -1053,13 +1053,13 @@ internal partial class Module1
 
     internal static unsafe int AppDataGetAutoExportDir(CAppData* p, ATL.n* strExportDir)
     {
-        eck(strExportDir, (ATL.n*)((nint)p + 92));
+        StringAssign(strExportDir, (ATL.n*)((nint)p + 92));
         return 1;
     }
 
     internal static unsafe int AppDataGetJobLogDir(CAppData* p, ATL.n* strJobLogDir)
     {
-        eck(strJobLogDir, (ATL.n*)((nint)p + 232));
+        StringAssign(strJobLogDir, (ATL.n*)((nint)p + 232));
         return 1;
     }
 
@@ -1068,12 +1068,12 @@ internal partial class Module1
         switch (*(int*)((nint)p + 100))
         {
             // Setting 0 defaults to 30 minutes (1800000 ms), but a positive value in seconds from
-            // dkd overrides it, e.g. 600 gives 600000 ms.
+            // GetIntervalSeconds overrides it, e.g. 600 gives 600000 ms.
             case 0:
             {
                 *(int*)uMillisecond = 1800000;
                 AfxGetModuleState();
-                int seconds = dkd();
+                int seconds = GetIntervalSeconds();
                 if (seconds > 0)
                 {
                     *(int*)uMillisecond = seconds * 1000;
@@ -1135,15 +1135,15 @@ internal partial class Module1
 
     internal static unsafe int AppDataGetLocale(CAppData* p, ATL.n* strLocal, int bNeutralCulture)
     {
-        eck(strLocal, (ATL.n*)((nint)p + 236));
+        StringAssign(strLocal, (ATL.n*)((nint)p + 236));
         if (bNeutralCulture == 1)
         {
             CultureInfo culture;
             void* buffer;
-            IntPtr localePtr = new IntPtr((void*)edh((ATL.r*)strLocal));
+            IntPtr localePtr = new IntPtr((void*)SimpleStringGetBuffer((ATL.r*)strLocal));
             string localeName = System.Runtime.InteropServices.Marshal.PtrToStringUni(localePtr);
             // The raw buffer must be released before the string is reassigned below.
-            edg((ATL.r*)strLocal, -1);
+            SimpleStringReleaseBuffer((ATL.r*)strLocal, -1);
             culture = new CultureInfo(localeName);
             // A specific culture such as "en-US" is replaced by its neutral parent "en". A name
             // that is already neutral is kept.
@@ -1155,7 +1155,7 @@ internal partial class Module1
             // The name is copied through global memory into the string, and the buffer is unlocked
             // and freed straight after the copy.
             buffer = (void*)System.Runtime.InteropServices.Marshal.StringToHGlobalUni(culture.Name);
-            eck(strLocal, (char*)GlobalLock(buffer));
+            StringAssign(strLocal, (char*)GlobalLock(buffer));
             GlobalUnlock(buffer);
             GlobalFree(buffer);
         }
@@ -1171,7 +1171,7 @@ internal partial class Module1
             return 1;
         }
 
-        bzu(p);
+        AppDataSave(p);
         return 1;
     }
 
@@ -1198,7 +1198,7 @@ internal partial class Module1
 
     internal static unsafe int TargetInfoGetLogPath(CTargetInfo* p, ATL.n* strLogPath)
     {
-        eck(strLogPath, (ATL.n*)((nint)p + 4));
+        StringAssign(strLogPath, (ATL.n*)((nint)p + 4));
         return 1;
     }
 
@@ -1209,7 +1209,7 @@ internal partial class Module1
             return 0;
         }
 
-        int index = cbs(p, pszMacAddr);
+        int index = TargetInfoStoreFindIndex(p, pszMacAddr);
         if (index >= 0)
         {
             // A found index past the array's end raises an invalid argument exception instead of
@@ -1217,7 +1217,7 @@ internal partial class Module1
             if (index < *(int*)((nint)p + 4 + 8))
             {
                 // Target records are 1344 bytes apart in the array's buffer.
-                cae(ti, index * 1344 + *(int*)((nint)p + 4 + 4));
+                TargetInfoAssign(ti, index * 1344 + *(int*)((nint)p + 4 + 4));
                 return 1;
             }
 
@@ -1235,7 +1235,7 @@ internal partial class Module1
             return 1;
         }
 
-        chs((CDataManager*)((nint)p + 48));
+        DataManagerStop((CDataManager*)((nint)p + 48));
         cer(p);
         *(int*)((nint)p + 3924) = 0;
         return 1;
@@ -1251,7 +1251,7 @@ internal partial class Module1
         CTargetManager* targets = (CTargetManager*)((nint)p + 4);
         // The stored list is emptied first, so the new array replaces the old targets rather than
         // adding to them.
-        cgn((z*)targets, 0, -1);
+        TargetInfoArraySetSize((z*)targets, 0, -1);
         int index = 0;
         int count = *(int*)((nint)pTargetInfoArray + 8);
         int offset = 0;
@@ -1265,7 +1265,7 @@ internal partial class Module1
                 break;
             }
 
-            cfo((z*)targets, *(int*)((nint)pTargetInfoArray + 4) + offset);
+            TargetInfoArrayAdd((z*)targets, *(int*)((nint)pTargetInfoArray + 4) + offset);
             index = index + 1;
             offset = offset + 1344;
             count = *(int*)((nint)pTargetInfoArray + 8);
@@ -1273,7 +1273,7 @@ internal partial class Module1
 
         cep(p, 0);
         int result;
-        if (cen(p, 0) != 0)
+        if (TargetManagerSelectTarget(p, 0) != 0)
         {
             result = 1;
         }
@@ -1304,9 +1304,9 @@ internal partial class Module1
             offset = offset + 1344;
         }
 
-        cgn((z*)((nint)p + 4), 0, -1);
-        cgn((z*)((nint)p + 24), 0, -1);
-        ceu(p, uint.MaxValue);
+        TargetInfoArraySetSize((z*)((nint)p + 4), 0, -1);
+        TargetInfoArraySetSize((z*)((nint)p + 24), 0, -1);
+        TargetManagerNotifyUpdate(p, uint.MaxValue);
         int result;
         if (chw((CDataManager*)((nint)p + 48)) != 0)
         {

@@ -1,10 +1,10 @@
 unsafe partial class Module1 {
     /// <summary>
     /// Subclasses the parent window; bda keeps the old procedure for chaining, so it must be set
-    /// before dpw runs.
+    /// before FileDialogParentWndProc runs.
     /// </summary>
-    internal static unsafe int dpv(CFileDialogEx* p) {
-        CWnd* parent = eft(GetParent(*(int*)((byte*)(p)+32)));
+    internal static unsafe int FileDialogExSubclassParent(CFileDialogEx* p) {
+        CWnd* parent = WndFromHandle(GetParent(*(int*)((byte*)(p)+32)));
         int parentHwnd;
         if (parent != null) {
             parentHwnd = *(int*)((byte*)(parent)+32);
@@ -25,7 +25,7 @@ unsafe partial class Module1 {
     /// Input, focus and menu messages count as activity that restarts the idle lock; every message
     /// is still passed to the old procedure.
     /// </summary>
-    internal static unsafe int dpw(HWND__* hWnd, uint message, uint wParam, int lParam) {
+    internal static unsafe int FileDialogParentWndProc(HWND__* hWnd, uint message, uint wParam, int lParam) {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState())+4);
         switch (message) {
         case 3:
@@ -39,7 +39,7 @@ unsafe partial class Module1 {
         case 515:
         case 516:
         case 518:
-            djh(app);
+            LogMngAppOnUserActivity(app);
             break;
         }
         return CallWindowProcW(bda, hWnd, message, wParam, lParam);

@@ -37,7 +37,7 @@ partial class Module1
     /// Reports the combined size of both target lists. For example, 3 in the first and 2 in the
     /// second gives 5. It fails without touching nCount when the targets are not ready.
     /// </summary>
-    unsafe internal static int ccg(CTargetManager* p, int* nCount)
+    unsafe internal static int TargetManagerGetTargetCount(CTargetManager* p, int* nCount)
     {
         if (*Field(p, TargetsReadyOffset) == 0) {
             return 0;
@@ -50,10 +50,10 @@ partial class Module1
     }
 
     /// <summary>
-    /// The count is always 2 whenever the targets are ready. This matches cck, which returns icons
+    /// The count is always 2 whenever the targets are ready. This matches TargetManagerGetTypeIcon, which returns icons
     /// only for types 0 and 1.
     /// </summary>
-    unsafe internal static int ccj(CTargetManager* p, int* nCount)
+    unsafe internal static int TargetManagerGetTypeIconCount(CTargetManager* p, int* nCount)
     {
         if (*Field(p, TargetsReadyOffset) == 0) {
             return 0;
@@ -67,7 +67,7 @@ partial class Module1
     /// Types above 4, including negatives after the unsigned cast, give null. Types 2 to 4 also
     /// give null, because only 0 and 1 have icons.
     /// </summary>
-    unsafe internal static HICON__* cck(CTargetManager* p, int nType)
+    unsafe internal static HICON__* TargetManagerGetTypeIcon(CTargetManager* p, int nType)
     {
         if (*Field(p, TargetsReadyOffset) == 0) {
             return null;
@@ -89,7 +89,7 @@ partial class Module1
     /// <summary>
     /// Reads the stored maximum without checking that the targets are ready.
     /// </summary>
-    unsafe internal static int ccl(CTargetManager* p, int* nMax)
+    unsafe internal static int TargetManagerGetLogMax(CTargetManager* p, int* nMax)
     {
         *nMax = *Field(p, LogMaxOffset);
         return 1;
@@ -99,10 +99,10 @@ partial class Module1
     /// The construction state is cleared before the data manager call runs, so it stays cleared
     /// even when that call fails.
     /// </summary>
-    unsafe internal static int ccn(CTargetManager* p, int nLogMaxOpe, int nLogVerCngOpe, long* pnMaxSize, int nExportRatio)
+    unsafe internal static int TargetManagerSetLogSettings(CTargetManager* p, int nLogMaxOpe, int nLogVerCngOpe, long* pnMaxSize, int nExportRatio)
     {
         *Field(p, ConstructionStateOffset) = 0;
-        return cjo(DataManager(p), nLogMaxOpe, nLogVerCngOpe, pnMaxSize, nExportRatio);
+        return DataManagerSetLogOperation(DataManager(p), nLogMaxOpe, nLogVerCngOpe, pnMaxSize, nExportRatio);
     }
 
     /// <summary>
@@ -131,7 +131,7 @@ partial class Module1
     /// Gives the current target index, or -1 when the targets are not ready or both lists are
     /// empty. Most queries below treat a negative result as "nothing selected" and fail.
     /// </summary>
-    unsafe internal static int ccu(CTargetManager* p)
+    unsafe internal static int TargetManagerGetCurrentTarget(CTargetManager* p)
     {
         int result;
 
@@ -155,7 +155,7 @@ partial class Module1
     /// selected and log index 0 is valid, it is set to the id of log 0. The result reflects only
     /// whether the selection succeeded.
     /// </summary>
-    unsafe internal static int ccv(CTargetManager* p, int nIndex)
+    unsafe internal static int TargetManagerSetCurrentTarget(CTargetManager* p, int nIndex)
     {
         if (*Field(p, TargetsReadyOffset) == 0) {
             return 0;
@@ -165,12 +165,12 @@ partial class Module1
         }
 
         *Field(p, CurrentLogIdOffset) = 0;
-        if (ccu(p) >= 0 && cek(p, 0) != 0) {
-            *Field(p, CurrentLogIdOffset) = (int)cjk(DataManager(p), 0);
+        if (TargetManagerGetCurrentTarget(p) >= 0 && TargetManagerIsValidLogIndex(p, 0) != 0) {
+            *Field(p, CurrentLogIdOffset) = (int)DataManagerGetLogId(DataManager(p), 0);
         }
 
         int selected;
-        if (cen(p, nIndex) == 0) {
+        if (TargetManagerSelectTarget(p, nIndex) == 0) {
             selected = 0;
         }
         else {
@@ -191,7 +191,7 @@ partial class Module1
     /// the data manager, and the main window is told to refresh with notice 1010 if it still
     /// exists.
     /// </summary>
-    unsafe internal static int ccz(CTargetManager* p, int nLogID)
+    unsafe internal static int TargetManagerSetCurrentLogId(CTargetManager* p, int nLogID)
     {
         int result;
         if (nLogID < 0) {
@@ -209,7 +209,7 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static int cda(CTargetManager* p)
+    unsafe internal static int TargetManagerGetCurrentLogId(CTargetManager* p)
     {
         int logId = *Field(p, CurrentLogIdOffset);
         return logId;
@@ -218,19 +218,19 @@ partial class Module1
     /// <summary>
     /// Keeps only the low 16 bits of the current log id. For example, 0x00012345 gives 0x2345.
     /// </summary>
-    unsafe internal static int cdb(CTargetManager* p)
+    unsafe internal static int TargetManagerGetCurrentLogIdLowWord(CTargetManager* p)
     {
         return *Field(p, CurrentLogIdOffset) & 65535;
     }
 
-    unsafe internal static int cdd(CTargetManager* p, CTargetInfo* objTargetInfo)
+    unsafe internal static int TargetManagerGetCurrentTargetInfo(CTargetManager* p, CTargetInfo* objTargetInfo)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int found = cel(p, *Field(p, CurrentTargetOffset), objTargetInfo);
+            int found = TargetManagerGetTargetInfo(p, *Field(p, CurrentTargetOffset), objTargetInfo);
             int success;
             if (found == 0) {
                 success = 0;
@@ -248,14 +248,14 @@ partial class Module1
     /// The stored record is written back, and notice 1009 goes to the main window only when the
     /// store reports success.
     /// </summary>
-    unsafe internal static int cde(CTargetManager* p, CTargetInfo* objTargetInfo)
+    unsafe internal static int TargetManagerSetCurrentTargetInfo(CTargetManager* p, CTargetInfo* objTargetInfo)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int stored = cbz(p, *Field(p, CurrentTargetOffset), objTargetInfo);
+            int stored = TargetManagerSetTargetInfo(p, *Field(p, CurrentTargetOffset), objTargetInfo);
             if (stored == 0) {
                 result = 0;
             }
@@ -269,14 +269,14 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static int cdf(CTargetManager* p, int* nCount)
+    unsafe internal static int TargetManagerGetLogTypeCount(CTargetManager* p, int* nCount)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int count = chx(DataManager(p));
+            int count = DataManagerGetLogTypeCount(DataManager(p));
             *nCount = count;
             result = 1;
         }
@@ -287,12 +287,12 @@ partial class Module1
     /// A log type index is valid only in the range 0 to typeCount - 1. With no target selected,
     /// typeCount is 0, so every type is rejected.
     /// </summary>
-    unsafe internal static int ccf(CTargetManager* p, int nLogType, ATL.n* strName)
+    unsafe internal static int TargetManagerGetLogTypeName(CTargetManager* p, int nLogType, ATL.n* strName)
     {
         int typeCount;
         int result;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
@@ -301,19 +301,19 @@ partial class Module1
             result = 0;
         }
         else {
-            result = chy(DataManager(p), nLogType, strName, 0, 0, 0);
+            result = DataManagerGetLogTypeName(DataManager(p), nLogType, strName, 0, 0, 0);
         }
         return result;
     }
 
     /// <summary>
-    /// Same check as ccf, but the final flag asks the data manager for the menu form of the name.
+    /// Same check as TargetManagerGetLogTypeName, but the final flag asks the data manager for the menu form of the name.
     /// </summary>
-    unsafe internal static int cdg(CTargetManager* p, int nLogType, ATL.n* strMenu, int bMenuString)
+    unsafe internal static int TargetManagerGetLogTypeMenuString(CTargetManager* p, int nLogType, ATL.n* strMenu, int bMenuString)
     {
         int typeCount;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
@@ -324,16 +324,16 @@ partial class Module1
             result = 0;
         }
         else {
-            result = chy(DataManager(p), nLogType, strMenu, bMenuString, 0, 1);
+            result = DataManagerGetLogTypeName(DataManager(p), nLogType, strMenu, bMenuString, 0, 1);
         }
         return result;
     }
 
-    unsafe internal static int cdh(CTargetManager* p, int nLogType, int* tmFrom, int* tmTo)
+    unsafe internal static int TargetManagerGetLogTypePeriod(CTargetManager* p, int nLogType, int* tmFrom, int* tmTo)
     {
         int typeCount;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
@@ -344,7 +344,7 @@ partial class Module1
             result = 0;
         }
         else {
-            int found = chz(DataManager(p), nLogType, tmFrom, tmTo);
+            int found = DataManagerGetLogTypePeriod(DataManager(p), nLogType, tmFrom, tmTo);
             if (found == 0) {
                 result = 0;
             }
@@ -355,11 +355,11 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static HICON__* cdi(CTargetManager* p, int nLogType)
+    unsafe internal static HICON__* TargetManagerGetLogTypeIcon(CTargetManager* p, int nLogType)
     {
         int typeCount;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
@@ -370,16 +370,16 @@ partial class Module1
             result = null;
         }
         else {
-            result = cib(DataManager(p), nLogType);
+            result = DataManagerGetLogTypeIcon(DataManager(p), nLogType);
         }
         return result;
     }
 
-    unsafe internal static int cdj(CTargetManager* p, int nLogType, int* nCount)
+    unsafe internal static int TargetManagerGetLogItemCount(CTargetManager* p, int nLogType, int* nCount)
     {
         int typeCount;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
@@ -390,7 +390,7 @@ partial class Module1
             result = 0;
         }
         else {
-            int itemCount = cie(DataManager(p), nLogType);
+            int itemCount = DataManagerGetLogItemCount(DataManager(p), nLogType);
             *nCount = itemCount;
             result = 1;
         }
@@ -400,19 +400,19 @@ partial class Module1
     /// <summary>
     /// The item id must also be valid for this specific log type, not just for any type.
     /// </summary>
-    unsafe internal static int cdk(CTargetManager* p, int nLogType, int nLogItemID, ATL.n* strName, int bAccel)
+    unsafe internal static int TargetManagerGetLogItemName(CTargetManager* p, int nLogType, int nLogItemID, ATL.n* strName, int bAccel)
     {
         int typeCount;
-        if (ccu(p) >= 0) {
-            typeCount = chx(DataManager(p));
+        if (TargetManagerGetCurrentTarget(p) >= 0) {
+            typeCount = DataManagerGetLogTypeCount(DataManager(p));
         }
         else {
             typeCount = 0;
         }
 
         int result;
-        if (nLogType >= 0 && nLogType < typeCount && cej(p, nLogItemID, nLogType) != 0) {
-            result = cif(DataManager(p), nLogType, nLogItemID, strName, bAccel);
+        if (nLogType >= 0 && nLogType < typeCount && TargetManagerIsValidLogItemId(p, nLogItemID, nLogType) != 0) {
+            result = DataManagerGetLogItemName(DataManager(p), nLogType, nLogItemID, strName, bAccel);
         }
         else {
             result = 0;
@@ -424,7 +424,7 @@ partial class Module1
     unsafe internal static int cdp(CTargetManager* p, int* nCount)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
@@ -436,7 +436,7 @@ partial class Module1
     unsafe internal static int cdq(CTargetManager* p, int* nCount)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
@@ -447,14 +447,14 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static int cdr(CTargetManager* p, int* nCount)
+    unsafe internal static int TargetManagerGetRecordCount(CTargetManager* p, int* nCount)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int count = ciy(DataManager(p));
+            int count = DataManagerGetTotalLogCount(DataManager(p));
             *nCount = count;
             result = 1;
         }
@@ -465,22 +465,22 @@ partial class Module1
     /// A null output pointer is rejected before anything else. The item id is checked against all
     /// types, using -1 as the type.
     /// </summary>
-    unsafe internal static int cds(CTargetManager* p, int nLogIndex, int nLogItemID, char** ppszString)
+    unsafe internal static int TargetManagerGetLogItemString(CTargetManager* p, int nLogIndex, int nLogItemID, char** ppszString)
     {
         int result;
         if (ppszString == null) {
             result = 0;
         }
         else {
-            if (ccu(p) < 0) {
+            if (TargetManagerGetCurrentTarget(p) < 0) {
                 result = 0;
             }
             else {
-                if (cek(p, nLogIndex) == 0 || cej(p, nLogItemID, -1) == 0) {
+                if (TargetManagerIsValidLogIndex(p, nLogIndex) == 0 || TargetManagerIsValidLogItemId(p, nLogItemID, -1) == 0) {
                     result = 0;
                 }
                 else {
-                    result = cjj(DataManager(p), nLogIndex, nLogItemID, ppszString);
+                    result = DataManagerGetLogItemString(DataManager(p), nLogIndex, nLogItemID, ppszString);
                 }
             }
         }
@@ -489,12 +489,12 @@ partial class Module1
     }
 
     /// <summary>
-    /// Returns success without checking that a target is selected, unlike cdv, which does check
+    /// Returns success without checking that a target is selected, unlike TargetManagerGetStatusIcon, which does check
     /// before indexing icons.
     /// </summary>
-    unsafe internal static int cdu(CTargetManager* p, int* nCount)
+    unsafe internal static int TargetManagerGetStatusIconCount(CTargetManager* p, int* nCount)
     {
-        int count = cjg(DataManager(p));
+        int count = DataManagerGetIconCount(DataManager(p));
         *nCount = count;
         return 1;
     }
@@ -502,16 +502,16 @@ partial class Module1
     /// <summary>
     /// The icon index must lie in the range 0 to iconCount - 1. Otherwise null is returned.
     /// </summary>
-    unsafe internal static HICON__* cdv(CTargetManager* p, int nIconIndex)
+    unsafe internal static HICON__* TargetManagerGetStatusIcon(CTargetManager* p, int nIconIndex)
     {
         HICON__* result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = null;
         }
         else {
-            int iconCount = cjg(DataManager(p));
+            int iconCount = DataManagerGetIconCount(DataManager(p));
             if (nIconIndex >= 0 && nIconIndex < iconCount) {
-                result = cjh(DataManager(p), nIconIndex);
+                result = DataManagerGetStatusIcon(DataManager(p), nIconIndex);
             }
             else {
                 result = null;
@@ -523,10 +523,10 @@ partial class Module1
     /// <summary>
     /// A null status string is rejected before the data manager is asked for an icon index.
     /// </summary>
-    unsafe internal static int cdw(CTargetManager* p, sbyte* pszStaus, int* nIconIndex)
+    unsafe internal static int TargetManagerGetStatusIconIndex(CTargetManager* p, sbyte* pszStaus, int* nIconIndex)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
@@ -534,7 +534,7 @@ partial class Module1
                 result = 0;
             }
             else {
-                int iconIndex = cji(DataManager(p), pszStaus);
+                int iconIndex = DataManagerGetStatusIconIndex(DataManager(p), pszStaus);
                 *nIconIndex = iconIndex;
                 result = 1;
             }
@@ -542,18 +542,18 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static int cdx(CTargetManager* p, int nLogIndex, int* nLogID)
+    unsafe internal static int TargetManagerGetLogId(CTargetManager* p, int nLogIndex, int* nLogID)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            if (cek(p, nLogIndex) == 0) {
+            if (TargetManagerIsValidLogIndex(p, nLogIndex) == 0) {
                 result = 0;
             }
             else {
-                int logId = (int)cjk(DataManager(p), nLogIndex);
+                int logId = (int)DataManagerGetLogId(DataManager(p), nLogIndex);
                 *nLogID = logId;
                 result = 1;
             }
@@ -561,18 +561,18 @@ partial class Module1
         return result;
     }
 
-    unsafe internal static int cdy(CTargetManager* p, int nLogIndex, int* nIndent)
+    unsafe internal static int TargetManagerGetLogIndent(CTargetManager* p, int nLogIndex, int* nIndent)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            if (cek(p, nLogIndex) == 0) {
+            if (TargetManagerIsValidLogIndex(p, nLogIndex) == 0) {
                 result = 0;
             }
             else {
-                int indent = cjl(DataManager(p), nLogIndex);
+                int indent = DataManagerGetLogIndent(DataManager(p), nLogIndex);
                 *nIndent = indent;
                 result = 1;
             }
@@ -585,14 +585,14 @@ partial class Module1
         return chu(DataManager(p));
     }
 
-    unsafe internal static int ced(CTargetManager* p, int* nPageNo)
+    unsafe internal static int TargetManagerGetPageNo(CTargetManager* p, int* nPageNo)
     {
         int result;
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int pageNo = cjb(DataManager(p));
+            int pageNo = DataManagerGetPageNo(DataManager(p));
             *nPageNo = pageNo;
             result = 1;
         }
@@ -603,15 +603,15 @@ partial class Module1
     /// The total is written even when it is zero, but the call returns success only when it is
     /// positive.
     /// </summary>
-    unsafe internal static int cef(CTargetManager* p, int* nTotal)
+    unsafe internal static int TargetManagerGetPageCount(CTargetManager* p, int* nTotal)
     {
         int result;
 
-        if (ccu(p) < 0) {
+        if (TargetManagerGetCurrentTarget(p) < 0) {
             result = 0;
         }
         else {
-            int total = ciz(DataManager(p));
+            int total = DataManagerGetPageCount(DataManager(p));
             *nTotal = total;
             if (total > 0) {
                 result = 1;
@@ -629,7 +629,7 @@ partial class Module1
     /// For example, with counts 3 and 2, index 4 is second-array entry 1. The record is copied out
     /// into objTargetInfo.
     /// </summary>
-    unsafe internal static int cel(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
+    unsafe internal static int TargetManagerGetTargetInfo(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
     {
         if (nIndex < 0) {
             return 0;
@@ -640,7 +640,7 @@ partial class Module1
         }
         if (nIndex < firstCount) {
             if (nIndex < *Field(p, FirstTargetsCountOffset)) {
-                cae(objTargetInfo, (CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)));
+                TargetInfoAssign(objTargetInfo, (CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)));
                 return 1;
             }
             AfxThrowInvalidArgException();
@@ -650,14 +650,14 @@ partial class Module1
             AfxThrowInvalidArgException();
             return 0;
         }
-        cae(objTargetInfo, (CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)));
+        TargetInfoAssign(objTargetInfo, (CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)));
         return 1;
     }
 
     /// <summary>
-    /// Mirror of cel that copies objTargetInfo into the stored record at the same combined index.
+    /// Mirror of TargetManagerGetTargetInfo that copies objTargetInfo into the stored record at the same combined index.
     /// </summary>
-    unsafe internal static int cbz(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
+    unsafe internal static int TargetManagerSetTargetInfo(CTargetManager* p, int nIndex, CTargetInfo* objTargetInfo)
     {
         if (nIndex < 0) {
             return 1;
@@ -668,7 +668,7 @@ partial class Module1
         }
         if (nIndex < firstCount) {
             if (nIndex < *Field(p, FirstTargetsCountOffset)) {
-                cae((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)), objTargetInfo);
+                TargetInfoAssign((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, FirstTargetsDataOffset)), objTargetInfo);
                 return 1;
             }
             AfxThrowInvalidArgException();
@@ -678,7 +678,7 @@ partial class Module1
             AfxThrowInvalidArgException();
             return 0;
         }
-        cae((CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)), objTargetInfo);
+        TargetInfoAssign((CTargetInfo*)(secondIndex * TargetInfoSize + *Field(p, SecondTargetsDataOffset)), objTargetInfo);
         return 1;
     }
 
@@ -688,7 +688,7 @@ partial class Module1
     /// and 0x08000000 gives 1014. Several bits set means several messages are sent. The call
     /// returns 1 even when no window exists.
     /// </summary>
-    unsafe internal static int ceu(CTargetManager* p, uint dwUpdateType)
+    unsafe internal static int TargetManagerNotifyUpdate(CTargetManager* p, uint dwUpdateType)
     {
         /* Check if HWND is valid */
         if (IsWindow(*Field(AfxGetMainWnd(), MainWndHandleOffset)) == 1) {
@@ -716,7 +716,7 @@ partial class Module1
     /// </summary>
     unsafe internal static int cez(uint uiID)
     {
-        dje(*Field(AfxGetModuleState(), 4), 15u, uiID | 131072u);
+        LogMngAppShowHelp(*Field(AfxGetModuleState(), 4), 15u, uiID | 131072u);
         return 1;
     }
 
@@ -725,18 +725,18 @@ partial class Module1
     /// written first. When it is set, the count is read and the array is resized to it before the
     /// raw elements are streamed, so the data pointer below is read only after the resize.
     /// </summary>
-    unsafe internal static void cff(v* p, CArchive* A_0)
+    unsafe internal static void IntArraySerialize(IntArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgf(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            IntArraySetSize(p, (int)count, -1);
         }
-        cgi(A_0, (int*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeIntElements(A_0, (int*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
@@ -744,7 +744,7 @@ partial class Module1
     /// nIndex 2 and nCount 3, the 5 elements from index 5 move to index 2 and the size becomes 7.
     /// Removing nothing only rechecks the bounds.
     /// </summary>
-    unsafe internal static void cfh(x* p, int nIndex, int nCount)
+    unsafe internal static void LogItemInfoArrayPtrArrayRemoveAt(x* p, int nIndex, int nCount)
     {
         int end = nIndex + nCount;
         if (nIndex >= 0 && nCount >= 0)
@@ -782,25 +782,25 @@ partial class Module1
         AfxThrowInvalidArgException();
     }
 
-    unsafe internal static void cfj(x* p, CArchive* A_0)
+    unsafe internal static void LogItemInfoArrayPtrArraySerialize(x* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgj(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            LogItemInfoArrayPtrArraySetSize(p, (int)count, -1);
         }
-        cgk(A_0, (ad**)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeLogItemInfoArrayPtrElements(A_0, (ad**)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
     /// The element stride is 8 bytes. An index out of range throws rather than returning null to
     /// the caller.
     /// </summary>
-    unsafe internal static tagUTIL_SORTINFO* cfk(y* p, int nIndex)
+    unsafe internal static tagUTIL_SORTINFO* SortInfoArrayElementAt(y* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -810,54 +810,54 @@ partial class Module1
         return null;
     }
 
-    unsafe internal static void cfn(y* p, CArchive* A_0)
+    unsafe internal static void SortInfoArraySerialize(y* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgl(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            SortInfoArraySetSize(p, (int)count, -1);
         }
-        cgm(A_0, (tagUTIL_SORTINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeSortInfoElements(A_0, (tagUTIL_SORTINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
     /// Appends a copy of newElement and returns its index, which is the old size. The array grows
     /// by one before the copy, so the slot exists.
     /// </summary>
-    unsafe internal static int cfo(z* p, CTargetInfo* newElement)
+    unsafe internal static int TargetInfoArrayAdd(z* p, CTargetInfo* newElement)
     {
         int nSize = *Field(p, ArraySizeOffset);
         if (nSize < 0)
         {
             AfxThrowInvalidArgException();
         }
-        cgn(p, nSize + 1, -1);
-        cae((CTargetInfo*)(nSize * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
+        TargetInfoArraySetSize(p, nSize + 1, -1);
+        TargetInfoAssign((CTargetInfo*)(nSize * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
         return nSize;
     }
 
-    unsafe internal static void cfr(z* p, CArchive* A_0)
+    unsafe internal static void TargetInfoArraySerialize(z* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgn(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            TargetInfoArraySetSize(p, (int)count, -1);
         }
-        cgq(A_0, (CTargetInfo*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeTargetInfoElements(A_0, (CTargetInfo*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
     /// The element stride is 20 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static tagUTIL_LOGITEMINFO* cfs(ad* p, int nIndex)
+    unsafe internal static tagUTIL_LOGITEMINFO* LogItemInfoArrayElementAt(ad* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -867,38 +867,38 @@ partial class Module1
         return null;
     }
 
-    unsafe internal static void cfw(ad* p, CArchive* A_0)
+    unsafe internal static void LogItemInfoArraySerialize(ad* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgr(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            LogItemInfoArraySetSize(p, (int)count, -1);
         }
-        cgs(A_0, (tagUTIL_LOGITEMINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeLogItemInfoElements(A_0, (tagUTIL_LOGITEMINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
-    unsafe internal static void cfy(dv* p, CArchive* A_0)
+    unsafe internal static void LogTypeInfoArraySerialize(dv* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
-            edt(A_0, (uint)*Field(p, ArraySizeOffset));
+            ArchiveWriteCount(A_0, (uint)*Field(p, ArraySizeOffset));
         }
         else
         {
-            uint count = eds(A_0);
-            cgt(p, (int)count, -1);
+            uint count = ArchiveReadCount(A_0);
+            LogTypeInfoArraySetSize(p, (int)count, -1);
         }
-        cgv(A_0, (tagUTIL_LOGTYPEINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeLogTypeInfoElements(A_0, (tagUTIL_LOGTYPEINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
     /// The element stride is 4 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static int* cgg(v* p, int nIndex)
+    unsafe internal static int* IntArrayElementAt(IntArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -913,7 +913,7 @@ partial class Module1
     /// to stream, so (null, 0) is accepted. On load, a short read raises an archive exception
     /// instead of leaving a partly filled array.
     /// </summary>
-    unsafe internal static void cgi(CArchive* ar, int* pElements, int nCount)
+    unsafe internal static void SerializeIntElements(CArchive* ar, int* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -935,7 +935,7 @@ partial class Module1
                         chunk = 536870911u;
                     else
                         chunk = remaining;
-                    edr(ar, ptr, chunk * 4u);
+                    ArchiveWrite(ar, ptr, chunk * 4u);
                     remaining -= chunk;
                     ptr = (int*)((byte*)ptr + chunk * 4u);
                 }
@@ -956,7 +956,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 4u;
-                    if (edq(ar, ptr, bytes) != bytes)
+                    if (ArchiveRead(ar, ptr, bytes) != bytes)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -969,7 +969,7 @@ partial class Module1
         }
     }
 
-    unsafe internal static void cgk(CArchive* ar, ad** pElements, int nCount)
+    unsafe internal static void SerializeLogItemInfoArrayPtrElements(CArchive* ar, ad** pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -988,7 +988,7 @@ partial class Module1
                         chunk = 536870911u;
                     else
                         chunk = remaining;
-                    edr(ar, ptr, chunk * 4u);
+                    ArchiveWrite(ar, ptr, chunk * 4u);
                     remaining -= chunk;
                     ptr = (ad**)((byte*)ptr + chunk * 4u);
                 }
@@ -1009,7 +1009,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 4u;
-                    if (edq(ar, ptr, bytes) != bytes)
+                    if (ArchiveRead(ar, ptr, bytes) != bytes)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -1023,7 +1023,7 @@ partial class Module1
     }
 
 
-    unsafe internal static void cgm(CArchive* ar, tagUTIL_SORTINFO* pElements, int nCount)
+    unsafe internal static void SerializeSortInfoElements(CArchive* ar, tagUTIL_SORTINFO* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -1044,7 +1044,7 @@ partial class Module1
                         chunk = 268435455u;
                     else
                         chunk = remaining;
-                    edr(ar, ptr, chunk * 8u);
+                    ArchiveWrite(ar, ptr, chunk * 8u);
                     remaining -= chunk;
                     ptr = (tagUTIL_SORTINFO*)((byte*)ptr + chunk * 8u);
                 }
@@ -1065,7 +1065,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 8u;
-                    if (edq(ar, ptr, bytes) != bytes)
+                    if (ArchiveRead(ar, ptr, bytes) != bytes)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -1081,7 +1081,7 @@ partial class Module1
     /// <summary>
     /// The element stride is TargetInfoSize, which is 1344 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static CTargetInfo* cgo(z* p, int nIndex)
+    unsafe internal static CTargetInfo* TargetInfoArrayElementAt(z* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -1095,7 +1095,7 @@ partial class Module1
     /// Writing past the end grows the array to nIndex + 1 first. Writing inside it overwrites the
     /// record in place.
     /// </summary>
-    unsafe internal static void cgp(z* p, int nIndex, CTargetInfo* newElement)
+    unsafe internal static void TargetInfoArraySetAtGrow(z* p, int nIndex, CTargetInfo* newElement)
     {
         if (nIndex < 0)
         {
@@ -1103,12 +1103,12 @@ partial class Module1
         }
         if (nIndex >= *Field(p, ArraySizeOffset))
         {
-            cgn(p, nIndex + 1, -1);
+            TargetInfoArraySetSize(p, nIndex + 1, -1);
         }
-        cae((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
+        TargetInfoAssign((CTargetInfo*)(nIndex * TargetInfoSize + *Field(p, ArrayDataOffset)), newElement);
     }
 
-    unsafe internal static void cgq(CArchive* ar, CTargetInfo* pElements, int nCount)
+    unsafe internal static void SerializeTargetInfoElements(CArchive* ar, CTargetInfo* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -1130,7 +1130,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 1344u;
-                    edr(ar, ptr, bytes);
+                    ArchiveWrite(ar, ptr, bytes);
                     remaining -= chunk;
                     ptr = (CTargetInfo*)((byte*)ptr + bytes);
                 }
@@ -1151,7 +1151,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint cxLen = chunk * 1344u;
-                    if (edq(ar, ptr, cxLen) != cxLen)
+                    if (ArchiveRead(ar, ptr, cxLen) != cxLen)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -1164,7 +1164,7 @@ partial class Module1
         }
     }
 
-    unsafe internal static void cgs(CArchive* ar, tagUTIL_LOGITEMINFO* pElements, int nCount)
+    unsafe internal static void SerializeLogItemInfoElements(CArchive* ar, tagUTIL_LOGITEMINFO* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -1186,7 +1186,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 20u;
-                    edr(ar, ptr, bytes);
+                    ArchiveWrite(ar, ptr, bytes);
                     remaining -= chunk;
                     ptr = (tagUTIL_LOGITEMINFO*)((byte*)ptr + bytes);
                 }
@@ -1207,7 +1207,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint cxLen = chunk * 20u;
-                    if (edq(ar, ptr, cxLen) != cxLen)
+                    if (ArchiveRead(ar, ptr, cxLen) != cxLen)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -1223,7 +1223,7 @@ partial class Module1
     /// <summary>
     /// The element stride is 4128 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static tagUTIL_LOGTYPEINFO* cgu(dv* p, int nIndex)
+    unsafe internal static tagUTIL_LOGTYPEINFO* LogTypeInfoArrayElementAt(dv* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -1233,7 +1233,7 @@ partial class Module1
         return null;
     }
 
-    unsafe internal static void cgv(CArchive* ar, tagUTIL_LOGTYPEINFO* pElements, int nCount)
+    unsafe internal static void SerializeLogTypeInfoElements(CArchive* ar, tagUTIL_LOGTYPEINFO* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -1255,7 +1255,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint bytes = chunk * 4128u;
-                    edr(ar, ptr, bytes);
+                    ArchiveWrite(ar, ptr, bytes);
                     remaining -= chunk;
                     ptr = (tagUTIL_LOGTYPEINFO*)((byte*)ptr + bytes);
                 }
@@ -1276,7 +1276,7 @@ partial class Module1
                     else
                         chunk = remaining;
                     uint cxLen = chunk * 4128u;
-                    if (edq(ar, ptr, cxLen) != cxLen)
+                    if (ArchiveRead(ar, ptr, cxLen) != cxLen)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;

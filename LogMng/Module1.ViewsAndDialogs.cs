@@ -8,23 +8,23 @@ using System.Threading;
 internal partial class Module1
 {
     // CLogRecvDlg メッセージ ハンドラー
-    internal static unsafe AFX_MSGMAP* drj(CLogRecvDlg* p)
+    internal static unsafe AFX_MSGMAP* LogRecvDlgGetMessageMap(CLogRecvDlg* p)
     {
         return drk();
     }
 
-    internal static unsafe void drq(CLogRecvDlg* p, tagNMHDR* pNMHDR, int* pResult)
+    internal static unsafe void LogRecvDlgOnListItem(CLogRecvDlg* p, tagNMHDR* pNMHDR, int* pResult)
     {
         if (efm((CWnd*)((nint)p + 504L)) == 1)
         {
-            ac* receiveList = (ac*)((nint)p + 1476L);
+            ReceiveInfoArray* receiveList = (ReceiveInfoArray*)((nint)p + 1476L);
             // The item index at offset 12 of the notification must lie inside the receive list, or
             // an invalid-argument exception is thrown. Entries are 1324 bytes apart.
             if (*(int*)((nint)pNMHDR + 12L) >= 0 && *(int*)((nint)pNMHDR + 12L) < *(int*)((nint)receiveList + 8L))
             {
                 CReceiveInfo* cReceiveInfo = (CReceiveInfo*)(*(int*)((nint)receiveList + 4L) + *(int*)((nint)pNMHDR + 12L) * 1324);
                 // Copies the strings at offsets 12 and 16 of the chosen entry into two controls.
-                ecj((CWnd*)((nint)p + 388L), eci((ATL.r*)((nint)cReceiveInfo + 12L)));
+                WndSetWindowText((CWnd*)((nint)p + 388L), SimpleStringGetString((ATL.r*)((nint)cReceiveInfo + 12L)));
             }
             else
             {
@@ -33,7 +33,7 @@ internal partial class Module1
             if (*(int*)((nint)pNMHDR + 12L) >= 0 && *(int*)((nint)pNMHDR + 12L) < *(int*)((nint)receiveList + 8L))
             {
                 CReceiveInfo* cReceiveInfo2 = (CReceiveInfo*)(*(int*)((nint)receiveList + 4L) + *(int*)((nint)pNMHDR + 12L) * 1324);
-                ecj((CWnd*)((nint)p + 272L), eci((ATL.r*)((nint)cReceiveInfo2 + 16L)));
+                WndSetWindowText((CWnd*)((nint)p + 272L), SimpleStringGetString((ATL.r*)((nint)cReceiveInfo2 + 16L)));
             }
             else
             {
@@ -43,7 +43,7 @@ internal partial class Module1
         *pResult = 0;
     }
 
-    internal static unsafe int drs(CLogRecvDlg* p, int nDlgType, CTargetManager* pTargetMng, CDeviceManager* pDevMng, CAppData* pAppData, CTargetInfoStore* ptiStore)
+    internal static unsafe int LogRecvDlgCreate(CLogRecvDlg* p, int nDlgType, CTargetManager* pTargetMng, CDeviceManager* pDevMng, CAppData* pAppData, CTargetInfoStore* ptiStore)
     {
         // If any pointer is null, the method returns 0 without storing anything or creating the
         // dialog.
@@ -54,14 +54,14 @@ internal partial class Module1
             *(CDeviceManager**)((nint)p + 1456L) = pDevMng;
             *(CAppData**)((nint)p + 1464L) = pAppData;
             *(CTargetInfoStore**)((nint)p + 1460L) = ptiStore;
-            CWnd* desktopWindow = eft(GetDesktopWindow());
+            CWnd* desktopWindow = WndFromHandle(GetDesktopWindow());
             // Template 179 is created with the desktop window as parent.
             return bqp((CDialog*)p, 179, desktopWindow) != 0 ? 1 : 0;
         }
         return 0;
     }
 
-    internal static unsafe int drt(CLogRecvDlg* p, CTargetInfoArray* aTargetInfo)
+    internal static unsafe int LogRecvDlgSetTargets(CLogRecvDlg* p, CTargetInfoArray* aTargetInfo)
     {
         // An empty or negative count returns 0 before the target list is touched.
         if (*(int*)((nint)aTargetInfo + 8L) <= 0)
@@ -69,7 +69,7 @@ internal partial class Module1
             return 0;
         }
         CLogRecvDlg* targetList = (CLogRecvDlg*)((nint)p + 1496L);
-        cgn((z*)targetList, 0, -1);
+        TargetInfoArraySetSize((z*)targetList, 0, -1);
         int index = 0;
         int count = *(int*)((nint)aTargetInfo + 8L);
         if (0 < count)
@@ -81,7 +81,7 @@ internal partial class Module1
                 {
                     AfxThrowInvalidArgException();
                 }
-                cfo((z*)targetList, *(int*)((nint)aTargetInfo + 4L) + offset);
+                TargetInfoArrayAdd((z*)targetList, *(int*)((nint)aTargetInfo + 4L) + offset);
                 index++;
                 offset += 1344;
                 // The count is read again after each add. Entries are 1344 bytes apart.
@@ -114,14 +114,14 @@ internal partial class Module1
         return SendMessageW(*(HWND__**)((nint)p + 32L), 2004u, 4u, lParam) == 0 ? 1 : 0;
     }
 
-    internal static unsafe void dsr(CLogRecvDlg* p)
+    internal static unsafe void LogRecvDlgActivate(CLogRecvDlg* p)
     {
-        eig((CWnd*)p, 9);
+        WndShowWindow((CWnd*)p, 9);
         SetForegroundWindow(*(HWND__**)((nint)p + 32L));
-        eef((CWnd*)p);
+        WndSetFocus((CWnd*)p);
     }
 
-    internal static unsafe uint dss(void* pParam)
+    internal static unsafe uint LogRecvWaitThreadProc(void* pParam)
     {
         // When bfa is 1 the thread returns at once. It is reset to 0 only after the post path.
         if (bfa == 1)
@@ -162,24 +162,24 @@ internal partial class Module1
         return 0u;
     }
 
-    internal static unsafe void dsv(ac* p, CArchive* ar)
+    internal static unsafe void ReceiveInfoArraySerialize(ReceiveInfoArray* p, CArchive* ar)
     {
         // With bit 1 clear the element count is written first. With it set, the count is read and
-        // the array resized before dta fills it, so the archive holds the count and then the raw
+        // the array resized before SerializeReceiveInfoElements fills it, so the archive holds the count and then the raw
         // element bytes.
         if ((*(int*)((nint)ar + 24L) & 1) == 0)
         {
-            edt(ar, (uint)(*(int*)((nint)p + 8L)));
+            ArchiveWriteCount(ar, (uint)(*(int*)((nint)p + 8L)));
         }
         else
         {
-            uint count = eds(ar);
-            dsx(p, (int)count, -1);
+            uint count = ArchiveReadCount(ar);
+            ReceiveInfoArraySetSize(p, (int)count, -1);
         }
-        dta(ar, *(CReceiveInfo**)((nint)p + 4L), *(int*)((nint)p + 8L));
+        SerializeReceiveInfoElements(ar, *(CReceiveInfo**)((nint)p + 4L), *(int*)((nint)p + 8L));
     }
 
-    internal static unsafe CReceiveInfo* dsy(ac* p, int nIndex)
+    internal static unsafe CReceiveInfo* ReceiveInfoArrayElementAt(ReceiveInfoArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *(int*)((nint)p + 8L))
         {
@@ -191,7 +191,7 @@ internal partial class Module1
         return null;
     }
 
-    internal static unsafe void dsz(ac* p, int nIndex, CReceiveInfo* newElement)
+    internal static unsafe void ReceiveInfoArraySetAtGrow(ReceiveInfoArray* p, int nIndex, CReceiveInfo* newElement)
     {
         if (nIndex < 0)
         {
@@ -200,12 +200,12 @@ internal partial class Module1
         // Writing past the end first grows the array to nIndex + 1 elements.
         if (nIndex >= *(int*)((nint)p + 8L))
         {
-            dsx(p, nIndex + 1, -1);
+            ReceiveInfoArraySetSize(p, nIndex + 1, -1);
         }
-        dqp((CReceiveInfo*)(*(int*)((nint)p + 4L) + nIndex * 1324), newElement);
+        ReceiveInfoAssign((CReceiveInfo*)(*(int*)((nint)p + 4L) + nIndex * 1324), newElement);
     }
 
-    internal static unsafe void dta(CArchive* ar, CReceiveInfo* pElements, int nCount)
+    internal static unsafe void SerializeReceiveInfoElements(CArchive* ar, CReceiveInfo* pElements, int nCount)
     {
         // A null buffer is allowed only when the count is zero.
         if (nCount != 0 && pElements == null)
@@ -235,7 +235,7 @@ internal partial class Module1
                     }
                     uint chunkCount = (uint)chunk;
                     uint bytes = chunkCount * 1324u;
-                    edr(ar, current, bytes);
+                    ArchiveWrite(ar, current, bytes);
                     remaining -= chunkCount;
                     current = (CReceiveInfo*)((nint)current + (int)bytes);
                 }
@@ -263,7 +263,7 @@ internal partial class Module1
                     uint bytes = chunkCount * 1324u;
                     // A short read stops the loop. Any elements left over then raise an archive
                     // exception with code 3, rather than returning a partly filled array.
-                    if (edq(ar, current, bytes) != bytes)
+                    if (ArchiveRead(ar, current, bytes) != bytes)
                     {
                         break;
                     }
@@ -280,7 +280,7 @@ internal partial class Module1
     }
 
     // CSelectView メッセージ ハンドラー
-    internal static unsafe CObject* dtb()
+    internal static unsafe CObject* SelectViewCreateObject()
     {
         CSelectView* view = (CSelectView*)@new(716u);
         bool constructed = false;
@@ -289,7 +289,7 @@ internal partial class Module1
         {
             if (view != null)
             {
-                result = dtf(view);
+                result = SelectViewConstruct(view);
                 constructed = true;
             }
             else
@@ -302,7 +302,7 @@ internal partial class Module1
         {
             if (!constructed)
             {
-                // If dtf throws, constructed stays false and the 716-byte block is released by the
+                // If SelectViewConstruct throws, constructed stays false and the 716-byte block is released by the
                 // unwind delete. A failed allocation returns null.
                 ___CxxCallUnwindDelDtor((delegate*<void*, void>)(&bqt), (void*)view);
             }
@@ -310,17 +310,17 @@ internal partial class Module1
         return (CObject*)result;
     }
 
-    internal static unsafe CRuntimeClass* dtc()
+    internal static unsafe CRuntimeClass* SelectViewGetBaseClass()
     {
-        return dyd();
+        return BaseViewGetThisClass();
     }
 
-    internal static unsafe AFX_MSGMAP* dti(CSelectView* p)
+    internal static unsafe AFX_MSGMAP* SelectViewGetMessageMap(CSelectView* p)
     {
         return dtj();
     }
 
-    internal static unsafe void dtk(CSelectView* p, CDataExchange* pDX)
+    internal static unsafe void SelectViewDoDataExchange(CSelectView* p, CDataExchange* pDX)
     {
         DDX_Control(pDX, 1005, (CWnd*)((nint)p + 200L));
         DDX_Control(pDX, 1009, (CWnd*)((nint)p + 440L));
@@ -328,16 +328,16 @@ internal partial class Module1
         DDX_Control(pDX, 1007, (CWnd*)((nint)p + 324L));
     }
 
-    internal static unsafe int dtl(CSelectView* p, tagCREATESTRUCTW* cs)
+    internal static unsafe int SelectViewPreCreateWindow(CSelectView* p, tagCREATESTRUCTW* cs)
     {
-        return dyj((CBaseView*)p, cs);
+        return BaseViewPreCreateWindow((CBaseView*)p, cs);
     }
 
-    internal static unsafe void dtn(CSelectView* p, CView* pSender, int lHint, CObject* pHint)
+    internal static unsafe void SelectViewOnUpdate(CSelectView* p, CView* pSender, int lHint, CObject* pHint)
     {
     }
 
-    internal static unsafe int dto(CSelectView* p, uint dwEventID, uint wParam, int lParam)
+    internal static unsafe int SelectViewOnEvent(CSelectView* p, uint dwEventID, uint wParam, int lParam)
     {
         int result = 1;
         if (dwEventID <= 1007u)
@@ -347,8 +347,8 @@ internal partial class Module1
                 case 1007u:
                     return dtt(p);
                 case 1001u:
-                    eei((CWnd*)p, 1);
-                    dtr(p);
+                    WndEnableWindow((CWnd*)p, 1);
+                    SelectViewInitComboImages(p);
                     dtq(p);
                     dtt(p);
                     dtu(p);
@@ -363,7 +363,7 @@ internal partial class Module1
                     KillTimer(*(HWND__**)((nint)p + 32L), timerId);
                     *(int*)((nint)p + 688L) = 0;
                 }
-                dtv(p);
+                SelectViewClear(p);
             }
         }
         else if (dwEventID <= 1016u)
@@ -375,14 +375,14 @@ internal partial class Module1
                 dtu(p);
                 // The combo box and tree are enabled only while the current device index is 0 or
                 // more.
-                if (dau(doc) >= 0)
+                if (LogMngDocGetCurrentDevice(doc) >= 0)
                 {
-                    eei((CWnd*)((nint)p + 324L), 1);
-                    eei((CWnd*)((nint)p + 200L), 1);
+                    WndEnableWindow((CWnd*)((nint)p + 324L), 1);
+                    WndEnableWindow((CWnd*)((nint)p + 200L), 1);
                     return 1;
                 }
-                eei((CWnd*)((nint)p + 324L), 0);
-                eei((CWnd*)((nint)p + 200L), 0);
+                WndEnableWindow((CWnd*)((nint)p + 324L), 0);
+                WndEnableWindow((CWnd*)((nint)p + 200L), 0);
                 return 1;
             }
             switch (dwEventID)
@@ -402,9 +402,9 @@ internal partial class Module1
             }
             if (dwEventID == 1015u)
             {
-                eei((CWnd*)((nint)p + 200L), 0);
-                eei((CWnd*)((nint)p + 324L), 0);
-                dtv(p);
+                WndEnableWindow((CWnd*)((nint)p + 200L), 0);
+                WndEnableWindow((CWnd*)((nint)p + 324L), 0);
+                SelectViewClear(p);
             }
         }
         else
@@ -418,18 +418,18 @@ internal partial class Module1
                         // focused id at +712, then to the tree.
                         if (wParam != 0u)
                         {
-                            eef(efn((CWnd*)p, (int)wParam));
+                            WndSetFocus(WndGetDlgItem((CWnd*)p, (int)wParam));
                         }
                         else
                         {
                             uint lastFocusId = (uint)(*(int*)((nint)p + 712L));
                             if (lastFocusId > 0u)
                             {
-                                eef(efn((CWnd*)p, (int)lastFocusId));
+                                WndSetFocus(WndGetDlgItem((CWnd*)p, (int)lastFocusId));
                             }
                             else
                             {
-                                eef((CWnd*)((nint)p + 324L));
+                                WndSetFocus((CWnd*)((nint)p + 324L));
                             }
                         }
                     }
@@ -437,25 +437,25 @@ internal partial class Module1
                 case 2205u:
                     // Selects the parent of the current tree item with bUpdate 1. Nothing happens
                     // with no selection or at top level.
-                    _TREEITEM* selectedItem = dun((CTreeCtrl*)((nint)p + 324L));
+                    _TREEITEM* selectedItem = TreeCtrlGetSelectedItem((CTreeCtrl*)((nint)p + 324L));
                     if (selectedItem != null)
                     {
-                        _TREEITEM* parentItem = dum((CTreeCtrl*)((nint)p + 324L), selectedItem);
+                        _TREEITEM* parentItem = TreeCtrlGetParentItem((CTreeCtrl*)((nint)p + 324L), selectedItem);
                         if (parentItem != null)
                         {
-                            dui(p, parentItem, 1);
+                            SelectViewSelectItem(p, parentItem, 1);
                         }
                     }
                     break;
                 case 2206u:
-                    duh(p, (int)wParam);
+                    SelectViewSelectRootItem(p, (int)wParam);
                     break;
             }
         }
         return result;
     }
 
-    internal static unsafe int dtr(CSelectView* p)
+    internal static unsafe int SelectViewInitComboImages(CSelectView* p)
     {
         CLogMngDoc* doc = *(CLogMngDoc**)((nint)p + 116L);
         int count = dbe(doc);
@@ -476,11 +476,11 @@ internal partial class Module1
             }
             while (index < count);
         }
-        dul((CComboBoxEx*)((nint)p + 200L), (CImageList*)((nint)p + 672L));
+        ComboBoxExSetImageList((CComboBoxEx*)((nint)p + 200L), (CImageList*)((nint)p + 672L));
         return 1;
     }
 
-    internal static unsafe int dts(CSelectView* p)
+    internal static unsafe int SelectViewInitTreeImages(CSelectView* p)
     {
         CLogMngDoc* doc = *(CLogMngDoc**)((nint)p + 116L);
         int count = dbs(doc);
@@ -532,14 +532,14 @@ internal partial class Module1
             imageListHandle = *(_IMAGELIST**)((nint)imageList + 4L);
         }
         // TVM_SETIMAGELIST with wParam 0 sets the tree's normal image list.
-        efg(SendMessageW(*(HWND__**)((nint)p + 356L), 4361u, 0u, (int)imageListHandle));
+        ImageListFromHandle(SendMessageW(*(HWND__**)((nint)p + 356L), 4361u, 0u, (int)imageListHandle));
         return 1;
     }
 
-    internal static unsafe void dtv(CSelectView* p)
+    internal static unsafe void SelectViewClear(CSelectView* p)
     {
         // CB_RESETCONTENT empties the combo box, then TVM_DELETEITEM with TVI_ROOT removes every
-        // tree item. The flag at +708, which dui uses for bUpdate, is 0 during the delete and 1
+        // tree item. The flag at +708, which SelectViewSelectItem uses for bUpdate, is 0 during the delete and 1
         // after.
         SendMessageW(*(HWND__**)((nint)p + 232L), 331u, 0u, 0);
         *(int*)((nint)p + 708L) = 0;
@@ -547,54 +547,54 @@ internal partial class Module1
         *(int*)((nint)p + 708L) = 1;
     }
 
-    internal static unsafe void dtw(CSelectView* p)
+    internal static unsafe void SelectViewOnComboSelChange(CSelectView* p)
     {
         CLogMngDoc* doc = *(CLogMngDoc**)((nint)p + 116L);
         int selected = SendMessageW(*(HWND__**)((nint)p + 232L), 327u, 0u, 0);
         if (selected >= 0)
         {
-            int current = dau(doc);
+            int current = LogMngDocGetCurrentDevice(doc);
             // If the document rejects the new index, CB_SETCURSEL puts the combo box back on the
             // current one.
-            if (current != selected && dat(doc, selected) == 0)
+            if (current != selected && LogMngDocSetCurrentDevice(doc, selected) == 0)
             {
                 SendMessageW(*(HWND__**)((nint)p + 232L), 334u, (uint)current, 0);
             }
         }
     }
 
-    internal static unsafe void dud(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
+    internal static unsafe void SelectViewOnNotifySetFocus(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
     {
         dcp(*(CLogMngDoc**)((nint)p + 116L), 1);
         *(int*)((nint)p + 712L) = *(int*)((nint)pNMHDR + 4L);
         *pResult = 0;
     }
 
-    internal static unsafe void due(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
+    internal static unsafe void SelectViewOnNotifyKillFocus(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
     {
         dcp(*(CLogMngDoc**)((nint)p + 116L), 0);
         *pResult = 0;
     }
 
-    internal static unsafe void duf(CSelectView* p)
+    internal static unsafe void SelectViewOnComboSetFocus(CSelectView* p)
     {
         dcp(*(CLogMngDoc**)((nint)p + 116L), 1);
-        *(int*)((nint)p + 712L) = ees((CWnd*)((nint)p + 200L));
+        *(int*)((nint)p + 712L) = WndGetDlgCtrlID((CWnd*)((nint)p + 200L));
     }
 
-    internal static unsafe void dug(CSelectView* p)
+    internal static unsafe void SelectViewOnComboKillFocus(CSelectView* p)
     {
         dcp(*(CLogMngDoc**)((nint)p + 116L), 0);
     }
 
-    internal static unsafe int duh(CSelectView* p, int nRootIndex)
+    internal static unsafe int SelectViewSelectRootItem(CSelectView* p, int nRootIndex)
     {
         // Walks the top-level items (TVGN_ROOT, then TVGN_NEXT) until an item's data equals
         // nRootIndex. Returns 0 when none matches.
         _TREEITEM* item = (_TREEITEM*)SendMessageW(*(HWND__**)((nint)p + 356L), 4362u, 0u, 0);
         if (item != null)
         {
-            while ((int)emq((CTreeCtrl*)((nint)p + 324L), item) != nRootIndex)
+            while ((int)TreeCtrlGetItemData((CTreeCtrl*)((nint)p + 324L), item) != nRootIndex)
             {
                 item = (_TREEITEM*)SendMessageW(*(HWND__**)((nint)p + 356L), 4362u, 1u, (int)item);
                 if (item == null)
@@ -613,7 +613,7 @@ internal partial class Module1
         return 0;
     }
 
-    internal static unsafe int dui(CSelectView* p, _TREEITEM* hItem, int bUpdate)
+    internal static unsafe int SelectViewSelectItem(CSelectView* p, _TREEITEM* hItem, int bUpdate)
     {
         *(int*)((nint)p + 708L) = bUpdate;
         int result = SendMessageW(*(HWND__**)((nint)p + 356L), 4363u, 9u, (int)hItem);
@@ -621,14 +621,14 @@ internal partial class Module1
         return result;
     }
 
-    internal static unsafe int duj(CSelectView* p, tagMSG* pMsg)
+    internal static unsafe int SelectViewPreTranslateMessage(CSelectView* p, tagMSG* pMsg)
     {
         ekb((CWnd*)p, pMsg);
-        CWnd* focus = eft(GetFocus());
+        CWnd* focus = WndFromHandle(GetFocus());
         int focusId = 0;
         if (focus != null)
         {
-            focusId = ees(focus);
+            focusId = WndGetDlgCtrlID(focus);
         }
         // On WM_KEYDOWN with VK_TAB, Shift+Tab from control 1005 and Tab from control 1007 go to
         // the document with 101. This happens only when a device is current and dcc is at least 1;
@@ -636,7 +636,7 @@ internal partial class Module1
         if (*(int*)((nint)pMsg + 4L) == 256 && *(int*)((nint)pMsg + 8L) == 9)
         {
             CLogMngDoc* doc = *(CLogMngDoc**)((nint)p + 116L);
-            if (dau(doc) >= 0 && dcc(doc) >= 1)
+            if (LogMngDocGetCurrentDevice(doc) >= 0 && dcc(doc) >= 1)
             {
                 if (GetKeyState(16) < 0)
                 {
@@ -653,10 +653,10 @@ internal partial class Module1
                 }
             }
         }
-        return dyk((CBaseView*)p, pMsg);
+        return BaseViewPreTranslateMessage((CBaseView*)p, pMsg);
     }
 
-    internal static unsafe CImageList* dul(CComboBoxEx* p, CImageList* pImageList)
+    internal static unsafe CImageList* ComboBoxExSetImageList(CComboBoxEx* p, CImageList* pImageList)
     {
         _IMAGELIST* imageListHandle;
         if (pImageList == null)
@@ -667,15 +667,15 @@ internal partial class Module1
         {
             imageListHandle = *(_IMAGELIST**)((nint)pImageList + 4L);
         }
-        return efg(SendMessageW(*(HWND__**)((nint)p + 32L), 1026u, 0u, (int)imageListHandle));
+        return ImageListFromHandle(SendMessageW(*(HWND__**)((nint)p + 32L), 1026u, 0u, (int)imageListHandle));
     }
 
-    internal static unsafe _TREEITEM* dum(CTreeCtrl* p, _TREEITEM* hItem)
+    internal static unsafe _TREEITEM* TreeCtrlGetParentItem(CTreeCtrl* p, _TREEITEM* hItem)
     {
         return (_TREEITEM*)SendMessageW(*(HWND__**)((nint)p + 32L), 4362u, 3u, (int)hItem);
     }
 
-    internal static unsafe _TREEITEM* dun(CTreeCtrl* p)
+    internal static unsafe _TREEITEM* TreeCtrlGetSelectedItem(CTreeCtrl* p)
     {
         return (_TREEITEM*)SendMessageW(*(HWND__**)((nint)p + 32L), 4362u, 9u, 0);
     }
@@ -690,7 +690,7 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int dww(char* lpszSrc)
+    internal static unsafe int IsAsciiString(char* lpszSrc)
     {
         if (lpszSrc == null)
         {
@@ -709,7 +709,7 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int dwy(CWnd* pWnd, CStringArray* aString)
+    internal static unsafe int CopyStringsToClipboard(CWnd* pWnd, CStringArray* aString)
     {
         int result = 0;
         void* clipData = dxl(aString);
@@ -742,12 +742,12 @@ internal partial class Module1
         return result;
     }
 
-    internal static int dxg()
+    internal static int IsUserAdmin()
     {
         return IsUserAnAdmin();
     }
 
-    internal static unsafe int dxm(uint uID)
+    internal static unsafe int PostMainWndCommand(uint uID)
     {
         // WM_COMMAND is posted, so the command runs later on the main window's thread. The result
         // only tells whether the post succeeded.
@@ -758,7 +758,7 @@ internal partial class Module1
     {
     }
 
-    internal static unsafe int dxv(CSingleInstance* p, char* strUnique)
+    internal static unsafe int SingleInstanceCreate(CSingleInstance* p, char* strUnique)
     {
         void* mutex = CreateMutexW(null, 0, strUnique);
         // GetLastError must be read right after CreateMutexW. 183 is ERROR_ALREADY_EXISTS, and in
@@ -771,7 +771,7 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int dxw(CSingleInstance* p, char* lpszClassName, char* lpszWindow)
+    internal static unsafe int SingleInstanceActivateWindow(CSingleInstance* p, char* lpszClassName, char* lpszWindow)
     {
         HWND__* hWnd = FindWindowW(lpszClassName, lpszWindow);
         if (hWnd == null)
@@ -787,17 +787,17 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe CRuntimeClass* dyc()
+    internal static unsafe CRuntimeClass* BaseViewGetBaseClass()
     {
         return enk();
     }
 
-    internal static unsafe int dyj(CBaseView* p, tagCREATESTRUCTW* cs)
+    internal static unsafe int BaseViewPreCreateWindow(CBaseView* p, tagCREATESTRUCTW* cs)
     {
         return eng((CView*)p, cs) != 0 ? 1 : 0;
     }
 
-    internal static unsafe int dyk(CBaseView* p, tagMSG* pMsg)
+    internal static unsafe int BaseViewPreTranslateMessage(CBaseView* p, tagMSG* pMsg)
     {
         if (*(int*)((nint)p + 192L) != 0)
         {
@@ -822,92 +822,92 @@ internal partial class Module1
         {
             return 1;
         }
-        return enf((CFormView*)p, pMsg);
+        return FormViewPreTranslateMessage((CFormView*)p, pMsg);
     }
 
-    internal static unsafe AFX_MSGMAP* dyl(CBaseView* p)
+    internal static unsafe AFX_MSGMAP* BaseViewGetMessageMap(CBaseView* p)
     {
         return dym();
     }
 
-    internal static unsafe void dyn(CBaseView* p)
+    internal static unsafe void BaseViewOnHelp(CBaseView* p)
     {
-        dje(*(CLogMngApp**)((nint)AfxGetModuleState() + 4L), 15u, (uint)(*(int*)((nint)p + 196L) | 131072));
+        LogMngAppShowHelp(*(CLogMngApp**)((nint)AfxGetModuleState() + 4L), 15u, (uint)(*(int*)((nint)p + 196L) | 131072));
     }
 
-    internal static unsafe int dyp(CBaseView* p, uint dwEventID, uint wParam, int lParam)
+    internal static unsafe int BaseViewOnEvent(CBaseView* p, uint dwEventID, uint wParam, int lParam)
     {
         return 1;
     }
 
-    internal static unsafe CRuntimeClass* dyq()
+    internal static unsafe CRuntimeClass* BaseDialogGetBaseClass()
     {
         return eia();
     }
 
-    internal static unsafe AFX_MSGMAP* dyw(CBaseDialog* p)
+    internal static unsafe AFX_MSGMAP* BaseDialogGetMessageMap(CBaseDialog* p)
     {
         return dyx();
     }
 
-    internal static unsafe void dyy(CBaseDialog* p)
+    internal static unsafe void BaseDialogOnHelp(CBaseDialog* p)
     {
-        dje(*(CLogMngApp**)((nint)AfxGetModuleState() + 4L), 15u, (uint)(*(int*)((nint)p + 152L) | 131072));
+        LogMngAppShowHelp(*(CLogMngApp**)((nint)AfxGetModuleState() + 4L), 15u, (uint)(*(int*)((nint)p + 152L) | 131072));
     }
 
-    internal static unsafe int dza(CBaseDialog* p, uint dwEventID, uint wParam, int lParam)
+    internal static unsafe int BaseDialogOnEvent(CBaseDialog* p, uint dwEventID, uint wParam, int lParam)
     {
         return 1;
     }
 
-    internal static unsafe int dzc(CBaseDialog* p, uint message, uint wParam, int lParam)
+    internal static unsafe int BaseDialogWindowProc(CBaseDialog* p, uint message, uint wParam, int lParam)
     {
         CLogMngApp* app = *(CLogMngApp**)((nint)AfxGetModuleState() + 4L);
         // WM_MOVE and WM_SIZE notify the app only while this dialog is the active window.
         if (message == 3u || message == 5u)
         {
-            CWnd* activeWindow = eft(GetActiveWindow());
+            CWnd* activeWindow = WndFromHandle(GetActiveWindow());
             if ((nint)activeWindow == (nint)p)
             {
-                djh(app);
+                LogMngAppOnUserActivity(app);
             }
         }
-        return eli((CWnd*)p, message, wParam, lParam);
+        return WndWindowProc((CWnd*)p, message, wParam, lParam);
     }
 
-    internal static unsafe CRuntimeClass* dzd()
+    internal static unsafe CRuntimeClass* WaitAnimateDlgGetBaseClass()
     {
-        return dyr();
+        return BaseDialogGetThisClass();
     }
 
-    internal static unsafe void dzi(CWaitAnimateDlg* p, CDataExchange* pDX)
+    internal static unsafe void WaitAnimateDlgDoDataExchange(CWaitAnimateDlg* p, CDataExchange* pDX)
     {
         DDX_Control(pDX, 1053, (CWnd*)((nint)p + 180L));
         DDX_Control(pDX, 2, (CWnd*)((nint)p + 296L));
         DDX_Control(pDX, 1052, (CWnd*)((nint)p + 412L));
     }
 
-    internal static unsafe AFX_MSGMAP* dzj(CWaitAnimateDlg* p)
+    internal static unsafe AFX_MSGMAP* WaitAnimateDlgGetMessageMap(CWaitAnimateDlg* p)
     {
         return dzk();
     }
 
-    internal static unsafe void dzm(CWaitAnimateDlg* p)
+    internal static unsafe void WaitAnimateDlgClose(CWaitAnimateDlg* p)
     {
         // ACM_STOP and then ACM_CLOSE release the clip before the dialog is destroyed.
         SendMessageW(*(HWND__**)((nint)p + 444L), 1126u, 0u, 0);
         SendMessageW(*(HWND__**)((nint)p + 444L), 1127u, 0u, 0);
-        efr((CWnd*)p);
+        WndDestroyWindow((CWnd*)p);
     }
 
-    internal static unsafe void dzn(CWaitAnimateDlg* p)
+    internal static unsafe void WaitAnimateDlgOnCancel(CWaitAnimateDlg* p)
     {
-        // The cancel button is disabled after use, and the flag at +164 is the value dzo returns.
-        eei((CWnd*)((nint)p + 296L), 0);
+        // The cancel button is disabled after use, and the flag at +164 is the value WaitAnimateDlgIsCanceled returns.
+        WndEnableWindow((CWnd*)((nint)p + 296L), 0);
         *(int*)((nint)p + 164L) = 1;
     }
 
-    internal static unsafe int dzo(CWaitAnimateDlg* p)
+    internal static unsafe int WaitAnimateDlgIsCanceled(CWaitAnimateDlg* p)
     {
         dzt(p);
         if (IsWindowVisible(*(HWND__**)((nint)p + 32L)) == 0)
@@ -921,23 +921,23 @@ internal partial class Module1
     /// Only a hidden dialog is restarted. Calls made while it is visible keep the first delay and
     /// start time.
     /// </summary>
-    internal static unsafe int dzp(CWaitAnimateDlg* p, uint dwMilliSec)
+    internal static unsafe int WaitAnimateDlgStart(CWaitAnimateDlg* p, uint dwMilliSec)
     {
         if (IsWindowVisible(*(HWND__**)((nint)p + 32L)) != 1)
         {
             *(int*)((nint)p + 160L) = (int)dwMilliSec;
             *(int*)((nint)p + 156L) = (int)GetTickCount();
-            eei(*(CWnd**)((nint)p + 176L), 0);
-            eei((CWnd*)p, 1);
+            WndEnableWindow(*(CWnd**)((nint)p + 176L), 0);
+            WndEnableWindow((CWnd*)p, 1);
             emn((CWnd*)p, *(CWnd**)((nint)p + 176L));
             // A zero delay shows the dialog and plays at once. Otherwise timer 1 fires every 10 ms
-            // and dzq checks the delay.
+            // and WaitAnimateDlgOnTimer checks the delay.
             if (dwMilliSec == 0u)
             {
                 // ACM_PLAY with repeat -1 and frames 0 to 0xFFFF plays the whole clip over and
                 // over.
                 SendMessageW(*(HWND__**)((nint)p + 444L), 1125u, uint.MaxValue, -65536);
-                eig((CWnd*)p, 5);
+                WndShowWindow((CWnd*)p, 5);
                 dzt(p);
             }
             else
@@ -950,7 +950,7 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe void dzq(CWaitAnimateDlg* p, uint nIDEvent)
+    internal static unsafe void WaitAnimateDlgOnTimer(CWaitAnimateDlg* p, uint nIDEvent)
     {
         // Unsigned subtraction keeps elapsed correct across a GetTickCount wrap. A start of
         // 0xFFFFFF00 and a now of 0x100 give 0x200, which is 512 ms.
@@ -960,58 +960,58 @@ internal partial class Module1
         if ((uint)(*(int*)((nint)p + 160L)) < elapsed)
         {
             SendMessageW(*(HWND__**)((nint)p + 444L), 1125u, uint.MaxValue, -65536);
-            eig((CWnd*)p, 5);
+            WndShowWindow((CWnd*)p, 5);
             eja((CCmdTarget*)p);
             KillTimer(*(HWND__**)((nint)p + 32L), 1u);
         }
-        ega((CWnd*)p);
+        WndDefault((CWnd*)p);
     }
 
-    internal static unsafe int dzr(CWaitAnimateDlg* p, char* pszTitlte)
+    internal static unsafe int WaitAnimateDlgSetTitle(CWaitAnimateDlg* p, char* pszTitlte)
     {
         if (pszTitlte == null)
         {
             return 0;
         }
         CWaitAnimateDlg* title = (CWaitAnimateDlg*)((nint)p + 172L);
-        eck((ATL.n*)title, pszTitlte);
+        StringAssign((ATL.n*)title, pszTitlte);
         // The text is kept even before the window exists. It is pushed to the window only once the
         // handle at +32 is set.
         if (p != null)
         {
             if (*(int*)((nint)p + 32L) != 0)
             {
-                ecj((CWnd*)p, eci((ATL.r*)title));
+                WndSetWindowText((CWnd*)p, SimpleStringGetString((ATL.r*)title));
             }
         }
         return 1;
     }
 
-    internal static unsafe int dzs(CWaitAnimateDlg* p, char* ptszMessage)
+    internal static unsafe int WaitAnimateDlgSetMessage(CWaitAnimateDlg* p, char* ptszMessage)
     {
         if (ptszMessage == null)
         {
             return 0;
         }
         CWaitAnimateDlg* message = (CWaitAnimateDlg*)((nint)p + 168L);
-        eck((ATL.n*)message, ptszMessage);
+        StringAssign((ATL.n*)message, ptszMessage);
         if (p != null)
         {
             if (*(int*)((nint)p + 32L) != 0)
             {
-                ecj((CWnd*)((nint)p + 180L), eci((ATL.r*)message));
+                WndSetWindowText((CWnd*)((nint)p + 180L), SimpleStringGetString((ATL.r*)message));
             }
         }
         return 1;
     }
 
-    internal static unsafe void dzx(CLockViewerDlg* p, CDataExchange* pDX)
+    internal static unsafe void LockViewerDlgDoDataExchange(CLockViewerDlg* p, CDataExchange* pDX)
     {
         DDX_Control(pDX, 1233, (CWnd*)((nint)p + 152L));
         DDX_Text(pDX, 1142, (ATL.n*)((nint)p + 268L));
     }
 
-    internal static unsafe AFX_MSGMAP* dzy(CLockViewerDlg* p)
+    internal static unsafe AFX_MSGMAP* LockViewerDlgGetMessageMap(CLockViewerDlg* p)
     {
         return dzz();
     }
@@ -1024,9 +1024,9 @@ internal partial class Module1
     {
     }
 
-    internal static unsafe void ead(CLockViewerDlg* p)
+    internal static unsafe void LockViewerDlgClose(CLockViewerDlg* p)
     {
-        // bof must be set before the unbounded wait. eae leaves its loop only after it sees bof
+        // bof must be set before the unbounded wait. LockViewerTickThreadProc leaves its loop only after it sees bof
         // nonzero, so waiting first would never return.
         bof = 1;
         WaitForSingleObject(*(void**)((nint)p + 276L), uint.MaxValue);
@@ -1035,12 +1035,12 @@ internal partial class Module1
         SendMessageW(*(HWND__**)((nint)p + 184L), 1127u, 0u, 0);
         eja((CCmdTarget*)p);
         // The parent is enabled and focused before this dialog is destroyed.
-        eei(eft(GetParent(*(HWND__**)((nint)p + 32L))), 1);
-        eef(eft(GetParent(*(HWND__**)((nint)p + 32L))));
-        efr((CWnd*)p);
+        WndEnableWindow(WndFromHandle(GetParent(*(HWND__**)((nint)p + 32L))), 1);
+        WndSetFocus(WndFromHandle(GetParent(*(HWND__**)((nint)p + 32L))));
+        WndDestroyWindow((CWnd*)p);
     }
 
-    internal static unsafe uint eae(void* pParam)
+    internal static unsafe uint LockViewerTickThreadProc(void* pParam)
     {
         if (bof == 0)
         {
@@ -1063,7 +1063,7 @@ internal partial class Module1
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
-    internal static bool eah()
+    internal static bool IsSafeForManagedCode()
     {
         if (__native_dllmain_reason == uint.MaxValue)
         {
@@ -1074,28 +1074,28 @@ internal partial class Module1
         return __native_dllmain_reason != 1u && __native_dllmain_reason != 0u;
     }
 
-    internal static void eai(Exception innerException, Exception nestedException)
+    internal static void ThrowNestedModuleLoadException(Exception innerException, Exception nestedException)
     {
         throw new b.ModuleLoadExceptionHandlerException("A nested exception occurred after the primary exception that caused the C++ module to fail to load.\n", innerException, nestedException);
     }
 
-    internal static void eaj(string errorMessage)
+    internal static void ThrowModuleLoadException(string errorMessage)
     {
         throw new b.ModuleLoadException(errorMessage);
     }
 
-    internal static void eaj(string errorMessage, Exception innerException)
+    internal static void ThrowModuleLoadException(string errorMessage, Exception innerException)
     {
         throw new b.ModuleLoadException(errorMessage, innerException);
     }
 
-    internal static void eak(EventHandler handler)
+    internal static void RegisterModuleUninitializer(EventHandler handler)
     {
         b.ModuleUninitializer._ModuleUninitializer.AddHandler(handler);
     }
 
     [SecuritySafeCritical]
-    internal static unsafe Guid eal(_GUID* guid)
+    internal static unsafe Guid ToManagedGuid(_GUID* guid)
     {
         // Copies Data1, Data2, Data3 and the eight Data4 bytes one by one, following the native
         // GUID layout.
@@ -1104,7 +1104,7 @@ internal partial class Module1
     }
 
     [SecuritySafeCritical]
-    internal static unsafe int eao(void* cookie)
+    internal static unsafe int DoNothing(void* cookie)
     {
         GC.KeepAlive((object)int.MaxValue);
         return 0;
@@ -1112,7 +1112,7 @@ internal partial class Module1
 
     [SecuritySafeCritical]
     [return: MarshalAs(UnmanagedType.U1)]
-    internal static bool ear()
+    internal static bool DefaultDomainNeedsInitialization()
     {
         return (eap() && !bpp) || (eaq() && !bpr && __native_startup_state == default(__enative_startup_state));
     }
@@ -1159,29 +1159,29 @@ internal partial class Module1
     }
 
     [SecurityCritical]
-    internal static unsafe void ebc(b.LanguageSupport* p)
+    internal static unsafe void LanguageSupportInitializeDefaultDomain(b.LanguageSupport* p)
     {
-        cpl((en*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+        StringGcRootAssign((en*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
         eat();
     }
 
     [SecurityCritical]
     [DebuggerStepThrough]
-    internal static unsafe void ebg(b.LanguageSupport* p)
+    internal static unsafe void LanguageSupportInitializeUninitializer(b.LanguageSupport* p)
     {
-        // The message is recorded first, so a failure while registering ebl is reported with it.
-        cpl((en*)p, "The C++ module failed to load during registration for the unload events.\n");
-        eak(new EventHandler(ebl));
+        // The message is recorded first, so a failure while registering OnDomainUnload is reported with it.
+        StringGcRootAssign((en*)p, "The C++ module failed to load during registration for the unload events.\n");
+        RegisterModuleUninitializer(new EventHandler(OnDomainUnload));
     }
 
     [SecurityCritical]
-    internal static void ebi()
+    internal static void CallAppExitCallback()
     {
         _app_exit_callback();
     }
 
     [SecurityCritical]
-    internal static unsafe int ebj(void* cookie)
+    internal static unsafe int UninitializeDefaultDomain(void* cookie)
     {
         _exit_callback();
         // _cexit and the reset of the native start-up state run only when bpv was set.
@@ -1199,7 +1199,7 @@ internal partial class Module1
     [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
     [PrePrepareMethod]
     [SecurityCritical]
-    internal static void ebl(object source, EventArgs arguments)
+    internal static void OnDomainUnload(object source, EventArgs arguments)
     {
         // bph must be nonzero, and the exchange on box lets only the first unload event run the
         // body.
@@ -1207,7 +1207,7 @@ internal partial class Module1
         {
             // Only the last domain to unload runs ebk, after its own exit callback.
             bool lastDomain = Interlocked.Decrement(ref bps) == 0;
-            ebi();
+            CallAppExitCallback();
             if (lastDomain)
             {
                 ebk();

@@ -5,7 +5,7 @@ using System;
 /// </summary>
 static partial class Module1
 {
-    internal static unsafe HICON__* cgw(CWinApp* p, uint nIDResource)
+    internal static unsafe HICON__* WinAppLoadIcon(CWinApp* p, uint nIDResource)
     {
         // The resource ID is cut to 16 bits. Type 14 is RT_GROUP_ICON, so the search targets the
         // module that holds the icon group.
@@ -13,16 +13,16 @@ static partial class Module1
         return LoadIconW(AfxFindResourceHandle(s, 14), s);
     }
 
-    internal static unsafe int cgx(CStringArray* p, ATL.n* newElement)
+    internal static unsafe int StringArrayAdd(CStringArray* p, ATL.n* newElement)
     {
         // The current size becomes the new element's index, so the value returned is the position
         // of the appended string.
         int s = *(int*)((byte*)p + 8);
-        ehf(p, s, newElement);
+        StringArraySetAtGrow(p, s, newElement);
         return s;
     }
 
-    internal static unsafe int chs(CDataManager* p)
+    internal static unsafe int DataManagerStop(CDataManager* p)
     {
         // These steps run in a fixed order, and either of the last two checks can abort with its
         // own message. The counters below are reset only when both checks pass.
@@ -31,12 +31,12 @@ static partial class Module1
         cjz(p);
         if (ckd(p) != 1)
         {
-            dju(246U, 0, 0);
+            ReportError(246U, 0, 0);
             return 0;
         }
         if (ckb(p) != 1)
         {
-            dju(222U, 0, 0);
+            ReportError(222U, 0, 0);
             return 0;
         }
         aeq = 0;
@@ -45,7 +45,7 @@ static partial class Module1
         aen = 0;
         return 1;
     }
-    internal static unsafe int cht(CDataManager* p, int nRecordCount)
+    internal static unsafe int DataManagerSetPageSize(CDataManager* p, int nRecordCount)
     {
         // The unsigned wrap makes this one test cover 500..2000 inclusive. For example, 499
         // becomes 0xFFFFFFFF and 2001 becomes 1501; both fail, so the stored page size keeps its
@@ -57,17 +57,17 @@ static partial class Module1
         }
         return 0;
     }
-    internal static unsafe int chx(CDataManager* p)
+    internal static unsafe int DataManagerGetLogTypeCount(CDataManager* p)
     {
         return *(int*)((byte*)p + 28);
     }
-    internal static unsafe int cif(CDataManager* p, int nTypeIndex, int nItemIndex, ATL.n* strItemName, int bAccel)
+    internal static unsafe int DataManagerGetLogItemName(CDataManager* p, int nTypeIndex, int nItemIndex, ATL.n* strItemName, int bAccel)
     {
         // Lookups are refused until the flag at 1896 is 1, and a type index outside the count at
         // 1920 is refused too. Each log type entry is 4240 bytes wide.
         if (*(int*)((byte*)p + 1896) != 1) return 0;
         if (nTypeIndex < 0 || nTypeIndex >= *(int*)((byte*)p + 1920)) return 0;
-        w* logTypes = (w*)((byte*)p + 1912);
+        LogTypeInfoExArray* logTypes = (LogTypeInfoExArray*)((byte*)p + 1912);
         if (nTypeIndex >= *(int*)((byte*)logTypes + 8))
         {
             AfxThrowInvalidArgException();
@@ -82,7 +82,7 @@ static partial class Module1
         {
             if (nItemIndex >= 0 && nItemIndex < *(int*)((byte*)accelerators + 8))
             {
-                eck(strItemName, (ATL.n*)(*(int*)((byte*)accelerators + 4) + nItemIndex * 4));
+                StringAssign(strItemName, (ATL.n*)(*(int*)((byte*)accelerators + 4) + nItemIndex * 4));
                 return 1;
             }
         }
@@ -90,13 +90,13 @@ static partial class Module1
         {
             if (nItemIndex >= 0 && nItemIndex < *(int*)((byte*)items + 8))
             {
-                eck(strItemName, (ATL.n*)(*(int*)((byte*)items + 4) + nItemIndex * 4));
+                StringAssign(strItemName, (ATL.n*)(*(int*)((byte*)items + 4) + nItemIndex * 4));
                 return 1;
             }
         }
         return 0;
     }
-    internal static unsafe int cim(CDataManager* p, int* nYear, int* nMonth)
+    internal static unsafe int DataManagerGetYearMonth(CDataManager* p, int* nYear, int* nMonth)
     {
         *nYear = *(int*)((byte*)p + 1904);
         *nMonth = *(int*)((byte*)p + 1908);
@@ -106,11 +106,11 @@ static partial class Module1
     {
         return *(int*)((byte*)p + 1944);
     }
-    internal static unsafe int ciy(CDataManager* p)
+    internal static unsafe int DataManagerGetTotalLogCount(CDataManager* p)
     {
         return *(int*)((byte*)p + 1948);
     }
-    internal static unsafe int ciz(CDataManager* p)
+    internal static unsafe int DataManagerGetPageCount(CDataManager* p)
     {
         int num = *(int*)((byte*)p + 1948);
         // A total of -1 means no count is known, and it is reported as zero pages.
@@ -122,7 +122,7 @@ static partial class Module1
         int num3;
         // This is a ceiling division, so a partial last page still counts. For example, 1001
         // records at 500 per page gives 3 pages. The page size at offset 60 must be nonzero here;
-        // cht only ever stores 500..2000.
+        // DataManagerSetPageSize only ever stores 500..2000.
         if (num % num2 != 0)
         {
             num3 = num / num2 + 1;
@@ -133,21 +133,21 @@ static partial class Module1
         }
         return num3;
     }
-    internal static unsafe int cja(CDataManager* p, int nPageNo)
+    internal static unsafe int DataManagerSetPageNo(CDataManager* p, int nPageNo)
     {
         *(int*)((byte*)p + 1952) = nPageNo;
         return 1;
     }
-    internal static unsafe int cjb(CDataManager* p)
+    internal static unsafe int DataManagerGetPageNo(CDataManager* p)
     {
         return *(int*)((byte*)p + 1952);
     }
 
-    internal static unsafe int cjg(CDataManager* p)
+    internal static unsafe int DataManagerGetIconCount(CDataManager* p)
     {
         return *(int*)((byte*)p + 20);
     }
-    internal static unsafe int cjo(CDataManager* p, int nLogMaxOpe, int nLogVerCngOpe, long* pnMaxSize, int nExportRatio)
+    internal static unsafe int DataManagerSetLogOperation(CDataManager* p, int nLogMaxOpe, int nLogVerCngOpe, long* pnMaxSize, int nExportRatio)
     {
         *(int*)((byte*)p + 1960) = nLogMaxOpe;
         *(int*)((byte*)p + 1964) = nLogVerCngOpe;
@@ -172,7 +172,7 @@ static partial class Module1
     {
         return chh((CKMDataInfoList*)((byte*)p + 32), nMajorVersion, nMinorVersion);
     }
-    internal static unsafe int ckg(CDataManager* p, tagUTIL_LOGTARGETINFO* lti)
+    internal static unsafe int DataManagerIsSameTarget(CDataManager* p, tagUTIL_LOGTARGETINFO* lti)
     {
         byte* mgr = (byte*)p;
         byte* info = (byte*)lti;
@@ -347,7 +347,7 @@ static partial class Module1
         return result;
     }
 
-    internal static unsafe int cku(CDataManager* p, uint dwUpdateType)
+    internal static unsafe int DataManagerNotifyUpdate(CDataManager* p, uint dwUpdateType)
     {
         CWnd* mainWnd = AfxGetMainWnd();
         if (mainWnd == null)
@@ -388,7 +388,7 @@ static partial class Module1
         return 1;
     }
 
-    internal static unsafe void cla(u* p)
+    internal static unsafe void KMDataInfoArrayFreeExtra(KMDataInfoArray* p)
     {
         // This shrinks the buffer to exactly nSize elements by copying into a fresh block and
         // freeing the old one. When nSize is 0 the buffer becomes null. When size already equals
@@ -399,7 +399,7 @@ static partial class Module1
             tagUTIL_KMDATAINFO* ptr = null;
             if (nSize != 0)
             {
-                ptr = (tagUTIL_KMDATAINFO*)efo((uint)(nSize * 528));
+                ptr = (tagUTIL_KMDATAINFO*)NewArray((uint)(nSize * 528));
                 uint numberOfElements = (uint)(*(int*)((byte*)p + 8) * 528);
                 uint count = numberOfElements;
                 void* source = (void*)(*(int*)((byte*)p + 4));
@@ -415,27 +415,27 @@ static partial class Module1
                     AfxThrowInvalidArgException();
                 }
             }
-            ecr((void*)(*(int*)((byte*)p + 4)));
+            DeleteArray((void*)(*(int*)((byte*)p + 4)));
             *(int*)((byte*)p + 4) = (int)ptr;
             *(int*)((byte*)p + 12) = *(int*)((byte*)p + 8);
         }
     }
-    internal static unsafe void cld(u* p, CArchive* A_0)
+    internal static unsafe void KMDataInfoArraySerialize(KMDataInfoArray* p, CArchive* A_0)
     {
         if ((*(int*)((byte*)A_0 + 24) & 1) == 0)
         {
             // The element count is written or read before the elements themselves. On load, the
-            // array is resized to that count before clm fills it.
-            edt(A_0, (uint)(*(int*)((byte*)p + 8)));
+            // array is resized to that count before SerializeKMDataInfoElements fills it.
+            ArchiveWriteCount(A_0, (uint)(*(int*)((byte*)p + 8)));
         }
         else
         {
-            uint nNewSize = eds(A_0);
-            cll(p, (int)nNewSize, -1);
+            uint nNewSize = ArchiveReadCount(A_0);
+            KMDataInfoArraySetSize(p, (int)nNewSize, -1);
         }
-        clm(A_0, (tagUTIL_KMDATAINFO*)(*(int*)((byte*)p + 4)), *(int*)((byte*)p + 8));
+        SerializeKMDataInfoElements(A_0, (tagUTIL_KMDATAINFO*)(*(int*)((byte*)p + 4)), *(int*)((byte*)p + 8));
     }
-    internal static unsafe void cle(v* p)
+    internal static unsafe void IntArrayFreeExtra(IntArray* p)
     {
         int nSize = *(int*)((byte*)p + 8);
         if (nSize != *(int*)((byte*)p + 12))
@@ -443,7 +443,7 @@ static partial class Module1
             int* ptr = null;
             if (nSize != 0)
             {
-                ptr = (int*)efo((uint)(nSize << 2));
+                ptr = (int*)NewArray((uint)(nSize << 2));
                 uint numberOfElements = (uint)(*(int*)((byte*)p + 8) * 4);
                 uint count = numberOfElements;
                 void* source = (void*)(*(int*)((byte*)p + 4));
@@ -457,12 +457,12 @@ static partial class Module1
                     AfxThrowInvalidArgException();
                 }
             }
-            ecr((void*)(*(int*)((byte*)p + 4)));
+            DeleteArray((void*)(*(int*)((byte*)p + 4)));
             *(int*)((byte*)p + 4) = (int)ptr;
             *(int*)((byte*)p + 12) = *(int*)((byte*)p + 8);
         }
     }
-    internal static unsafe void clf(v* p, v* src)
+    internal static unsafe void IntArrayCopy(IntArray* p, IntArray* src)
     {
         // Assigning an array to itself is skipped. Resizing first would otherwise be followed by a
         // copy from the same buffer.
@@ -470,7 +470,7 @@ static partial class Module1
         {
             // The destination is resized to the source count before copying, so the
             // element-by-element loop never runs past its end.
-            cgf(p, *(int*)((byte*)src + 8), -1);
+            IntArraySetSize(p, *(int*)((byte*)src + 8), -1);
             int num = *(int*)((byte*)src + 8);
             int* source = (int*)(*(int*)((byte*)src + 4));
             int* dest = (int*)(*(int*)((byte*)p + 4));
@@ -491,7 +491,7 @@ static partial class Module1
             }
         }
     }
-    internal static unsafe void clg(w* p)
+    internal static unsafe void LogTypeInfoExArrayFreeExtra(LogTypeInfoExArray* p)
     {
         int nSize = *(int*)((byte*)p + 8);
         if (nSize != *(int*)((byte*)p + 12))
@@ -499,7 +499,7 @@ static partial class Module1
             CLogTypeInfoEx* ptr = null;
             if (nSize != 0)
             {
-                ptr = (CLogTypeInfoEx*)efo((uint)(nSize * 4240));
+                ptr = (CLogTypeInfoEx*)NewArray((uint)(nSize * 4240));
                 uint numberOfElements = (uint)(*(int*)((byte*)p + 8) * 4240);
                 uint count = numberOfElements;
                 void* source = (void*)(*(int*)((byte*)p + 4));
@@ -513,25 +513,25 @@ static partial class Module1
                     AfxThrowInvalidArgException();
                 }
             }
-            ecr((void*)(*(int*)((byte*)p + 4)));
+            DeleteArray((void*)(*(int*)((byte*)p + 4)));
             *(int*)((byte*)p + 4) = (int)ptr;
             *(int*)((byte*)p + 12) = *(int*)((byte*)p + 8);
         }
     }
-    internal static unsafe void cli(w* p, CArchive* A_0)
+    internal static unsafe void LogTypeInfoExArraySerialize(LogTypeInfoExArray* p, CArchive* A_0)
     {
         if ((*(int*)((byte*)A_0 + 24) & 1) == 0)
         {
-            edt(A_0, (uint)(*(int*)((byte*)p + 8)));
+            ArchiveWriteCount(A_0, (uint)(*(int*)((byte*)p + 8)));
         }
         else
         {
-            uint nNewSize = eds(A_0);
-            cln(p, (int)nNewSize, -1);
+            uint nNewSize = ArchiveReadCount(A_0);
+            LogTypeInfoExArraySetSize(p, (int)nNewSize, -1);
         }
-        clq(A_0, (CLogTypeInfoEx*)(*(int*)((byte*)p + 4)), *(int*)((byte*)p + 8));
+        SerializeLogTypeInfoExElements(A_0, (CLogTypeInfoEx*)(*(int*)((byte*)p + 4)), *(int*)((byte*)p + 8));
     }
-    internal static unsafe void clm(CArchive* ar, tagUTIL_KMDATAINFO* pElements, int nCount)
+    internal static unsafe void SerializeKMDataInfoElements(CArchive* ar, tagUTIL_KMDATAINFO* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -551,7 +551,7 @@ static partial class Module1
                     // stays within uint. Counts above the cap are handled over several passes.
                     uint num2 = ((num < 4067203u) ? num : 4067203u);
                     uint num3 = num2 * 528u;
-                    edr(ar, (void*)ptr, num3);
+                    ArchiveWrite(ar, (void*)ptr, num3);
                     num -= num2;
                     ptr = (tagUTIL_KMDATAINFO*)((byte*)ptr + num3);
                 }
@@ -570,7 +570,7 @@ static partial class Module1
                     uint num6 = num5 * 528u;
                     // A short read throws here, so a truncated archive never leaves a half-filled
                     // element looking valid.
-                    if (edq(ar, (void*)ptr2, num6) != num6)
+                    if (ArchiveRead(ar, (void*)ptr2, num6) != num6)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -586,7 +586,7 @@ static partial class Module1
     /// Out-of-range indexes throw. The returned pointer points into the array buffer and is
     /// invalidated by any resize.
     /// </summary>
-    internal static unsafe CLogTypeInfoEx* clo(w* p, int nIndex)
+    internal static unsafe CLogTypeInfoEx* LogTypeInfoExArrayElementAt(LogTypeInfoExArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *(int*)((byte*)p + 8))
         {
@@ -595,7 +595,7 @@ static partial class Module1
         AfxThrowInvalidArgException();
         return null;
     }
-    internal static unsafe void clp(w* p, int nIndex, CLogTypeInfoEx* newElement)
+    internal static unsafe void LogTypeInfoExArraySetAtGrow(LogTypeInfoExArray* p, int nIndex, CLogTypeInfoEx* newElement)
     {
         if (nIndex < 0)
         {
@@ -605,11 +605,11 @@ static partial class Module1
         {
             // Writing past the end grows the array to nIndex+1 first. Indexes in between are
             // filled by the resize, not by this call.
-            cln(p, nIndex + 1, -1);
+            LogTypeInfoExArraySetSize(p, nIndex + 1, -1);
         }
-        chm((CLogTypeInfoEx*)(nIndex * 4240 + *(int*)((byte*)p + 4)), newElement);
+        LogTypeInfoExAssign((CLogTypeInfoEx*)(nIndex * 4240 + *(int*)((byte*)p + 4)), newElement);
     }
-    internal static unsafe void clq(CArchive* ar, CLogTypeInfoEx* pElements, int nCount)
+    internal static unsafe void SerializeLogTypeInfoExElements(CArchive* ar, CLogTypeInfoEx* pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -623,11 +623,11 @@ static partial class Module1
             {
                 do
                 {
-                    // This is the same chunking as clm, sized for 4240-byte elements: 506481 *
+                    // This is the same chunking as SerializeKMDataInfoElements, sized for 4240-byte elements: 506481 *
                     // 4240 stays within uint.
                     uint num2 = ((num < 506481u) ? num : 506481u);
                     uint num3 = num2 * 4240u;
-                    edr(ar, (void*)ptr, num3);
+                    ArchiveWrite(ar, (void*)ptr, num3);
                     num -= num2;
                     ptr = (CLogTypeInfoEx*)((byte*)ptr + num3);
                 }
@@ -644,7 +644,7 @@ static partial class Module1
                 {
                     uint num5 = ((num4 < 506481u) ? num4 : 506481u);
                     uint num6 = num5 * 4240u;
-                    if (edq(ar, (void*)ptr2, num6) != num6)
+                    if (ArchiveRead(ar, (void*)ptr2, num6) != num6)
                     {
                         AfxThrowArchiveException(3, 0);
                         return;
@@ -659,7 +659,7 @@ static partial class Module1
     /// <summary>
     /// An index outside 0..size-1 throws instead of returning a pointer.
     /// </summary>
-    internal static unsafe byte* clt(CByteArray* p, int nIndex)
+    internal static unsafe byte* ByteArrayElementAt(CByteArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *(int*)((byte*)p + 8))
         {
@@ -671,7 +671,7 @@ static partial class Module1
     /// <summary>
     /// E_OUTOFMEMORY becomes a memory exception, and every other HRESULT becomes an OLE exception.
     /// </summary>
-    internal static void clu(int hr)
+    internal static void AtlThrow(int hr)
     {
         if (hr == -2147024882)
         {
@@ -680,12 +680,12 @@ static partial class Module1
         AfxThrowOleException(hr);
     }
 
-    internal static unsafe int clz(CDevice* p)
+    internal static unsafe int DeviceUninitialize(CDevice* p)
     {
         // If uninitialize fails, every field and static is left as it was.
         if (KMCom_Uninitialize() != 1)
         {
-            dju(9001U, 0, 0);
+            ReportError(9001U, 0, 0);
             return 0;
         }
         *(int*)((byte*)p + 16) = 0;
@@ -698,13 +698,13 @@ static partial class Module1
         agk = 0;
         return 1;
     }
-    internal static unsafe int cma(CDevice* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nPortNo, int nLoginMode, sbyte* pszPassword, int* bCanceled, HWND__* hWndNotify)
+    internal static unsafe int DeviceConnect(CDevice* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nPortNo, int nLoginMode, sbyte* pszPassword, int* bCanceled, HWND__* hWndNotify)
     {
         // The notify window is stored before connecting so that the connect call can use it.
         agl = hWndNotify;
-        return cma(p, pszDevAddr, pszMacAddr, nPortNo, nLoginMode, pszPassword, bCanceled);
+        return DeviceConnect(p, pszDevAddr, pszMacAddr, nPortNo, nLoginMode, pszPassword, bCanceled);
     }
-    internal static unsafe int cmb(CDevice* p, int bLogout, int* pbSucceeded)
+    internal static unsafe int DeviceDisconnect(CDevice* p, int bLogout, int* pbSucceeded)
     {
         // Nothing is done unless the device is initialized. Calling this when not connected counts
         // as success.
@@ -755,25 +755,25 @@ static partial class Module1
                     switch ((int)lastError - 28404)
                     {
                     case 0:
-                        dju(9011U, lastError, 0, 0);
+                        ReportError(9011U, lastError, 0, 0);
                         break;
                     case 1:
-                        dju(9005U, lastError, 0, 0);
+                        ReportError(9005U, lastError, 0, 0);
                         break;
                     case 2:
-                        dju(9013U, lastError, 0, 0);
+                        ReportError(9013U, lastError, 0, 0);
                         break;
                     case 3:
-                        dju(9014U, lastError, 0, 0);
+                        ReportError(9014U, lastError, 0, 0);
                         break;
                     case 4:
-                        dju(9015U, lastError, 0, 0);
+                        ReportError(9015U, lastError, 0, 0);
                         break;
                     case 5:
                         djv(9016U, 9111U, lastError, 0, 0);
                         break;
                     default:
-                        dju(9017U, lastError, 0, 0);
+                        ReportError(9017U, lastError, 0, 0);
                         break;
                     }
                     if (pbSucceeded != null)
@@ -786,7 +786,7 @@ static partial class Module1
         if (KMCom_Disconnect(*(int*)((byte*)p + 4)) != 1)
         {
             uint lastError2 = KMCom_GetLastError();
-            dju(9018U, lastError2, 0, 0);
+            ReportError(9018U, lastError2, 0, 0);
             return 0;
         }
         *(int*)((byte*)p + 12) = -1;

@@ -11,7 +11,7 @@ internal partial class Module1
 	/// Returns the int at offset 12 only when the flag at offset 20 equals 1; otherwise -1, so
 	/// callers can tell "not available" from any stored value.
 	/// </summary>
-	internal static unsafe int cmc(CDevice* p)
+	internal static unsafe int DeviceGetServerType(CDevice* p)
 	{
 		int result;
 		if (*(int*)((byte*)p + 20) == 1)
@@ -29,7 +29,7 @@ internal partial class Module1
 	/// Returns 1 on success and writes the record size; 0 when the offset-16 flag is not 1, the
 	/// handle at offset 4 is not enabled, or the size comes back 0.
 	/// </summary>
-	internal static unsafe int cmd(CDevice* p, int nTypeIndex, int* nRecordSize)
+	internal static unsafe int DeviceGetLogSize(CDevice* p, int nTypeIndex, int* nRecordSize)
 	{
 		int result;
 		// The offset-16 flag must be exactly 1; any other value, including 0, stops before the
@@ -46,12 +46,12 @@ internal partial class Module1
 		{
 			int recordSize = KMCom_GetLogSize(*(int*)((byte*)p + 4), nTypeIndex);
 			*nRecordSize = recordSize;
-			// A size of 0 counts as a failure, so the last error is read and passed to dju with
+			// A size of 0 counts as a failure, so the last error is read and passed to ReportError with
 			// code 9020.
 			if (recordSize == 0)
 			{
 				uint lastError = KMCom_GetLastError();
-				dju(9020U, lastError, 0, 0);
+				ReportError(9020U, lastError, 0, 0);
 				result = 0;
 			}
 			else
@@ -67,7 +67,7 @@ internal partial class Module1
 	/// handle enabled, and offset-12 value equals 2. Only when all four pass is the log count
 	/// queried.
 	/// </summary>
-	internal static unsafe int cme(CDevice* p, int nTypeIndex, int* nLogCount)
+	internal static unsafe int DeviceSetLogType(CDevice* p, int nTypeIndex, int* nLogCount)
 	{
 		int result;
 		if (*(int*)((byte*)p + 16) != 1)
@@ -94,22 +94,22 @@ internal partial class Module1
 			if (logCount == -1)
 			{
 				uint lastError = KMCom_GetLastError();
-				// Each of these two error values gets its own dju code (9023, 9022); every other
+				// Each of these two error values gets its own ReportError code (9023, 9022); every other
 				// error goes to 9021.
 				if (lastError != 28402U)
 				{
 					if (lastError != 28404U)
 					{
-						dju(9021U, lastError, 0, 0);
+						ReportError(9021U, lastError, 0, 0);
 					}
 					else
 					{
-						dju(9022U, 28404U, 0, 0);
+						ReportError(9022U, 28404U, 0, 0);
 					}
 				}
 				else
 				{
-					dju(9023U, 28402U, 0, 0);
+					ReportError(9023U, 28402U, 0, 0);
 				}
 				result = 0;
 			}
@@ -124,7 +124,7 @@ internal partial class Module1
 	/// <summary>
 	/// nCount must be positive; 0 or a negative count returns 0 before any device state is read.
 	/// </summary>
-	internal static unsafe int cmg(CDevice* p, int nCount)
+	internal static unsafe int DeviceDeleteLog(CDevice* p, int nCount)
 	{
 		int result;
 		if (nCount <= 0)
@@ -150,7 +150,7 @@ internal partial class Module1
 		else if (KMCom_DeleteLog(*(int*)((byte*)p + 4), nCount) != 1)
 		{
 			uint lastError = KMCom_GetLastError();
-			// Errors map to distinct dju codes: 28402 to 9041, 28404 to 9040, 28410 to 9042, and
+			// Errors map to distinct ReportError codes: 28402 to 9041, 28404 to 9040, 28410 to 9042, and
 			// anything else to 9043.
 			if (lastError != 28402U)
 			{
@@ -158,21 +158,21 @@ internal partial class Module1
 				{
 					if (lastError != 28410U)
 					{
-						dju(9043U, lastError, 0, 0);
+						ReportError(9043U, lastError, 0, 0);
 					}
 					else
 					{
-						dju(9042U, 28410U, 0, 0);
+						ReportError(9042U, 28410U, 0, 0);
 					}
 				}
 				else
 				{
-					dju(9040U, 28404U, 0, 0);
+					ReportError(9040U, 28404U, 0, 0);
 				}
 			}
 			else
 			{
-				dju(9041U, 28402U, 0, 0);
+				ReportError(9041U, 28402U, 0, 0);
 			}
 			result = 0;
 		}
@@ -187,7 +187,7 @@ internal partial class Module1
 	/// Both version outputs are written before they are checked. On failure the output holds -1,
 	/// and if the major read fails the minor output is left untouched.
 	/// </summary>
-	internal static unsafe int cmh(CDevice* p, int* nMajorVersion, int* nMinorVersion)
+	internal static unsafe int DeviceGetLogVersion(CDevice* p, int* nMajorVersion, int* nMinorVersion)
 	{
 		int result;
 		if (*(int*)((byte*)p + 16) != 1)
@@ -209,7 +209,7 @@ internal partial class Module1
 			if (majorVersion == -1)
 			{
 				uint lastError = KMCom_GetLastError();
-				dju(9029U, lastError, 0, 0);
+				ReportError(9029U, lastError, 0, 0);
 				result = 0;
 			}
 			else
@@ -221,7 +221,7 @@ internal partial class Module1
 				if (minorVersion == -1)
 				{
 					uint lastError2 = KMCom_GetLastError();
-					dju(9030U, lastError2, 0, 0);
+					ReportError(9030U, lastError2, 0, 0);
 					result = 0;
 				}
 				else
@@ -237,7 +237,7 @@ internal partial class Module1
 	/// At least one output buffer must be non-null. Both checks are evaluated because the operator
 	/// is a non-short-circuit &amp;.
 	/// </summary>
-	internal static unsafe int cmi(CDevice* p, byte* pMacAddr, int nMacAddrSize, sbyte* pszDevID, int nDevIDSize)
+	internal static unsafe int DeviceGetDeviceInfo(CDevice* p, byte* pMacAddr, int nMacAddrSize, sbyte* pszDevID, int nDevIDSize)
 	{
 		int result;
 		if (pMacAddr == null & pszDevID == null)
@@ -261,11 +261,11 @@ internal partial class Module1
 			uint lastError = KMCom_GetLastError();
 			if (lastError != 28402U)
 			{
-				dju(9032U, lastError, 0, 0);
+				ReportError(9032U, lastError, 0, 0);
 			}
 			else
 			{
-				dju(9031U, 28402U, 0, 0);
+				ReportError(9031U, 28402U, 0, 0);
 			}
 			result = 0;
 		}
@@ -280,7 +280,7 @@ internal partial class Module1
 	/// nOperation accepts only 0 or 1. Any other value returns 0 after the device checks pass and
 	/// before the device call.
 	/// </summary>
-	internal static unsafe int cmj(CDevice* p, int nOperation)
+	internal static unsafe int DeviceSetOperationOfHddFull(CDevice* p, int nOperation)
 	{
 		int result;
 		if (*(int*)((byte*)p + 16) != 1)
@@ -326,21 +326,21 @@ internal partial class Module1
 						// 9035.
 						if (lastError != 28412U)
 						{
-							dju(9035U, lastError, 0, 0);
+							ReportError(9035U, lastError, 0, 0);
 						}
 						else
 						{
-							dju(9044U, 28412U, 0, 0);
+							ReportError(9044U, 28412U, 0, 0);
 						}
 					}
 					else
 					{
-						dju(9033U, 28404U, 0, 0);
+						ReportError(9033U, 28404U, 0, 0);
 					}
 				}
 				else
 				{
-					dju(9034U, 28402U, 0, 0);
+					ReportError(9034U, 28402U, 0, 0);
 				}
 				result = 0;
 			}
@@ -357,17 +357,17 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int cmp(CDevice* p, sbyte* pszDevAddr, int nTimeoutMS, int* bUseSsl, int* nPortNo, int* nPortNoSsl)
+	internal static unsafe int DeviceGetOpenApiConfig(CDevice* p, sbyte* pszDevAddr, int nTimeoutMS, int* bUseSsl, int* nPortNo, int* nPortNoSsl)
 	{
 		return 0;
 	}
 
-	internal static unsafe CDevice.CODE_OA cmq(CDevice* p, sbyte* pszDevAddr, int nPortNo, int bUseSsl, char* pszAdminPassword, char* pszOpenApiUserName, char* pszOpenApiPassword, int* nJobLogMajorVer, int* nJobLogMinorVer, HWND__* hWndNotify)
+	internal static unsafe CDevice.CODE_OA DeviceConnectOpenApi(CDevice* p, sbyte* pszDevAddr, int nPortNo, int bUseSsl, char* pszAdminPassword, char* pszOpenApiUserName, char* pszOpenApiPassword, int* nJobLogMajorVer, int* nJobLogMinorVer, HWND__* hWndNotify)
 	{
 		return CDevice.CODE_OA.CODE_JLM_INVALID_USER;
 	}
 
-	internal static unsafe int cmr(CDevice* p)
+	internal static unsafe int DeviceDisconnectOpenApi(CDevice* p)
 	{
 		return 0;
 	}
@@ -382,32 +382,32 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int cmu(CDevice* p)
+	internal static unsafe int DeviceIsConnected(CDevice* p)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cmy(CDevice* p, char* pszPath, int nLogType)
+	internal static unsafe int DeviceOpenLogFile(CDevice* p, char* pszPath, int nLogType)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cmz(CDevice* p)
+	internal static unsafe int DeviceCloseLogFile(CDevice* p)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cna(CDevice* p, int nLogType)
+	internal static unsafe int DeviceGetLogFileRecordSize(CDevice* p, int nLogType)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnb(CDevice* p, int nCount, byte* pLogData, int nSize)
+	internal static unsafe int DeviceReadLogFile(CDevice* p, int nCount, byte* pLogData, int nSize)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnc(CDevice* p, ATL.n* strIssuer, ATL.n* strSubject, ATL.n* strNotBefore, ATL.n* strNotAfter)
+	internal static unsafe int DeviceGetCertificateInfo(CDevice* p, ATL.n* strIssuer, ATL.n* strSubject, ATL.n* strNotBefore, ATL.n* strNotAfter)
 	{
 		return 0;
 	}
@@ -417,7 +417,7 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int cne(CDevice* p, int nTimeout)
+	internal static unsafe int DeviceSetTimeout(CDevice* p, int nTimeout)
 	{
 		return 0;
 	}
@@ -427,52 +427,52 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int cnm(CDonauDevice* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nPortNo, int nLoginMode, sbyte* pszPassword, int* bCanceled, HWND__* hWndNotify)
+	internal static unsafe int DonauDeviceConnect(CDonauDevice* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nPortNo, int nLoginMode, sbyte* pszPassword, int* bCanceled, HWND__* hWndNotify)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnn(CDonauDevice* p, int bLogout, int* pbSucceeded)
+	internal static unsafe int DonauDeviceDisconnect(CDonauDevice* p, int bLogout, int* pbSucceeded)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cno(CDonauDevice* p)
+	internal static unsafe int DonauDeviceGetServerType(CDonauDevice* p)
 	{
 		return -1;
 	}
 
-	internal static unsafe int cnp(CDonauDevice* p, int nTypeIndex, int* nRecordSize)
+	internal static unsafe int DonauDeviceGetLogSize(CDonauDevice* p, int nTypeIndex, int* nRecordSize)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnq(CDonauDevice* p, int nTypeIndex, int* nLogCount)
+	internal static unsafe int DonauDeviceSetLogType(CDonauDevice* p, int nTypeIndex, int* nLogCount)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cns(CDonauDevice* p, int nCount)
+	internal static unsafe int DonauDeviceDeleteLog(CDonauDevice* p, int nCount)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnt(CDonauDevice* p, int* nMajorVersion, int* nMinorVersion)
+	internal static unsafe int DonauDeviceGetLogVersion(CDonauDevice* p, int* nMajorVersion, int* nMinorVersion)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnu(CDonauDevice* p, byte* pMacAddr, int nMacAddrSize, sbyte* pszDevID, int nDevIDSize)
+	internal static unsafe int DonauDeviceGetDeviceInfo(CDonauDevice* p, byte* pMacAddr, int nMacAddrSize, sbyte* pszDevID, int nDevIDSize)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnv(CDonauDevice* p, int nOperation)
+	internal static unsafe int DonauDeviceSetOperationOfHddFull(CDonauDevice* p, int nOperation)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnw(CDonauDevice* p, int* nOperation)
+	internal static unsafe int DonauDeviceGetOperationOfHddFull(CDonauDevice* p, int* nOperation)
 	{
 		return 0;
 	}
@@ -482,12 +482,12 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int cny(CDonauDevice* p, tagUTIL_TIMEOUTINFO ti)
+	internal static unsafe int DonauDeviceSetTimeoutInfo(CDonauDevice* p, tagUTIL_TIMEOUTINFO ti)
 	{
 		return 0;
 	}
 
-	internal static unsafe int cnz(CDonauDevice* p, tagUTIL_TIMEOUTINFO* ti)
+	internal static unsafe int DonauDeviceGetTimeoutInfo(CDonauDevice* p, tagUTIL_TIMEOUTINFO* ti)
 	{
 		return 0;
 	}
@@ -496,7 +496,7 @@ internal partial class Module1
 	/// The outputs are preset before the lookup (SSL off, port -1), so a failed lookup still leaves
 	/// defined values in bUseSsl and nPortNo. nPortNoSsl is written only on success.
 	/// </summary>
-	internal static unsafe int coc(CDonauDevice* p, sbyte* pszDevAddr, int nTimeoutMS, int* bUseSsl, int* nPortNo, int* nPortNoSsl)
+	internal static unsafe int DonauDeviceGetOpenApiConfig(CDonauDevice* p, sbyte* pszDevAddr, int nTimeoutMS, int* bUseSsl, int* nPortNo, int* nPortNoSsl)
 	{
 		int result;
 		if (pszDevAddr == null)
@@ -513,7 +513,7 @@ internal partial class Module1
 			bool useSsl = false;
 			int portNo = 0;
 			int portNoSsl = 0;
-			if (!cpw((ep*)((byte*)p + 68)).GetOpenApiConfig(devAddr, nTimeoutMS, ref useSsl, ref portNo, ref portNoSsl))
+			if (!JobLogManagerGcRootGetTarget((JobLogManagerGcRoot*)((byte*)p + 68)).GetOpenApiConfig(devAddr, nTimeoutMS, ref useSsl, ref portNo, ref portNoSsl))
 			{
 				result = 0;
 			}
@@ -532,7 +532,7 @@ internal partial class Module1
 	/// Returns 0 when the offset-16 flag is not 1, and returns 1 without changes when offset 20 is
 	/// already not 1. Otherwise it clears the session state and returns 1.
 	/// </summary>
-	internal static unsafe int coe(CDonauDevice* p)
+	internal static unsafe int DonauDeviceDisconnectOpenApi(CDonauDevice* p)
 	{
 		int result;
 		if (*(int*)((byte*)p + 16) != 1)
@@ -549,22 +549,22 @@ internal partial class Module1
 			*(int*)((byte*)p + 36) = -1;
 			// The four string slots are set to an empty string, not freed, so their GCHandles stay
 			// allocated for later reuse.
-			cpl((en*)((byte*)p + 48), "");
-			cpl((en*)((byte*)p + 52), "");
-			cpl((en*)((byte*)p + 56), "");
-			cpl((en*)((byte*)p + 60), "");
+			StringGcRootAssign((en*)((byte*)p + 48), "");
+			StringGcRootAssign((en*)((byte*)p + 52), "");
+			StringGcRootAssign((en*)((byte*)p + 56), "");
+			StringGcRootAssign((en*)((byte*)p + 60), "");
 			*(sbyte*)((byte*)p + 44) = 0;
 			*(int*)((byte*)p + 40) = -1;
 			*(int*)((byte*)p + 72) = 0;
 			// The stored certificate is disposed before its slot is cleared, so the handle no
 			// longer references the disposed object.
-			eo* certificate = (eo*)((byte*)p + 64);
-			IDisposable disposable = cpq(certificate) as IDisposable;
+			CertificateGcRoot* certificate = (CertificateGcRoot*)((byte*)p + 64);
+			IDisposable disposable = CertificateGcRootGet(certificate) as IDisposable;
 			if (disposable != null)
 			{
 				disposable.Dispose();
 			}
-			cpp(certificate, null);
+			CertificateGcRootAssign(certificate, null);
 			// These static fields are reset along with the instance state. Any other device
 			// sharing them sees the reset as well.
 			agi = 0;
@@ -589,7 +589,7 @@ internal partial class Module1
 		return 1;
 	}
 
-	internal static unsafe int coh(CDonauDevice* p)
+	internal static unsafe int DonauDeviceIsConnected(CDonauDevice* p)
 	{
 		return *(int*)((byte*)p + 20);
 	}
@@ -598,7 +598,7 @@ internal partial class Module1
 	/// Opens a saved log file for reading and starts the converter. On success it sets the open
 	/// flag at offset 80 and records nLogType at offset 84.
 	/// </summary>
-	internal static unsafe int col(CDonauDevice* p, char* pszPath, int nLogType)
+	internal static unsafe int DonauDeviceOpenLogFile(CDonauDevice* p, char* pszPath, int nLogType)
 	{
 		int result;
 		if (pszPath == null)
@@ -639,17 +639,17 @@ internal partial class Module1
 			if (KMLR_Open(pszPath, readerLogType) != 1)
 			{
 				uint lastError = KMLR_GetLastError();
-				dju(9089U, lastError, 0, 0);
+				ReportError(9089U, lastError, 0, 0);
 				result = 0;
 			}
 			else
 			{
 				// If converter setup fails, the reader that was just opened is closed again, so a
 				// failed open leaves no file held.
-				if (KMBC_Initialize(0U, eci((ATL.r*)((byte*)p + 88))) != 1)
+				if (KMBC_Initialize(0U, SimpleStringGetString((ATL.r*)((byte*)p + 88))) != 1)
 				{
 					uint lastError2 = KMBC_GetLastError();
-					dju(9089U, lastError2, 0, 0);
+					ReportError(9089U, lastError2, 0, 0);
 					KMLR_Close();
 					result = 0;
 				}
@@ -668,7 +668,7 @@ internal partial class Module1
 	/// Closing requires the open flag at offset 80. If closing the reader fails, the converter is
 	/// still uninitialized, but the open flag stays set.
 	/// </summary>
-	internal static unsafe int com(CDonauDevice* p)
+	internal static unsafe int DonauDeviceCloseLogFile(CDonauDevice* p)
 	{
 		int result;
 		if (*(int*)((byte*)p + 80) != 1)
@@ -678,14 +678,14 @@ internal partial class Module1
 		else if (KMLR_Close() != 1)
 		{
 			uint lastError = KMLR_GetLastError();
-			dju(9090U, lastError, 0, 0);
+			ReportError(9090U, lastError, 0, 0);
 			KMBC_Uninitialize();
 			result = 0;
 		}
 		else if (KMBC_Uninitialize() != 1)
 		{
 			uint lastError2 = KMBC_GetLastError();
-			dju(9090U, lastError2, 0, 0);
+			ReportError(9090U, lastError2, 0, 0);
 			result = 0;
 		}
 		else
@@ -701,7 +701,7 @@ internal partial class Module1
 	/// Returns the record size, 0 when no file is open, or -1 when the reader reports a size of 0
 	/// or less.
 	/// </summary>
-	internal static unsafe int con(CDonauDevice* p, int nLogType)
+	internal static unsafe int DonauDeviceGetLogFileRecordSize(CDonauDevice* p, int nLogType)
 	{
 		int result;
 		if (*(int*)((byte*)p + 80) != 1)
@@ -737,7 +737,7 @@ internal partial class Module1
 			if (recordSize <= 0)
 			{
 				uint lastError = KMLR_GetLastError();
-				dju(9091U, lastError, 0, 0);
+				ReportError(9091U, lastError, 0, 0);
 				result = -1;
 			}
 			else
@@ -752,7 +752,7 @@ internal partial class Module1
 	/// The return value is the count read, 0 for no file, bad arguments, an unknown stored type or
 	/// a conversion failure, and -1 for a read failure.
 	/// </summary>
-	internal static unsafe int coo(CDonauDevice* p, int nCount, byte* pLogData, int nSize)
+	internal static unsafe int DonauDeviceReadLogFile(CDonauDevice* p, int nCount, byte* pLogData, int nSize)
 	{
 		int result;
 		if (*(int*)((byte*)p + 80) != 1)
@@ -765,7 +765,7 @@ internal partial class Module1
 			if (readCount < 0)
 			{
 				uint lastError = KMLR_GetLastError();
-				dju(9092U, lastError, 0, 0);
+				ReportError(9092U, lastError, 0, 0);
 				result = -1;
 			}
 			else
@@ -798,7 +798,7 @@ internal partial class Module1
 				if (KMBC_Convert(converterLogType, readCount, pLogData, nSize) != 1)
 				{
 					uint lastError2 = KMBC_GetLastError();
-					dju(9092U, lastError2, 0, 0);
+					ReportError(9092U, lastError2, 0, 0);
 					result = 0;
 				}
 				else
@@ -818,13 +818,13 @@ internal partial class Module1
 	/// nTimeout is in seconds and stored in milliseconds. For example, 30 becomes 30000. Large
 	/// values overflow int.
 	/// </summary>
-	internal static unsafe int cor(CDonauDevice* p, int nTimeout)
+	internal static unsafe int DonauDeviceSetTimeout(CDonauDevice* p, int nTimeout)
 	{
 		*(int*)((byte*)p + 36) = nTimeout * 1000;
 		return 1;
 	}
 
-	internal static unsafe uint cot(void* pParam)
+	internal static unsafe uint DonauDeviceThreadProc(void* pParam)
 	{
 		return cou((CDonauDevice*)pParam);
 	}
@@ -833,7 +833,7 @@ internal partial class Module1
 	/// Only the pointer value is stored, truncated to an int, so the list must outlive this
 	/// manager.
 	/// </summary>
-	internal static unsafe int cpb(CDeviceManager* p, CSearchMIBList* pSrchMIBList)
+	internal static unsafe int DeviceManagerSetSearchMIBList(CDeviceManager* p, CSearchMIBList* pSrchMIBList)
 	{
 		int result;
 		if (pSrchMIBList == null)
@@ -861,7 +861,7 @@ internal partial class Module1
 		return cpd(p, pszDevAddr, pszMacAddr, nComMode, nPortNo, ti, bCanceled, ppDev);
 	}
 
-	internal static unsafe int cpf(CDeviceManager* p, int bTrace)
+	internal static unsafe int DeviceManagerSetTrace(CDeviceManager* p, int bTrace)
 	{
 		*(int*)((byte*)p + 8) = bTrace;
 		return 1;
@@ -896,7 +896,7 @@ internal partial class Module1
 	/// </summary>
 	[SecuritySafeCritical]
 	[DebuggerStepThrough]
-	internal static unsafe en* cpj(en* p)
+	internal static unsafe en* StringGcRootConstruct(en* p)
 	{
 		IntPtr handlePtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)p = handlePtr.ToInt32();
@@ -905,7 +905,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecurityCritical]
-	internal static unsafe void cpk(en* p)
+	internal static unsafe void StringGcRootDestruct(en* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -915,7 +915,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecurityCritical]
-	internal static unsafe en* cpl(en* p, string value)
+	internal static unsafe en* StringGcRootAssign(en* p, string value)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -924,7 +924,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe string cpm(en* p)
+	internal static unsafe string StringGcRootGet(en* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -933,7 +933,7 @@ internal partial class Module1
 
 	[SecuritySafeCritical]
 	[DebuggerStepThrough]
-	internal static unsafe eo* cpn(eo* p)
+	internal static unsafe CertificateGcRoot* CertificateGcRootConstruct(CertificateGcRoot* p)
 	{
 		IntPtr handlePtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)p = handlePtr.ToInt32();
@@ -942,7 +942,7 @@ internal partial class Module1
 
 	[SecurityCritical]
 	[DebuggerStepThrough]
-	internal static unsafe void cpo(eo* p)
+	internal static unsafe void CertificateGcRootDestruct(CertificateGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -952,7 +952,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecurityCritical]
-	internal static unsafe eo* cpp(eo* p, X509Certificate value)
+	internal static unsafe CertificateGcRoot* CertificateGcRootAssign(CertificateGcRoot* p, X509Certificate value)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -961,7 +961,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe X509Certificate cpq(eo* p)
+	internal static unsafe X509Certificate CertificateGcRootGet(CertificateGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -969,10 +969,10 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// Same read as cpq; both return the current target cast to X509Certificate.
+	/// Same read as CertificateGcRootGet; both return the current target cast to X509Certificate.
 	/// </summary>
 	[SecuritySafeCritical]
-	internal static unsafe X509Certificate cpr(eo* p)
+	internal static unsafe X509Certificate CertificateGcRootGetTarget(CertificateGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -981,7 +981,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecuritySafeCritical]
-	internal static unsafe ep* cps(ep* p)
+	internal static unsafe JobLogManagerGcRoot* JobLogManagerGcRootConstruct(JobLogManagerGcRoot* p)
 	{
 		IntPtr handlePtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)p = handlePtr.ToInt32();
@@ -990,7 +990,7 @@ internal partial class Module1
 
 	[SecurityCritical]
 	[DebuggerStepThrough]
-	internal static unsafe void cpt(ep* p)
+	internal static unsafe void JobLogManagerGcRootDestruct(JobLogManagerGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1000,7 +1000,7 @@ internal partial class Module1
 
 	[SecurityCritical]
 	[DebuggerStepThrough]
-	internal static unsafe ep* cpu(ep* p, JobLogManager value)
+	internal static unsafe JobLogManagerGcRoot* JobLogManagerGcRootAssign(JobLogManagerGcRoot* p, JobLogManager value)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1009,7 +1009,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe JobLogManager cpv(ep* p)
+	internal static unsafe JobLogManager JobLogManagerGcRootGet(JobLogManagerGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1017,7 +1017,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe JobLogManager cpw(ep* p)
+	internal static unsafe JobLogManager JobLogManagerGcRootGetTarget(JobLogManagerGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1026,7 +1026,7 @@ internal partial class Module1
 
 	[SecurityCritical]
 	[DebuggerStepThrough]
-	internal static unsafe void cpx(eq* p)
+	internal static unsafe void StopwatchGcRootDestruct(StopwatchGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1035,7 +1035,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe Stopwatch cpy(eq* p)
+	internal static unsafe Stopwatch StopwatchGcRootGet(StopwatchGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1046,7 +1046,7 @@ internal partial class Module1
 	/// Two of the text fields are limited to 64 characters by DDV_MaxChars, which runs right after
 	/// their exchange.
 	/// </summary>
-	internal static unsafe void cqc(CMfpPassDlg* p, CDataExchange* pDX)
+	internal static unsafe void MfpPassDlgDoDataExchange(CMfpPassDlg* p, CDataExchange* pDX)
 	{
 		DDX_Text(pDX, 1149, (ATL.n*)((byte*)p + 156));
 		DDX_Text(pDX, 1065, (ATL.n*)((byte*)p + 160));
@@ -1065,43 +1065,43 @@ internal partial class Module1
 		DDX_Control(pDX, 1239, (CWnd*)((byte*)p + 536));
 	}
 
-	internal static unsafe AFX_MSGMAP* cqd(CMfpPassDlg* p)
+	internal static unsafe AFX_MSGMAP* MfpPassDlgGetMessageMap(CMfpPassDlg* p)
 	{
-		return cqe();
+		return MfpPassDlgGetThisMessageMap();
 	}
 
 	/// <summary>
-	/// Both dependent controls start disabled. cqh enables them only when the offset-216 window
+	/// Both dependent controls start disabled. MfpPassDlgOnClickedCheck enables them only when the offset-216 window
 	/// answers message 240 with 1.
 	/// </summary>
-	internal static unsafe int cqg(CMfpPassDlg* p)
+	internal static unsafe int MfpPassDlgOnInitDialog(CMfpPassDlg* p)
 	{
-		ecm((CDialog*)p);
-		eei((CWnd*)((byte*)p + 536), 0);
-		eei((CWnd*)((byte*)p + 420), 0);
+		DialogOnInitDialog((CDialog*)p);
+		WndEnableWindow((CWnd*)((byte*)p + 536), 0);
+		WndEnableWindow((CWnd*)((byte*)p + 420), 0);
 		return 1;
 	}
 
-	internal static unsafe void cqh(CMfpPassDlg* p)
+	internal static unsafe void MfpPassDlgOnClickedCheck(CMfpPassDlg* p)
 	{
 		if (SendMessageW(*(int*)((byte*)p + 216), 240U, 0U, 0) != 1)
 		{
-			eei((CWnd*)((byte*)p + 536), 0);
-			eei((CWnd*)((byte*)p + 420), 0);
+			WndEnableWindow((CWnd*)((byte*)p + 536), 0);
+			WndEnableWindow((CWnd*)((byte*)p + 420), 0);
 		}
 		else
 		{
-			eei((CWnd*)((byte*)p + 536), 1);
-			eei((CWnd*)((byte*)p + 420), 1);
+			WndEnableWindow((CWnd*)((byte*)p + 536), 1);
+			WndEnableWindow((CWnd*)((byte*)p + 420), 1);
 		}
 	}
 
-	internal static unsafe CRuntimeClass* cqi()
+	internal static unsafe CRuntimeClass* LogDeleteDlgGetBaseClass()
 	{
-		return dyr();
+		return BaseDialogGetThisClass();
 	}
 
-	internal static unsafe void cqn(CLogDeleteDlg* p, CDataExchange* pDX)
+	internal static unsafe void LogDeleteDlgDoDataExchange(CLogDeleteDlg* p, CDataExchange* pDX)
 	{
 		DDX_Control(pDX, 1021, (CWnd*)((byte*)p + 204));
 		DDX_Control(pDX, 1032, (CWnd*)((byte*)p + 320));
@@ -1112,29 +1112,29 @@ internal partial class Module1
 		DDX_Control(pDX, 1031, (CWnd*)((byte*)p + 900));
 	}
 
-	internal static unsafe AFX_MSGMAP* cqo(CLogDeleteDlg* p)
+	internal static unsafe AFX_MSGMAP* LogDeleteDlgGetMessageMap(CLogDeleteDlg* p)
 	{
-		return cqp();
+		return LogDeleteDlgGetThisMessageMap();
 	}
 
 	internal static unsafe void cqt(CLogDeleteDlg* p)
 	{
-		cqy(p);
-		ehz((CWnd*)p, 0);
+		LogDeleteDlgUpdateControls(p);
+		WndUpdateData((CWnd*)p, 0);
 	}
 
 	internal static unsafe void cqu(CLogDeleteDlg* p)
 	{
-		cqy(p);
-		ehz((CWnd*)p, 0);
+		LogDeleteDlgUpdateControls(p);
+		WndUpdateData((CWnd*)p, 0);
 	}
 
 	internal static unsafe void cqw(CLogDeleteDlg* p)
 	{
-		dyy((CBaseDialog*)p);
+		BaseDialogOnHelp((CBaseDialog*)p);
 	}
 
-	internal static unsafe int cqx(CLogDeleteDlg* p, int* A_0, int* A_1)
+	internal static unsafe int LogDeleteDlgGetRange(CLogDeleteDlg* p, int* A_0, int* A_1)
 	{
 		int result;
 		if (A_0 != null & A_1 != null)
@@ -1154,7 +1154,7 @@ internal partial class Module1
 	/// Returns 0 when the dialog window does not exist yet. Otherwise it rebuilds the start and end
 	/// times from the controls and the allowed range.
 	/// </summary>
-	internal static unsafe int cqy(CLogDeleteDlg* p)
+	internal static unsafe int LogDeleteDlgUpdateControls(CLogDeleteDlg* p)
 	{
 		int result;
 		if (IsWindow(*(int*)((byte*)p + 32)) == 0)
@@ -1174,27 +1174,27 @@ internal partial class Module1
 			// full range limit (164 for the start, 168 for the end).
 			if (fromChecked == 0)
 			{
-				eei((CWnd*)((byte*)p + 668), 0);
-				eei((CWnd*)((byte*)p + 784), 0);
+				WndEnableWindow((CWnd*)((byte*)p + 668), 0);
+				WndEnableWindow((CWnd*)((byte*)p + 784), 0);
 				*(int*)((byte*)p + 172) = *(int*)((byte*)p + 164);
 			}
 			else
 			{
-				eei((CWnd*)((byte*)p + 668), 1);
-				eei((CWnd*)((byte*)p + 784), 1);
+				WndEnableWindow((CWnd*)((byte*)p + 668), 1);
+				WndEnableWindow((CWnd*)((byte*)p + 784), 1);
 			}
 			if (toChecked == 0)
 			{
-				eei((CWnd*)((byte*)p + 436), 0);
-				eei((CWnd*)((byte*)p + 552), 0);
+				WndEnableWindow((CWnd*)((byte*)p + 436), 0);
+				WndEnableWindow((CWnd*)((byte*)p + 552), 0);
 				*(int*)((byte*)p + 176) = *(int*)((byte*)p + 168);
 			}
 			else
 			{
-				eei((CWnd*)((byte*)p + 436), 1);
-				eei((CWnd*)((byte*)p + 552), 1);
+				WndEnableWindow((CWnd*)((byte*)p + 436), 1);
+				WndEnableWindow((CWnd*)((byte*)p + 552), 1);
 			}
-			crd(p);
+			LogDeleteDlgSetDateTimeCtrls(p);
 			UpdateWindow(*(int*)((byte*)p + 32));
 			result = 1;
 		}
@@ -1205,7 +1205,7 @@ internal partial class Module1
 	/// Both A_0 and A_1 must lie inside [164,168]. If A_1 is inside but A_0 is not, the working
 	/// range resets to the full range and 0 is returned, while 196/200 keep their old values.
 	/// </summary>
-	internal static unsafe int cqz(CLogDeleteDlg* p, int A_0, int A_1)
+	internal static unsafe int LogDeleteDlgSetRange(CLogDeleteDlg* p, int A_0, int A_1)
 	{
 		int result;
 		int toTime = *(int*)((byte*)p + 168);
@@ -1241,7 +1241,7 @@ internal partial class Module1
 		return result;
 	}
 
-	internal static unsafe int cra(CLogDeleteDlg* p, int A_0, int A_1)
+	internal static unsafe int LogDeleteDlgSetRangeLimit(CLogDeleteDlg* p, int A_0, int A_1)
 	{
 		*(int*)((byte*)p + 164) = A_0;
 		*(int*)((byte*)p + 168) = A_1;
@@ -1258,7 +1258,7 @@ internal partial class Module1
 	/// The pickers are updated only when the working range lies within the allowed range. The int
 	/// times are widened into 8-byte CTime values, so both pickers on a side show the same time.
 	/// </summary>
-	internal static unsafe int crd(CLogDeleteDlg* p)
+	internal static unsafe int LogDeleteDlgSetDateTimeCtrls(CLogDeleteDlg* p)
 	{
 		int result;
 		if (*(int*)((byte*)p + 172) >= *(int*)((byte*)p + 164) && *(int*)((byte*)p + 176) <= *(int*)((byte*)p + 168))
@@ -1284,10 +1284,10 @@ internal partial class Module1
 				result = 0;
 				return result;
 			}
-			eiq((CDateTimeCtrl*)((byte*)p + 668), fromTime);
-			eiq((CDateTimeCtrl*)((byte*)p + 784), fromTime);
-			eiq((CDateTimeCtrl*)((byte*)p + 436), toTime);
-			eiq((CDateTimeCtrl*)((byte*)p + 552), toTime);
+			DateTimeCtrlSetTime((CDateTimeCtrl*)((byte*)p + 668), fromTime);
+			DateTimeCtrlSetTime((CDateTimeCtrl*)((byte*)p + 784), fromTime);
+			DateTimeCtrlSetTime((CDateTimeCtrl*)((byte*)p + 436), toTime);
+			DateTimeCtrlSetTime((CDateTimeCtrl*)((byte*)p + 552), toTime);
 			delete((void*)fromTime);
 			delete((void*)toTime);
 			result = 1;
@@ -1299,12 +1299,12 @@ internal partial class Module1
 		return result;
 	}
 
-	internal static unsafe CRuntimeClass* crf()
+	internal static unsafe CRuntimeClass* LogDetailDlgGetBaseClass()
 	{
-		return dyr();
+		return BaseDialogGetThisClass();
 	}
 
-	internal static unsafe void crk(CLogDetailDlg* p, CDataExchange* pDX)
+	internal static unsafe void LogDetailDlgDoDataExchange(CLogDetailDlg* p, CDataExchange* pDX)
 	{
 		DDX_Control(pDX, 2, (CWnd*)((byte*)p + 3140));
 		DDX_Control(pDX, 1011, (CWnd*)((byte*)p + 3256));
@@ -1314,27 +1314,27 @@ internal partial class Module1
 		DDX_Control(pDX, 1051, (CWnd*)((byte*)p + 3372));
 	}
 
-	internal static unsafe AFX_MSGMAP* crl(CLogDetailDlg* p)
+	internal static unsafe AFX_MSGMAP* LogDetailDlgGetMessageMap(CLogDetailDlg* p)
 	{
-		return crm();
+		return LogDetailDlgGetThisMessageMap();
 	}
 
 	/// <summary>
 	/// Offsets 24 and 28 of MINMAXINFO are ptMinTrackSize, so the dialog cannot be resized below
 	/// the width and height stored at 212/216.
 	/// </summary>
-	internal static unsafe void crp(CLogDetailDlg* p, tagMINMAXINFO* lpMMI)
+	internal static unsafe void LogDetailDlgOnGetMinMaxInfo(CLogDetailDlg* p, tagMINMAXINFO* lpMMI)
 	{
 		*(int*)((byte*)lpMMI + 24) = *(int*)((byte*)p + 212);
 		*(int*)((byte*)lpMMI + 28) = *(int*)((byte*)p + 216);
-		ega((CWnd*)p);
+		WndDefault((CWnd*)p);
 	}
 
 	/// <summary>
 	/// Column headers are inserted only when csh returns 0. Content rows are always written into
 	/// column 1 of the list control.
 	/// </summary>
-	internal static unsafe int crs(CLogDetailDlg* p, CStringArray* aItem, CStringArray* aContent)
+	internal static unsafe int LogDetailDlgSetItems(CLogDetailDlg* p, CStringArray* aItem, CStringArray* aContent)
 	{
 		if (csh(p, aItem) == 0)
 		{
@@ -1350,8 +1350,8 @@ internal partial class Module1
 					AfxThrowInvalidArgException();
 					break;
 				}
-				char* itemText = eci((ATL.r*)(i * 4 + *(int*)((byte*)aItem + 4)));
-				eii((CListCtrl*)((byte*)p + 3372), 1U, i, itemText, 0U, 0U, 0, 0);
+				char* itemText = SimpleStringGetString((ATL.r*)(i * 4 + *(int*)((byte*)aItem + 4)));
+				ListCtrlInsertItem((CListCtrl*)((byte*)p + 3372), 1U, i, itemText, 0U, 0U, 0, 0);
 				i++;
 				// The count is re-read every pass, so the loop follows any size change of the
 				// array.
@@ -1367,7 +1367,7 @@ internal partial class Module1
 				AfxThrowInvalidArgException();
 				break;
 			}
-			eih((CListCtrl*)((byte*)p + 3372), j, 1, eci((ATL.r*)(j * 4 + *(int*)((byte*)aContent + 4))));
+			ListCtrlSetItemText((CListCtrl*)((byte*)p + 3372), j, 1, SimpleStringGetString((ATL.r*)(j * 4 + *(int*)((byte*)aContent + 4))));
 			j++;
 			contentCount = *(int*)((byte*)aContent + 8);
 		}

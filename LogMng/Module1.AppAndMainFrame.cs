@@ -9,8 +9,8 @@ unsafe partial class Module1 {
     /// Chooses which log-receive task to end: the normal log task unless its action is disabled for
     /// low capacity, in which case the minimum low-capacity log task is ended instead.
     /// </summary>
-    internal static unsafe int diw(CLogMngApp* p) =>
-        djj(
+    internal static unsafe int LogMngAppExitGetLog(CLogMngApp* p) =>
+        LogMngAppExitAction(
             p,
             V4CommandHelper.GetActionState(V4Action.GetV4Log) != ActionState.DisableLowCapacity ?
                 V4Action.GetV4Log :
@@ -21,7 +21,7 @@ unsafe partial class Module1 {
     /// Takes the deny-list mutex without waiting; the zero timeout means the call returns at once,
     /// so if the mutex is held elsewhere 0 is returned and the main window is not told with 2013.
     /// </summary>
-    internal static unsafe int diy(CLogMngApp* p) {
+    internal static unsafe int LogMngAppTryLockDenyList(CLogMngApp* p) {
         if (WaitForSingleObject(*(int*)((byte*)(p) + 4664), 0) != 0) {
             return 0;
         }
@@ -30,17 +30,17 @@ unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// Releases the deny-list mutex taken in diy and then tells the main window with message 2014,
-    /// mirroring diy.
+    /// Releases the deny-list mutex taken in LogMngAppTryLockDenyList and then tells the main window with message 2014,
+    /// mirroring LogMngAppTryLockDenyList.
     /// </summary>
-    internal static unsafe int diz(CLogMngApp* p) {
+    internal static unsafe int LogMngAppUnlockDenyList(CLogMngApp* p) {
         ReleaseMutex(*(int*)((byte*)(p) + 4664));
         SendMessageW(*(int*)((byte*)(AfxGetMainWnd()) + 32), 2014, 0, 5);
         return 1;
     }
 
-    internal static unsafe int dja(CLogMngApp* p) =>
-        djj(p, V4Action.GetDenyList);
+    internal static unsafe int LogMngAppExitGetDenyList(CLogMngApp* p) =>
+        LogMngAppExitAction(p, V4Action.GetDenyList);
 
     /// <summary>
     /// When efm reports 1 for the window handle, the 81 timer is stopped before djf runs; otherwise
@@ -50,7 +50,7 @@ unsafe partial class Module1 {
         if (efm(*(int*)((byte*)(p) + 32)) != 1) {
             return 1;
         }
-        dor((COperateLock*)((byte*)(p) + 4464));
+        OperateLockKillTickTimer((COperateLock*)((byte*)(p) + 4464));
         djf(p);
         return 1;
     }
@@ -59,11 +59,11 @@ unsafe partial class Module1 {
     /// Counts user activity and restarts the idle-lock timer, but only while the operate lock is
     /// enabled.
     /// </summary>
-    internal static unsafe int djh(CLogMngApp* p) {
+    internal static unsafe int LogMngAppOnUserActivity(CLogMngApp* p) {
         COperateLock* pLock = (COperateLock*)((byte*)(p) + 4464);
-        if (dok(pLock) == 1) {
+        if (OperateLockIsEnabled(pLock) == 1) {
             awm = awm+1;
-            doo(pLock);
+            OperateLockRestartIdleTimer(pLock);
         }
         return 1;
     }
@@ -74,12 +74,12 @@ unsafe partial class Module1 {
     /// target manager first. The plugin manager is notified on exit for every action, including
     /// ones with no case here.
     /// </summary>
-    internal static unsafe int djj(CLogMngApp* p, V4Action v4Action) {
+    internal static unsafe int LogMngAppExitAction(CLogMngApp* p, V4Action v4Action) {
         switch (v4Action) {
         case V4Action.CreateDeviceV4Log:
         case V4Action.Backup:
-            eig(AfxGetMainWnd(), 0);
-            don((COperateLock*)((byte*)(p) + 4464));
+            WndShowWindow(AfxGetMainWnd(), 0);
+            OperateLockKillIdleTimer((COperateLock*)((byte*)(p) + 4464));
             cca((CTargetManager*)((byte*)(p) + 472));
             CloseHandle(*(int*)((byte*)(p) + 4652));
             *(int*)((byte*)(p) + 4652) = 0;
@@ -102,24 +102,24 @@ unsafe partial class Module1 {
             break;
         }
         // Runs after the handle is cleared, so the exit callback never sees a stale handle.
-        dky((fm*)((byte*)(p) + 4672)).CallOnExit(v4Action);
+        ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnExit(v4Action);
         return 1;
     }
 
-    internal static unsafe void djo(CLogMngApp* p, V4Action v4Action, sbyte* pzKey, int tmStart) =>
-        dky((fm*)((byte*)(p) + 4672)).CallOnAccessStart(v4Action, pzKey, tmStart);
+    internal static unsafe void LogMngAppCallOnAccessStart(CLogMngApp* p, V4Action v4Action, sbyte* pzKey, int tmStart) =>
+        ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnAccessStart(v4Action, pzKey, tmStart);
 
-    internal static unsafe void djp(CLogMngApp* p, V4Action v4Action, sbyte* pzKey, int tmEnd, int nResult, char* pszDescription1, char* pszDescription2) =>
-        dky((fm*)((byte*)(p) + 4672)).CallOnAccessEnd(v4Action, pzKey, tmEnd, nResult, pszDescription1, pszDescription2);
+    internal static unsafe void LogMngAppCallOnAccessEnd(CLogMngApp* p, V4Action v4Action, sbyte* pzKey, int tmEnd, int nResult, char* pszDescription1, char* pszDescription2) =>
+        ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnAccessEnd(v4Action, pzKey, tmEnd, nResult, pszDescription1, pszDescription2);
 
-    internal static unsafe void djq(CLogMngApp* p, V4Action v4Action, sbyte* pszKey, sbyte* pszAdminPass, int bAdminPassSaved) =>
-        dky((fm*)((byte*)(p) + 4672)).CallOnDeviceInfoChanged(v4Action, pszKey, pszAdminPass, bAdminPassSaved);
+    internal static unsafe void LogMngAppCallOnDeviceInfoChanged(CLogMngApp* p, V4Action v4Action, sbyte* pszKey, sbyte* pszAdminPass, int bAdminPassSaved) =>
+        ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnDeviceInfoChanged(v4Action, pszKey, pszAdminPass, bAdminPassSaved);
 
-    internal static unsafe void djr(CLogMngApp* p, V4Action v4Action, sbyte* pszKey, sbyte* pszOpenApiLoginName, sbyte* pszOpenApiPassword, int bOpenApiPasswordSaved) =>
-        dky((fm*)((byte*)(p) + 4672)).CallOnDeviceOpenApiInfoChanged(v4Action, pszKey, pszOpenApiLoginName, pszOpenApiPassword, bOpenApiPasswordSaved);
+    internal static unsafe void LogMngAppCallOnDeviceOpenApiInfoChanged(CLogMngApp* p, V4Action v4Action, sbyte* pszKey, sbyte* pszOpenApiLoginName, sbyte* pszOpenApiPassword, int bOpenApiPasswordSaved) =>
+        ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnDeviceOpenApiInfoChanged(v4Action, pszKey, pszOpenApiLoginName, pszOpenApiPassword, bOpenApiPasswordSaved);
 
-    internal static unsafe int djs(CLogMngApp* p, ATL.n* strFolder) {
-        eck(strFolder, (ATL.n*)((byte*)(p) + 4644));
+    internal static unsafe int LogMngAppGetFolder(CLogMngApp* p, ATL.n* strFolder) {
+        StringAssign(strFolder, (ATL.n*)((byte*)(p) + 4644));
         return 1;
     }
 
@@ -135,7 +135,7 @@ unsafe partial class Module1 {
         return axi;
     }
 
-    internal static int dkd() {
+    internal static int GetIntervalSeconds() {
         return axh;
     }
 
@@ -156,8 +156,8 @@ unsafe partial class Module1 {
     /// button-down messages as activity that restarts the idle lock. The base result is returned
     /// unchanged.
     /// </summary>
-    internal static unsafe int dkn(CLogMngApp* p, tagMSG* pMsg) {
-        int ar = ekq((CWinThread*)(p), pMsg);
+    internal static unsafe int LogMngAppPreTranslateMessage(CLogMngApp* p, tagMSG* pMsg) {
+        int ar = WinThreadPreTranslateMessage((CWinThread*)(p), pMsg);
         uint s = *((uint*)(pMsg) + 1);
         switch (s) {
         case 256:
@@ -167,9 +167,9 @@ unsafe partial class Module1 {
         case 516:
         case 518:
             COperateLock* pLock = (COperateLock*)((byte*)(p) + 4464);
-            if (dok(pLock) == 1) {
+            if (OperateLockIsEnabled(pLock) == 1) {
                 awm = awm+1;
-                doo(pLock);
+                OperateLockRestartIdleTimer(pLock);
             }
             break;
         }
@@ -177,23 +177,23 @@ unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// dko, dkp and dkq send their request only when no 81 timer is running.
+    /// LogMngAppFocusSelectView, dkp and LogMngAppSelectParentItem send their request only when no 81 timer is running.
     /// </summary>
-    internal static unsafe void dko(CLogMngApp* p) {
-        if (dol((COperateLock*)((byte*)(p) + 4464)) != 1) {
-            dhg(p, 2204, 0, 101);
+    internal static unsafe void LogMngAppFocusSelectView(CLogMngApp* p) {
+        if (OperateLockIsTickTimerRunning((COperateLock*)((byte*)(p) + 4464)) != 1) {
+            LogMngAppSendEvent(p, 2204, 0, 101);
         }
     }
 
     internal static unsafe void dkp(CLogMngApp* p) {
-        if (dol((COperateLock*)((byte*)(p) + 4464)) != 1) {
-            dhg(p, 2204, 0, 133);
+        if (OperateLockIsTickTimerRunning((COperateLock*)((byte*)(p) + 4464)) != 1) {
+            LogMngAppSendEvent(p, 2204, 0, 133);
         }
     }
 
-    internal static unsafe void dkq(CLogMngApp* p) {
-        if (dol((COperateLock*)((byte*)(p) + 4464)) != 1) {
-            dhg(p, 2205, 0, 0);
+    internal static unsafe void LogMngAppSelectParentItem(CLogMngApp* p) {
+        if (OperateLockIsTickTimerRunning((COperateLock*)((byte*)(p) + 4464)) != 1) {
+            LogMngAppSendEvent(p, 2205, 0, 0);
         }
     }
 
@@ -201,39 +201,39 @@ unsafe partial class Module1 {
     /// Returns 0 and does nothing while the 81 timer runs. Otherwise the command id is passed with
     /// 6010 taken off, so id 6012 gives index 2.
     /// </summary>
-    internal static unsafe int dkr(CLogMngApp* p, uint nID) {
-        if (dol((COperateLock*)((byte*)(p) + 4464)) == 1) {
+    internal static unsafe int LogMngAppSelectRootItem(CLogMngApp* p, uint nID) {
+        if (OperateLockIsTickTimerRunning((COperateLock*)((byte*)(p) + 4464)) == 1) {
             return 0;
         }
-        dhg(p, 2206, nID-6010, 0);
+        LogMngAppSendEvent(p, 2206, nID-6010, 0);
         return 1;
     }
 
     internal static unsafe void dks(CLogMngApp* p) {
-        if (dol((COperateLock*)((byte*)(p) + 4464)) != 1) {
+        if (OperateLockIsTickTimerRunning((COperateLock*)((byte*)(p) + 4464)) != 1) {
             dmt(*(int*)((byte*)(p) + 32));
         }
     }
 
     /// <summary>
-    /// Allocates an empty GCHandle and stores it in the native slot. dkw sets its target later, and
-    /// dkv must free it exactly once.
+    /// Allocates an empty GCHandle and stores it in the native slot. ProcessManagerGcRootAssign sets its target later, and
+    /// ProcessManagerGcRootDestruct must free it exactly once.
     /// </summary>
     [DebuggerStepThrough]
     [SecuritySafeCritical]
-    internal static unsafe fm* dku(fm* p) {
+    internal static unsafe ProcessManagerGcRoot* ProcessManagerGcRootConstruct(ProcessManagerGcRoot* p) {
         void* handle = GCHandle.ToIntPtr(GCHandle.Alloc(null)).ToPointer();
         *(void**)(p) = handle;
         return p;
     }
 
     /// <summary>
-    /// Frees the handle and nulls the slot; calling this again or after dku failed would cast a
+    /// Frees the handle and nulls the slot; calling this again or after ProcessManagerGcRootConstruct failed would cast a
     /// null pointer to a handle.
     /// </summary>
     [DebuggerStepThrough]
     [SecurityCritical]
-    internal static unsafe void dkv(fm* p) {
+    internal static unsafe void ProcessManagerGcRootDestruct(ProcessManagerGcRoot* p) {
         GCHandle handle = (GCHandle)new IntPtr(*(void**)(p));
         handle.Free();
         *(void**)(p) = null;
@@ -241,56 +241,56 @@ unsafe partial class Module1 {
 
     [DebuggerStepThrough]
     [SecurityCritical]
-    internal static unsafe fm* dkw(fm* p, ProcessManager value) {
+    internal static unsafe ProcessManagerGcRoot* ProcessManagerGcRootAssign(ProcessManagerGcRoot* p, ProcessManager value) {
         GCHandle handle = (GCHandle)new IntPtr(*(void**)(p));
         handle.Target = value;
         return p;
     }
 
     [SecuritySafeCritical]
-    internal static unsafe ProcessManager dkx(fm* p) {
+    internal static unsafe ProcessManager ProcessManagerGcRootGet(ProcessManagerGcRoot* p) {
         GCHandle handle = (GCHandle)new IntPtr(*(void**)(p));
         return (ProcessManager)handle.Target;
     }
 
     /// <summary>
-    /// Returns the ProcessManager held by the handle; it is null until dkw assigns a target.
+    /// Returns the ProcessManager held by the handle; it is null until ProcessManagerGcRootAssign assigns a target.
     /// </summary>
     [SecuritySafeCritical]
-    internal static unsafe ProcessManager dky(fm* p) {
+    internal static unsafe ProcessManager ProcessManagerGcRootGetTarget(ProcessManagerGcRoot* p) {
         GCHandle handle = (GCHandle)new IntPtr(*(void**)(p));
         return (ProcessManager)handle.Target;
     }
 
-    internal static unsafe uint dkz(CWinApp* p) =>
+    internal static unsafe uint WinAppGetApplicationRecoveryPingInterval(CWinApp* p) =>
         5000;
 
-    internal static unsafe void* dla(CWinApp* p) =>
+    internal static unsafe void* WinAppGetApplicationRecoveryParameter(CWinApp* p) =>
         null;
 
-    internal static unsafe uint dlb(CWinApp* p) =>
+    internal static unsafe uint WinAppGetApplicationRestartFlags(CWinApp* p) =>
         0;
 
     /// <summary>
-    /// dlc to dlh each test one bit of the int at index 43: 32, 16, 8, 4, 2 and 1 in that order. A
+    /// WinAppRestoreAutosavedFilesAtRestart to WinAppSupportsRestartManager each test one bit of the int at index 43: 32, 16, 8, 4, 2 and 1 in that order. A
     /// nonzero result means the bit is set, not that it equals 1.
     /// </summary>
-    internal static unsafe int dlc(CWinApp* p) =>
+    internal static unsafe int WinAppRestoreAutosavedFilesAtRestart(CWinApp* p) =>
         *((int*)(p) + 43) & 32;
 
-    internal static unsafe int dld(CWinApp* p) =>
+    internal static unsafe int WinAppReopenPreviousFilesAtRestart(CWinApp* p) =>
         *((int*)(p) + 43) & 16;
 
-    internal static unsafe int dle(CWinApp* p) =>
+    internal static unsafe int WinAppSupportsAutosaveAtInterval(CWinApp* p) =>
         *((int*)(p) + 43) & 8;
 
-    internal static unsafe int dlf(CWinApp* p) =>
+    internal static unsafe int WinAppSupportsAutosaveAtRestart(CWinApp* p) =>
         *((int*)(p) + 43) & 4;
 
-    internal static unsafe int dlg(CWinApp* p) =>
+    internal static unsafe int WinAppSupportsApplicationRecovery(CWinApp* p) =>
         *((int*)(p) + 43) & 2;
 
-    internal static unsafe int dlh(CWinApp* p) =>
+    internal static unsafe int WinAppSupportsRestartManager(CWinApp* p) =>
         *((int*)(p) + 43) & 1;
 
     /// <summary>
@@ -298,12 +298,12 @@ unsafe partial class Module1 {
     /// unwind helper before the exception is rethrown. A failed allocation gives null rather than
     /// an exception.
     /// </summary>
-    internal static unsafe CObject* dli() {
+    internal static unsafe CObject* MainFrameCreateObject() {
         CMainFrame* frame = (CMainFrame*)@new(1320);
         CMainFrame* result;
         try {
             if (frame != null) {
-                result = dlm(frame);
+                result = MainFrameConstruct(frame);
             } else {
                 result = null;
             }
@@ -314,39 +314,39 @@ unsafe partial class Module1 {
         return (CObject*)result;
     }
 
-    internal static unsafe CRuntimeClass* dlj() =>
+    internal static unsafe CRuntimeClass* MainFrameGetBaseClass() =>
         emh();
 
-    internal static unsafe AFX_MSGMAP* dlp(CMainFrame* p) =>
+    internal static unsafe AFX_MSGMAP* MainFrameGetMessageMap(CMainFrame* p) =>
         dlq();
 
     /// <summary>
     /// Ends the first action, in fixed priority order, that is not disabled for low capacity. If
     /// all are disabled it falls back to Backup.
     /// </summary>
-    internal static unsafe void dlx(CMainFrame* p) {
+    internal static unsafe void MainFrameExitAction(CMainFrame* p) {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
         if (V4CommandHelper.GetActionState(V4Action.CreateDeviceV4Log) != ActionState.DisableLowCapacity) {
-            djj(app, V4Action.CreateDeviceV4Log);
+            LogMngAppExitAction(app, V4Action.CreateDeviceV4Log);
             return;
         }
         if (V4CommandHelper.GetActionState(V4Action.Backup) != ActionState.DisableLowCapacity) {
-            djj(app, V4Action.Backup);
+            LogMngAppExitAction(app, V4Action.Backup);
             return;
         }
         if (V4CommandHelper.GetActionState(V4Action.GetV4Log) != ActionState.DisableLowCapacity) {
-            djj(app, V4Action.GetV4Log);
+            LogMngAppExitAction(app, V4Action.GetV4Log);
             return;
         }
         if (V4CommandHelper.GetActionState(V4Action.GetLowCapacityLogMin) != ActionState.DisableLowCapacity) {
-            djj(app, V4Action.GetLowCapacityLogMin);
+            LogMngAppExitAction(app, V4Action.GetLowCapacityLogMin);
             return;
         }
         if (V4CommandHelper.GetActionState(V4Action.GetDenyList) != ActionState.DisableLowCapacity) {
-            djj(app, V4Action.GetDenyList);
+            LogMngAppExitAction(app, V4Action.GetDenyList);
             return;
         }
-        djj(app, V4Action.Backup);
+        LogMngAppExitAction(app, V4Action.Backup);
     }
 
     internal static unsafe int dly(CMainFrame* p) {
@@ -354,7 +354,7 @@ unsafe partial class Module1 {
         if (elx((CFrameWnd*)(p)) == 0) {
             return 0;
         }
-        return dhg(app, 1005, 0, 0) != 1 ?
+        return LogMngAppSendEvent(app, 1005, 0, 0) != 1 ?
             0 :
             1;
     }
@@ -365,7 +365,7 @@ unsafe partial class Module1 {
     /// </summary>
     internal static unsafe int dlz(CMainFrame* p, uint wParam, int lParam) {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
-        if (wParam == 0 && dhg(app, 1006, 0, 0) != 1) {
+        if (wParam == 0 && LogMngAppSendEvent(app, 1006, 0, 0) != 1) {
             return 1112363332;
         }
         return 1;
@@ -382,10 +382,10 @@ unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// azs is a reentrancy guard, so a second request arriving while dhg runs is dropped. Unknown
+    /// azs is a reentrancy guard, so a second request arriving while LogMngAppSendEvent runs is dropped. Unknown
     /// lParam values return 0 and are never forwarded.
     /// </summary>
-    internal static unsafe int dmc(CMainFrame* p, uint wParam, int lParam) {
+    internal static unsafe int MainFrameForwardEvent(CMainFrame* p, uint wParam, int lParam) {
         CLogMngApp* app;
         switch (lParam) {
         default:
@@ -402,7 +402,7 @@ unsafe partial class Module1 {
             }
             azs = 1;
             app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
-            dhg(app, (uint)lParam, 0, 0);
+            LogMngAppSendEvent(app, (uint)lParam, 0, 0);
             azs = 0;
             break;
         }
@@ -412,7 +412,7 @@ unsafe partial class Module1 {
     /// <summary>
     /// Maps the three known bar ids to the member bars; other ids return 0 and change nothing.
     /// </summary>
-    internal static unsafe int dmm(CMainFrame* p, int nBarID, int bShow) {
+    internal static unsafe int MainFrameShowControlBar(CMainFrame* p, int nBarID, int bShow) {
         CControlBar* bar;
         switch (nBarID) {
         case 32823:
@@ -430,11 +430,11 @@ unsafe partial class Module1 {
         default:
             return 0;
         }
-        elj((CFrameWnd*)(p), bar, bShow, 0);
+        FrameWndShowControlBar((CFrameWnd*)(p), bar, bShow, 0);
         return 1;
     }
 
-    internal static unsafe int dmn(CMainFrame* p, int nBarID) {
+    internal static unsafe int MainFrameIsControlBarVisible(CMainFrame* p, int nBarID) {
         CControlBar* bar;
         switch (nBarID) {
         case 32823:
@@ -468,7 +468,7 @@ unsafe partial class Module1 {
     /// lParam is 1-based: 1 to 5 select the handler. Only case 1 returns the handler's result; the
     /// others and out-of-range values return 0.
     /// </summary>
-    internal static unsafe int dmz(CMainFrame* p, uint wParam, int lParam) {
+    internal static unsafe int MainFrameDispatchActionMessage(CMainFrame* p, uint wParam, int lParam) {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
         switch (lParam - 1) {
         case 0:
@@ -496,7 +496,7 @@ unsafe partial class Module1 {
     /// <summary>
     /// Ends the process at once, so no cleanup or destructors run.
     /// </summary>
-    internal static unsafe int dna(CMainFrame* p, uint wParam, int lParam) {
+    internal static unsafe int MainFrameOnExitProcess(CMainFrame* p, uint wParam, int lParam) {
         ExitProcess(0);
         return 0;
     }
@@ -507,13 +507,13 @@ unsafe partial class Module1 {
     /// <summary>
     /// Passes 0 for a null image list, which clears it.
     /// </summary>
-    internal static unsafe CImageList* dnc(CToolBarCtrl* p, CImageList* pImageList) =>
-        efg(SendMessageW(*(int*)((byte*)(p) + 32), 1072, 0, pImageList != null ? *((int*)(pImageList) + 1) : 0));
+    internal static unsafe CImageList* ToolBarCtrlSetImageList(CToolBarCtrl* p, CImageList* pImageList) =>
+        ImageListFromHandle(SendMessageW(*(int*)((byte*)(p) + 32), 1072, 0, pImageList != null ? *((int*)(pImageList) + 1) : 0));
 
     /// <summary>
     /// Resource ids are truncated to 16 bits before lookup, as resource ids must fit in 16 bits.
     /// </summary>
-    internal static unsafe int dnd(CBitmap* p, uint nIDResource) {
+    internal static unsafe int BitmapLoadBitmap(CBitmap* p, uint nIDResource) {
         ushort nIDResource_ = (ushort)nIDResource;
         return ecx((CGdiObject*)(p), LoadBitmapW(AfxFindResourceHandle(nIDResource_, 2), nIDResource_));
     }
@@ -522,7 +522,7 @@ unsafe partial class Module1 {
     /// The three fields in the middle are limited to 64 characters, and DDV_MaxChars must follow
     /// its DDX_Text.
     /// </summary>
-    internal static unsafe void dnh(COpenApiDlg* p, CDataExchange* pDX) {
+    internal static unsafe void OpenApiDlgDoDataExchange(COpenApiDlg* p, CDataExchange* pDX) {
         DDX_Text(pDX, 1003, (ATL.n*)((byte*)(p)+156));
         DDX_Text(pDX, 1004, (ATL.n*)((byte*)(p)+160));
         DDX_Text(pDX, 1149, (ATL.n*)((byte*)(p)+164));
@@ -545,14 +545,14 @@ unsafe partial class Module1 {
         DDX_Control(pDX, 1239, (CWnd*)((byte*)(p)+304));
     }
 
-    internal static unsafe AFX_MSGMAP* dni(COpenApiDlg* p) =>
+    internal static unsafe AFX_MSGMAP* OpenApiDlgGetMessageMap(COpenApiDlg* p) =>
         dnj();
 
-    internal static unsafe int dnm(COpenApiDlg* p, tagUTIL_MFPINFO* mfpInfo) {
-        eck((ATL.n*)((byte*)(p)+156), (char*)((byte*)(mfpInfo) + 22));
-        eck((ATL.n*)((byte*)(p)+160), (sbyte*)((byte*)(mfpInfo) + 623));
-        eck((ATL.n*)((byte*)(p)+164), (sbyte*)((byte*)(mfpInfo) + 704));
-        eck((ATL.n*)((byte*)(p)+168), (sbyte*)((byte*)(mfpInfo) + 542));
+    internal static unsafe int OpenApiDlgSetMfpInfo(COpenApiDlg* p, tagUTIL_MFPINFO* mfpInfo) {
+        StringAssign((ATL.n*)((byte*)(p)+156), (char*)((byte*)(mfpInfo) + 22));
+        StringAssign((ATL.n*)((byte*)(p)+160), (sbyte*)((byte*)(mfpInfo) + 623));
+        StringAssign((ATL.n*)((byte*)(p)+164), (sbyte*)((byte*)(mfpInfo) + 704));
+        StringAssign((ATL.n*)((byte*)(p)+168), (sbyte*)((byte*)(mfpInfo) + 542));
         return 1;
     }
 
@@ -560,53 +560,53 @@ unsafe partial class Module1 {
     /// Message 240 is BM_GETCHECK. The two controls are enabled only when the box is checked and
     /// disabled in every other state.
     /// </summary>
-    internal static unsafe void dnn(COpenApiDlg* p) {
+    internal static unsafe void OpenApiDlgEnableCheckedControls(COpenApiDlg* p) {
         if (SendMessageW(*(int*)((byte*)(p)+452), 240, 0, 0) == 1) {
-            eei((CWnd*)((byte*)(p)+304), 1);
-            eei((CWnd*)((byte*)(p)+188), 1);
+            WndEnableWindow((CWnd*)((byte*)(p)+304), 1);
+            WndEnableWindow((CWnd*)((byte*)(p)+188), 1);
             return;
         }
-        eei((CWnd*)((byte*)(p)+304), 0);
-        eei((CWnd*)((byte*)(p)+188), 0);
+        WndEnableWindow((CWnd*)((byte*)(p)+304), 0);
+        WndEnableWindow((CWnd*)((byte*)(p)+188), 0);
     }
 
-    internal static unsafe CRuntimeClass* dno() =>
-        dyr();
+    internal static unsafe CRuntimeClass* LogAccessDenyDlgGetBaseClass() =>
+        BaseDialogGetThisClass();
 
-    internal static unsafe void dnt(CLogAccessDenyDlg* p, CDataExchange* pDX) {
+    internal static unsafe void LogAccessDenyDlgDoDataExchange(CLogAccessDenyDlg* p, CDataExchange* pDX) {
         DDX_Text(pDX, 1122, (ATL.n*)((byte*)(p)+156));
         DDX_Control(pDX, 1031, (CWnd*)((byte*)(p)+160));
     }
 
-    internal static unsafe AFX_MSGMAP* dnu(CLogAccessDenyDlg* p) =>
+    internal static unsafe AFX_MSGMAP* LogAccessDenyDlgGetMessageMap(CLogAccessDenyDlg* p) =>
         dnv();
 
     /// <summary>
     /// The icon handle is kept in the dialog because WM_SETICON (368) needs it.
     /// </summary>
-    internal static unsafe int dnw(CLogAccessDenyDlg* p) {
-        ecm((CDialog*)(p));
+    internal static unsafe int LogAccessDenyDlgOnInitDialog(CLogAccessDenyDlg* p) {
+        DialogOnInitDialog((CDialog*)(p));
         *((void**)(p) + 69) = LoadIconW(null, (char*)32515);
         SendMessageW(*((int*)(p) + 48), 368, *((uint*)(p) + 69), 0);
         return 1;
     }
 
     /// <summary>
-    /// dnx, dny and dnz each call ehz with 1 before closing through three different dialog calls;
-    /// dnz passes 4.
+    /// LogAccessDenyDlgOnOK, LogAccessDenyDlgOnCancel and LogAccessDenyDlgOnRetry each call WndUpdateData with 1 before closing through three different dialog calls;
+    /// LogAccessDenyDlgOnRetry passes 4.
     /// </summary>
-    internal static unsafe void dnx(CLogAccessDenyDlg* p) {
-        ehz((CWnd*)(p), 1);
-        ehy((CDialog*)(p));
+    internal static unsafe void LogAccessDenyDlgOnOK(CLogAccessDenyDlg* p) {
+        WndUpdateData((CWnd*)(p), 1);
+        DialogOnOK((CDialog*)(p));
     }
 
-    internal static unsafe void dny(CLogAccessDenyDlg* p) {
-        ehz((CWnd*)(p), 1);
-        eis((CDialog*)(p));
+    internal static unsafe void LogAccessDenyDlgOnCancel(CLogAccessDenyDlg* p) {
+        WndUpdateData((CWnd*)(p), 1);
+        DialogOnCancel((CDialog*)(p));
     }
 
-    internal static unsafe void dnz(CLogAccessDenyDlg* p) {
-        ehz((CWnd*)(p), 1);
-        eir((CDialog*)(p), 4);
+    internal static unsafe void LogAccessDenyDlgOnRetry(CLogAccessDenyDlg* p) {
+        WndUpdateData((CWnd*)(p), 1);
+        DialogEndDialog((CDialog*)(p), 4);
     }
 }
