@@ -70,7 +70,7 @@ Public Class CAutoIpSetting
             Dim o As New SNMPObject
             o.Oid = OID_KM_SUBNET + sIfIndex
             o.Value = m_NewSubnet
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
             ' Objects is cleared before each add, so every request carries exactly one varbind.
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
@@ -79,7 +79,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject()
             o.Oid = OID_KM_GATEWAY + sIfIndex
             o.Value = m_NewGateway
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
             m_Snmpmgr.SendSetRequest()
@@ -88,7 +88,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject()
             o.Oid = OID_KM_BOOT_PROTOCOL_ENABLE + sIfIndex
             o.Value = KM_BOOT_PROTOCOL_ENABLE_VAL.ToString()
-            o.ObjectType = SNMPObjectTypes.soInteger
+            o.ObjectType = SNMPObjectTypes.otInteger
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
             m_Snmpmgr.SendSetRequest()
@@ -96,7 +96,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject
             o.Oid = OID_KM_IPADDRESS + sIfIndex
             o.Value = m_NewIP
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
 
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)

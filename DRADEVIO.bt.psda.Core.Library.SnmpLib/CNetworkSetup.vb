@@ -34,7 +34,7 @@ Public Class CNetworkSetup
                 m_Snmpmgr.Config("ShareLocalPort=True")
                 m_Snmpmgr.RemoteHost = m_SourceIP
                 m_Snmpmgr.Community = m_WriteCommunityName
-                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.sASnmpV1
+                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.snmpverV1
                 m_Snmpmgr.Timeout = 1
 
                 ' Attached before the send so the response handler can set m_Result.
@@ -43,7 +43,7 @@ Public Class CNetworkSetup
                 Dim ConfigObject As New SNMPObject()
                 ConfigObject.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
                 ConfigObject.Value = KM_BOOT_PROTOCOL_ENABLE_VAL.ToString()
-                ConfigObject.ObjectType = SNMPObjectTypes.sASnmpInteger32
+                ConfigObject.ObjectType = SNMPObjectTypes.otInteger
                 ' Cleared so the boot-protocol object is the only one in the request.
                 m_Snmpmgr.Objects.Clear()
                 m_Snmpmgr.Objects.Add(ConfigObject)

@@ -127,7 +127,7 @@ Public Class CSetIpSetting
                 m_Snmpmgr.RemoteHost = m_SourceIP
                 m_Snmpmgr.RemotePort = m_Port
                 m_Snmpmgr.Community = m_WriteCommunityName
-                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.sASnmpV1
+                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.snmpverV1
                 ' Each set request waits at most one second for a reply.
                 m_Snmpmgr.Timeout = 1
 

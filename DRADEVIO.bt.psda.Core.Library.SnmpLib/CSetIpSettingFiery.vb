@@ -120,7 +120,7 @@ Public Class CSetIpSettingFiery
         Dim objectItem As New SNMPObject()
         objectItem.Oid = OID_KM_USE_BOOT_PROTOCOL & sIfIndex
         objectItem.Value = BOOT_PROTOCOL_AUTO.ToString()
-        objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+        objectItem.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(objectItem)
     End Sub
 
@@ -153,14 +153,14 @@ Public Class CSetIpSettingFiery
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_SUBNET & sIfIndex
                 objectItem.Value = m_Subnet
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             Case 1  ' Gateway
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_GATEWAY & sIfIndex
                 objectItem.Value = m_Gateway
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             ' Always manual (0); this method runs only when Execute is doing manual addressing.
@@ -168,7 +168,7 @@ Public Class CSetIpSettingFiery
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_USE_BOOT_PROTOCOL & sIfIndex
                 objectItem.Value = BOOT_PROTOCOL_MANUAL.ToString()
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+                objectItem.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(objectItem)
                 Exit Select
             ' Sent last, so the preceding sets are still addressed to the device's current IP.
@@ -176,7 +176,7 @@ Public Class CSetIpSettingFiery
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_IPADDRESS & sIfIndex
                 objectItem.Value = m_IP
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
         End Select

@@ -129,7 +129,7 @@ Public Class CSetIpSettingNDL
         Dim objectItem As New SNMPObject()
         objectItem.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
         objectItem.Value = BOOT_PROTOCOL_AUTO.ToString()
-        objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+        objectItem.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(objectItem)
     End Sub
 
@@ -162,14 +162,14 @@ Public Class CSetIpSettingNDL
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_SUBNET & sIfIndex
                 objectItem.Value = m_Subnet
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             Case 1  ' Gateway
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_GATEWAY & sIfIndex
                 objectItem.Value = m_Gateway
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             ' Always writes manual (0); Execute reaches this path only when automatic addressing
@@ -178,7 +178,7 @@ Public Class CSetIpSettingNDL
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
                 objectItem.Value = BOOT_PROTOCOL_MANUAL.ToString()
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+                objectItem.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(objectItem)
                 Exit Select
             ' Index 3 is the last one Execute sends, so the address change comes after the other
@@ -187,7 +187,7 @@ Public Class CSetIpSettingNDL
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_IPADDRESS & sIfIndex
                 objectItem.Value = m_IP
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
         End Select

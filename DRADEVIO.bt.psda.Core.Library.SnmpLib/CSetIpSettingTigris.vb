@@ -122,7 +122,7 @@ Public Class CSetIpSettingTigris
         ' Sent as the text "2" typed as Integer32; the existing object list is cleared first, so
         ' this is the only object.
         objectItem.Value = BOOT_PROTOCOL_AUTO.ToString()
-        objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+        objectItem.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(objectItem)
     End Sub
 
@@ -154,14 +154,14 @@ Public Class CSetIpSettingTigris
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_SUBNET & sIfIndex
                 objectItem.Value = m_Subnet
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             Case 1  ' Gateway
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_GATEWAY & sIfIndex
                 objectItem.Value = m_Gateway
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
             Case 2  ' BootProtocol
@@ -170,7 +170,7 @@ Public Class CSetIpSettingTigris
                 ' for manual addressing.
                 objectItem.Oid = OID_KM_USE_BOOT_PROTOCOL & sIfIndex
                 objectItem.Value = BOOT_PROTOCOL_MANUAL.ToString()
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpInteger32
+                objectItem.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(objectItem)
                 Exit Select
             ' The address is the last item, so the earlier sets still reach the device at its
@@ -179,7 +179,7 @@ Public Class CSetIpSettingTigris
                 objectItem = New SNMPObject()
                 objectItem.Oid = OID_KM_IPADDRESS & sIfIndex
                 objectItem.Value = m_IP
-                objectItem.ObjectType = SNMPObjectTypes.sASnmpIPAddress
+                objectItem.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(objectItem)
                 Exit Select
         End Select

@@ -160,7 +160,7 @@ Public Class CSetIpSettingTougou
         Dim obj As SNMPObject = New SNMPObject()
         obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
         obj.Value = BOOT_PROTOCOL_AUTO.ToString()
-        obj.ObjectType = SNMPObjectTypes.sotInteger
+        obj.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(obj)
     End Sub
 
@@ -192,14 +192,14 @@ Public Class CSetIpSettingTougou
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_SUBNET & sIfIndex
                 obj.Value = m_Subnet
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
             Case 1
                 'デフォルトゲートウェイ
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_GATEWAY & sIfIndex
                 obj.Value = m_Gateway
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
             Case 2
                 'ブートプロトコル
@@ -207,14 +207,14 @@ Public Class CSetIpSettingTougou
                 obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
                 ' Switching to manual here comes before the address is written at index 3.
                 obj.Value = BOOT_PROTOCOL_MANUAL.ToString()
-                obj.ObjectType = SNMPObjectTypes.sotInteger
+                obj.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(obj)
             Case 3
                 'IPアドレス
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_IPADDRESS & sIfIndex
                 obj.Value = m_IP
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
         End Select
 

@@ -116,7 +116,7 @@ Public Class CSetIpv6SettingTougou
         ' instead of disable.
         obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"
         obj.Value = Convert.ToString(IPV6AUTOCONFIG_ENABLE)
-        obj.ObjectType = SNMPObjectTypes.sotInteger
+        obj.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(obj)
     End Sub
 
@@ -171,7 +171,7 @@ Public Class CSetIpv6SettingTougou
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"
                 obj.Value = Convert.ToString(IPV6AUTOCONFIG_DISABLE)
-                obj.ObjectType = SNMPObjectTypes.sotInteger
+                obj.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(obj)
 
             Case 1
@@ -180,7 +180,7 @@ Public Class CSetIpv6SettingTougou
                 obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.6.1"
                 ' Sent as an integer varbind holding the decimal prefix length.
                 obj.Value = Convert.ToString(m_NewIPv6PrefixLength)
-                obj.ObjectType = SNMPObjectTypes.sotInteger
+                obj.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(obj)
             Case 2
                 'IPv6Global
@@ -189,7 +189,7 @@ Public Class CSetIpv6SettingTougou
                 ' Address strings are sent as raw octets through ValueB rather than as text in
                 ' Value.
                 obj.ValueB = IPUtility.IpV6StringToByteArray(m_NewIPv6Global)
-                obj.ObjectType = SNMPObjectTypes.sotOctetString
+                obj.ObjectType = SNMPObjectTypes.otOctetString
 
                 target.Objects.Add(obj)
             Case 3
@@ -197,7 +197,7 @@ Public Class CSetIpv6SettingTougou
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.5.1"
                 obj.ValueB = IPUtility.IpV6StringToByteArray(m_NewIPv6Router)
-                obj.ObjectType = SNMPObjectTypes.sotOctetString
+                obj.ObjectType = SNMPObjectTypes.otOctetString
 
                 target.Objects.Add(obj)
         End Select

@@ -47,7 +47,7 @@ Public Class CSetTcpToDHCP
             snmpMGR.Config("ShareLocalPort=True")
             snmpMGR.RemoteHost = m_SourceIP
             snmpMGR.Community = m_WriteCommunityName
-            snmpMGR.SNMPVersion = SnmpmgrSNMPVersions.smvSNMPv1
+            snmpMGR.SNMPVersion = SnmpmgrSNMPVersions.snmpverV1
             ' One-second timeout. A set that gets no reply raises an exception, and the Catch then
             ' returns False.
             snmpMGR.Timeout = 1
@@ -60,7 +60,7 @@ Public Class CSetTcpToDHCP
             'ブートプロトコル
             obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
             obj.Value = KM_BOOT_PROTOCOL_ENABLE_VAL.ToString()
-            obj.ObjectType = SNMPObjectTypes.sotInteger
+            obj.ObjectType = SNMPObjectTypes.otInteger
 
             'オブジェクト追加
             snmpMGR.Objects.Clear()

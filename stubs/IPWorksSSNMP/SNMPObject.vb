@@ -1,13 +1,12 @@
 ' Stand-in for the SNMP object, object list and enums of the commercial nsoftware.IPWorksSSNMP
-' component (not available here): only the members the SNMP library (folder 004) uses.
+' component (not available here): only the members the SNMP library
+' (DRADEVIO.bt.psda.Core.Library.SnmpLib) uses.
 Imports System.Net
 Imports System.Text
 
-''' <summary>SNMP version of a manager. Every spelling the callers use is listed.</summary>
+''' <summary>SNMP version of a manager.</summary>
 Public Enum SnmpmgrSNMPVersions
     snmpverV1 = 1
-    smvSNMPv1 = 1
-    sASnmpV1 = 1
     snmpverV2c = 2
 End Enum
 
@@ -21,13 +20,6 @@ Public Enum SNMPObjectTypes
     otCounter32 = &H41
     otGauge32 = &H42
     otTimeTicks = &H43
-    sotInteger = otInteger
-    sotOctetString = otOctetString
-    sotIPAddress = otIPAddress
-    soInteger = otInteger
-    soIPAddress = otIPAddress
-    sASnmpInteger32 = otInteger
-    sASnmpIPAddress = otIPAddress
 End Enum
 
 ''' <summary>
