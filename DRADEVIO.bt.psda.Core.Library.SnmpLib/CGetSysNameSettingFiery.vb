@@ -49,12 +49,12 @@ Public Class CGetSysNameSettingFiery
 
         Dim o As New SNMPObject()
         ' MIB-II sysName.0.
-        o.Oid = "1.3.6.1.2.1.1.5.0"
+        o.Oid = CMibDefine.OID_MIB2_SYSNAME
         target.Objects.Add(o)
 
         o = New SNMPObject()
         ' MIB-II sysLocation.0.
-        o.Oid = "1.3.6.1.2.1.1.6.0"
+        o.Oid = CMibDefine.OID_MIB2_SYSLOCATION
         target.Objects.Add(o)
 
         o = New SNMPObject()
@@ -73,7 +73,7 @@ Public Class CGetSysNameSettingFiery
 
         o = New SNMPObject()
         ' MIB-II sysObjectID.0.
-        o.Oid = "1.3.6.1.2.1.1.2.0"
+        o.Oid = CMibDefine.OID_MIB2_SYSOID
         target.Objects.Add(o)
 
     End Sub
@@ -105,9 +105,9 @@ Public Class CGetSysNameSettingFiery
 
         For idx = 0 To snmp.Objects.Count - 1
             Select Case snmp.Objects.Item(idx).Oid
-                Case "1.3.6.1.2.1.1.5.0"
+                Case CMibDefine.OID_MIB2_SYSNAME
                     m_getSysName = snmp.Objects.Item(idx).Value
-                Case "1.3.6.1.2.1.1.6.0"
+                Case CMibDefine.OID_MIB2_SYSLOCATION
                     m_getSysLocation = snmp.Objects.Item(idx).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1"
                     m_getSubnet = snmp.Objects.Item(idx).Value
@@ -116,7 +116,7 @@ Public Class CGetSysNameSettingFiery
                 Case mltNetTcpipUseBootProtocol + ".1"
                     ' Convert.ToInt32 throws on a non-numeric value.
                     m_getBootProtocolEnable = Convert.ToInt32(snmp.Objects.Item(idx).Value)
-                Case "1.3.6.1.2.1.1.2.0"
+                Case CMibDefine.OID_MIB2_SYSOID
                     m_getSysOID = snmp.Objects.Item(idx).Value
             End Select
         Next

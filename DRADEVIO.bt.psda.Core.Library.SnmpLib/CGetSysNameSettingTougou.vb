@@ -37,12 +37,12 @@ Public Class CGetSysNameSettingTougou
         '1. sytem information( standard MIB)
         Dim LocalObj As New IPWorksSSNMP.SNMPObject
         'SysName
-        LocalObj.Oid = "1.3.6.1.2.1.1.5.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSNAME
         target.Objects.Add(LocalObj)
 
         'SysLocation
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.2.1.1.6.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSLOCATION
         target.Objects.Add(LocalObj)
 
         'Boot protocol enable
@@ -64,7 +64,7 @@ Public Class CGetSysNameSettingTougou
 
         'SysOID
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.2.1.1.2.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSOID
         target.Objects.Add(LocalObj)
     End Sub
     Public Property Result() As Boolean Implements IGetSysNameSetting.Result
@@ -94,9 +94,9 @@ Public Class CGetSysNameSettingTougou
             ' absent from a reply keep their previous values.
             Select Case LocalOid
 
-                Case "1.3.6.1.2.1.1.5.0"   'Retrieve sys name 
+                Case CMibDefine.OID_MIB2_SYSNAME   'Retrieve sys name 
                     m_getSysName = CType(LocalMgr.Objects(i).Value, String)
-                Case "1.3.6.1.2.1.1.6.0"   'Retrieve sys location
+                Case CMibDefine.OID_MIB2_SYSLOCATION   'Retrieve sys location
                     m_getSysLocation = CType(LocalMgr.Objects(i).Value, String)
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1" 'Subnet Mask
                     m_getSubnet = CType(LocalMgr.Objects(i).Value, String)
@@ -107,24 +107,24 @@ Public Class CGetSysNameSettingTougou
                     ' for non-numeric text. Values above 255 later make IsBootProtocolAuto
                     ' throw.
                     m_getBootProtocolEnable = Convert.ToInt32(LocalMgr.Objects(i).Value)
-                Case "1.3.6.1.2.1.1.2.0"   'Retrieve sys OID
+                Case CMibDefine.OID_MIB2_SYSOID   'Retrieve sys OID
                     m_getSysOID = CType(LocalMgr.Objects(i).Value, String)
 
                 ' The version is a scalar with suffix .0. The other IPv6 objects are instance
                 ' .1 of their columns.
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.3.0"   'IPV6: Ip Version
+                Case CMibDefine.OID_KMIPVERSION   'IPV6: Ip Version
                     m_getIpVersion = Convert.ToInt32(LocalMgr.Objects(i).Value)
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"  'IPV6: Ip automatic enable
+                Case CMibDefine.OID_IPV6AUTO  'IPV6: Ip automatic enable
                     m_getIpV6Auto = Convert.ToInt32(LocalMgr.Objects(i).Value)
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.3.1"   'IPV6: Ip globe
+                Case CMibDefine.OID_IPV6GLOBAL   'IPV6: Ip globe
                     ' IPv6 addresses come from the raw ValueB bytes, not from the Value
                     ' string.
                     m_getIpV6Global = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.4.1"   'IPV6: Ip local
+                Case CMibDefine.OID_IPV6LOCAL   'IPV6: Ip local
                     m_getIpV6Local = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.5.1"   'IPV6: Ip router
+                Case CMibDefine.OID_IPV6ROUTER   'IPV6: Ip router
                     m_getIpV6Router = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
-                Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.6.1"   'IPV6: Ip perfix
+                Case CMibDefine.OID_IPV6PREFIX   'IPV6: Ip perfix
                     m_getIpV6Prefix = Convert.ToInt32(LocalMgr.Objects(i).Value)
 
             End Select
@@ -293,32 +293,32 @@ Public Class CGetSysNameSettingTougou
 
         Dim LocalObj As New IPWorksSSNMP.SNMPObject
         'IPV6: Ip version
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.3.0"
+        LocalObj.Oid = CMibDefine.OID_KMIPVERSION
         target.Objects.Add(LocalObj)
 
         'IPV6: Ip automatic enable
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"
+        LocalObj.Oid = CMibDefine.OID_IPV6AUTO
         target.Objects.Add(LocalObj)
 
         'IPV6: Ip globe
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.3.1"
+        LocalObj.Oid = CMibDefine.OID_IPV6GLOBAL
         target.Objects.Add(LocalObj)
 
         'IPV6: Ip local
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.4.1"
+        LocalObj.Oid = CMibDefine.OID_IPV6LOCAL
         target.Objects.Add(LocalObj)
 
         'IPV6: Ip router
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.5.1"
+        LocalObj.Oid = CMibDefine.OID_IPV6ROUTER
         target.Objects.Add(LocalObj)
 
         'IPV6: Ip perfix
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.6.1"
+        LocalObj.Oid = CMibDefine.OID_IPV6PREFIX
         target.Objects.Add(LocalObj)
     End Sub
     ''' <summary>

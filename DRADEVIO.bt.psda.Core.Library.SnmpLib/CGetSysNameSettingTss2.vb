@@ -39,12 +39,12 @@ Public Class CGetSysNameSettingTss2
         Dim LocalObj As New IPWorksSSNMP.SNMPObject
 
         'SysName
-        LocalObj.Oid = "1.3.6.1.2.1.1.5.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSNAME
         target.Objects.Add(LocalObj)
 
         'SysLocation
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.2.1.1.6.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSLOCATION
         target.Objects.Add(LocalObj)
 
         'Boot protocol enable
@@ -66,7 +66,7 @@ Public Class CGetSysNameSettingTss2
 
         'SysOID
         LocalObj = New IPWorksSSNMP.SNMPObject
-        LocalObj.Oid = "1.3.6.1.2.1.1.2.0"
+        LocalObj.Oid = CMibDefine.OID_MIB2_SYSOID
         target.Objects.Add(LocalObj)
 
     End Sub
@@ -101,9 +101,9 @@ Public Class CGetSysNameSettingTss2
             ' or its field is never filled.
             Select Case LocalOid
 
-                Case "1.3.6.1.2.1.1.5.0"   'Retrieve sys name 
+                Case CMibDefine.OID_MIB2_SYSNAME   'Retrieve sys name 
                     m_getSysName = CType(LocalMgr.Objects(i).Value, String)
-                Case "1.3.6.1.2.1.1.6.0"   'Retrieve sys location
+                Case CMibDefine.OID_MIB2_SYSLOCATION   'Retrieve sys location
                     m_getSysLocation = CType(LocalMgr.Objects(i).Value, String)
                 Case "1.3.6.1.4.1.2590.1.1.2.1.5.7.1.1.1.4.1" 'Subnet Mask
                     m_getSubnet = CType(LocalMgr.Objects(i).Value, String)
@@ -113,7 +113,7 @@ Public Class CGetSysNameSettingTss2
                     ' Convert.ToInt32 gives 0 for a Nothing value, which reads as manual. It
                     ' throws FormatException for non-numeric text.
                     m_getBootProtocolEnable = Convert.ToInt32(LocalMgr.Objects(i).Value)
-                Case "1.3.6.1.2.1.1.2.0"   'Retrieve sys OID
+                Case CMibDefine.OID_MIB2_SYSOID   'Retrieve sys OID
                     m_getSysOID = CType(LocalMgr.Objects(i).Value, String)
 
             End Select

@@ -243,7 +243,7 @@ Public Class CSetIpSetting
 
         For i As Integer = 0 To mgr.Objects.Count - 1
             Select Case mgr.Objects(i).Oid
-                Case "1.3.6.1.2.1.1.2.0"
+                Case CMibDefine.OID_MIB2_SYSOID
                     m_TargetSysOID = mgr.Objects.Item(i).Value
             End Select
         Next

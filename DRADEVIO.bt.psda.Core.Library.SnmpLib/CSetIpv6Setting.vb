@@ -178,7 +178,7 @@ Public Class CSetIpv6Setting
             ' 1.3.6.1.2.1.1.2.0 is the standard MIB-II sysObjectID instance. No other OID changes
             ' any state.
             Select Case retOid
-                Case "1.3.6.1.2.1.1.2.0"
+                Case CMibDefine.OID_MIB2_SYSOID
                     '機器の機種
                     m_TargetSysOID = snmp.Objects(mibCount).Value()
             End Select

@@ -114,7 +114,7 @@ Public Class CSetIpv6SettingTougou
         Dim obj As SNMPObject = New SNMPObject()
         ' This is the same OID that SetIpRequest index 0 writes, but here it is set to enable
         ' instead of disable.
-        obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"
+        obj.Oid = CMibDefine.OID_IPV6AUTO
         obj.Value = Convert.ToString(IPV6AUTOCONFIG_ENABLE)
         obj.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(obj)
@@ -169,7 +169,7 @@ Public Class CSetIpv6SettingTougou
             Case 0
                 'IPv6AutoConfig
                 Dim obj As SNMPObject = New SNMPObject()
-                obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.2.1"
+                obj.Oid = CMibDefine.OID_IPV6AUTO
                 obj.Value = Convert.ToString(IPV6AUTOCONFIG_DISABLE)
                 obj.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(obj)
@@ -177,7 +177,7 @@ Public Class CSetIpv6SettingTougou
             Case 1
                 'IPv6PrefixLength
                 Dim obj As SNMPObject = New SNMPObject()
-                obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.6.1"
+                obj.Oid = CMibDefine.OID_IPV6PREFIX
                 ' Sent as an integer varbind holding the decimal prefix length.
                 obj.Value = Convert.ToString(m_NewIPv6PrefixLength)
                 obj.ObjectType = SNMPObjectTypes.otInteger
@@ -185,7 +185,7 @@ Public Class CSetIpv6SettingTougou
             Case 2
                 'IPv6Global
                 Dim obj As SNMPObject = New SNMPObject()
-                obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.3.1"
+                obj.Oid = CMibDefine.OID_IPV6GLOBAL
                 ' Address strings are sent as raw octets through ValueB rather than as text in
                 ' Value.
                 obj.ValueB = IPUtility.IpV6StringToByteArray(m_NewIPv6Global)
@@ -195,7 +195,7 @@ Public Class CSetIpv6SettingTougou
             Case 3
                 'IPv6Router
                 Dim obj As SNMPObject = New SNMPObject()
-                obj.Oid = "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.4.1.5.1"
+                obj.Oid = CMibDefine.OID_IPV6ROUTER
                 obj.ValueB = IPUtility.IpV6StringToByteArray(m_NewIPv6Router)
                 obj.ObjectType = SNMPObjectTypes.otOctetString
 

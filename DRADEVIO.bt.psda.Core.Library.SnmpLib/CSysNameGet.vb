@@ -271,7 +271,7 @@ Public Class CSysNameGet
 
             Select Case obj.Objects.Item(i).Oid
                 ' sysObjectID.0 from MIB-II. It overwrites the OID used to choose the reader.
-                Case "1.3.6.1.2.1.1.2.0"
+                Case CMibDefine.OID_MIB2_SYSOID
                     m_TargetSysOID = obj.Objects.Item(i).Value
                 Case Else
 

@@ -79,7 +79,7 @@ Public Class CSysNameSet
             LastSettingItem = "sysName"
             Dim obj As New SNMPObject
             ' sysName.0 from MIB-II.
-            obj.Oid = "1.3.6.1.2.1.1.5.0"
+            obj.Oid = CMibDefine.OID_MIB2_SYSNAME
             obj.Value = m_SetsysName
             obj.ObjectType = SNMPObjectTypes.otOctetString
             ' Cleared so the second request does not send sysName again.
@@ -92,7 +92,7 @@ Public Class CSysNameSet
             LastSettingItem = "sysLocation"
             obj = New SNMPObject
             ' sysLocation.0 from MIB-II.
-            obj.Oid = "1.3.6.1.2.1.1.6.0"
+            obj.Oid = CMibDefine.OID_MIB2_SYSLOCATION
             obj.Value = m_SetsysLocation
             obj.ObjectType = SNMPObjectTypes.otOctetString
             m_Snmpmgr.Objects.Clear()
@@ -139,9 +139,9 @@ Public Class CSysNameSet
         For i = 0 To obj.Objects.Count - 1
 
             Select Case obj.Objects.Item(i).Oid
-                Case "1.3.6.1.2.1.1.5.0"
+                Case CMibDefine.OID_MIB2_SYSNAME
                     m_getSysName = obj.Objects.Item(i).Value()
-                Case "1.3.6.1.2.1.1.6.0"
+                Case CMibDefine.OID_MIB2_SYSLOCATION
                     m_getSysLocation = obj.Objects.Item(i).Value()
                 Case Else
 
