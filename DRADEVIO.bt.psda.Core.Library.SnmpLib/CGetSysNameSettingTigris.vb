@@ -101,19 +101,19 @@ Public Class CGetSysNameSettingTigris
             Select Case LocalOid
 
                 Case CMibDefine.OID_MIB2_SYSNAME   'Retrieve sys name 
-                    m_getSysName = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysName = LocalMgr.Objects(i).Value
                 Case CMibDefine.OID_MIB2_SYSLOCATION   'Retrieve sys location
-                    m_getSysLocation = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysLocation = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1" 'Subnet Mask
-                    m_getSubnet = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSubnet = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.5.1" 'Default Gateway
-                    m_getGateway = CType(LocalMgr.Objects(i).Value, String)
+                    m_getGateway = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.6.1" 'Boot protocol enable
                     ' Convert.ToInt32 gives 0 for a Nothing value, which reads as manual. It
                     ' throws FormatException for non-numeric text.
                     m_getBootProtocolEnable = Convert.ToInt32(LocalMgr.Objects(i).Value)
                 Case CMibDefine.OID_MIB2_SYSOID   'Retrieve sys OID
-                    m_getSysOID = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysOID = LocalMgr.Objects(i).Value
 
             End Select
         Next

@@ -95,20 +95,20 @@ Public Class CGetSysNameSettingTougou
             Select Case LocalOid
 
                 Case CMibDefine.OID_MIB2_SYSNAME   'Retrieve sys name 
-                    m_getSysName = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysName = LocalMgr.Objects(i).Value
                 Case CMibDefine.OID_MIB2_SYSLOCATION   'Retrieve sys location
-                    m_getSysLocation = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysLocation = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.4.1" 'Subnet Mask
-                    m_getSubnet = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSubnet = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.5.1" 'Default Gateway
-                    m_getGateway = CType(LocalMgr.Objects(i).Value, String)
+                    m_getGateway = LocalMgr.Objects(i).Value
                 Case "1.3.6.1.4.1.18334.1.1.2.1.5.7.1.1.1.7.1" 'Boot protocol enable
                     ' Convert.ToInt32 gives 0 for a Nothing value and throws FormatException
                     ' for non-numeric text. Values above 255 later make IsBootProtocolAuto
                     ' throw.
                     m_getBootProtocolEnable = Convert.ToInt32(LocalMgr.Objects(i).Value)
                 Case CMibDefine.OID_MIB2_SYSOID   'Retrieve sys OID
-                    m_getSysOID = CType(LocalMgr.Objects(i).Value, String)
+                    m_getSysOID = LocalMgr.Objects(i).Value
 
                 ' The version is a scalar with suffix .0. The other IPv6 objects are instance
                 ' .1 of their columns.
@@ -119,11 +119,11 @@ Public Class CGetSysNameSettingTougou
                 Case CMibDefine.OID_IPV6GLOBAL   'IPV6: Ip globe
                     ' IPv6 addresses come from the raw ValueB bytes, not from the Value
                     ' string.
-                    m_getIpV6Global = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
+                    m_getIpV6Global = IPUtility.ByteArrayToIpV6String(LocalMgr.Objects(i).ValueB)
                 Case CMibDefine.OID_IPV6LOCAL   'IPV6: Ip local
-                    m_getIpV6Local = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
+                    m_getIpV6Local = IPUtility.ByteArrayToIpV6String(LocalMgr.Objects(i).ValueB)
                 Case CMibDefine.OID_IPV6ROUTER   'IPV6: Ip router
-                    m_getIpV6Router = IPUtility.ByteArrayToIpV6String(CType(LocalMgr.Objects(i).ValueB, Byte()))
+                    m_getIpV6Router = IPUtility.ByteArrayToIpV6String(LocalMgr.Objects(i).ValueB)
                 Case CMibDefine.OID_IPV6PREFIX   'IPV6: Ip perfix
                     m_getIpV6Prefix = Convert.ToInt32(LocalMgr.Objects(i).Value)
 
@@ -205,7 +205,6 @@ Public Class CGetSysNameSettingTougou
             ' Starts from the stored value so that bits other than 2 and 3 are kept. For
             ' example, True on 17 gives 17 + 4 + 8 = 29, and False on 29 gives 17.
             Dim aByte(0) As Byte
-            Dim response As Byte
             aByte(0) = Convert.ToByte(m_getBootProtocolEnable)
             Dim aBitArray As New BitArray(aByte)
             If value Then 'use bootp
@@ -217,8 +216,7 @@ Public Class CGetSysNameSettingTougou
             End If
             ' Writes the bits back into the single byte, lowest bit first.
             aBitArray.CopyTo(aByte, 0)
-            response = aByte(0)
-            m_getBootProtocolEnable = response
+            m_getBootProtocolEnable = aByte(0)
         End Set
     End Property
     ''' <summary>

@@ -53,7 +53,7 @@ Public Class CLocalIpInfo
         Dim b() As Byte = address.GetAddressBytes()
         Dim str As String = ""
         For i As Integer = 0 To b.Length - 1
-            str = str + String.Format("{0}", b(i).ToString("X2"))
+            str = str + b(i).ToString("X2")
             If (i <> b.Length - 1) Then
                 str = str + "-"
             End If
