@@ -112,7 +112,7 @@ Public Class CAutoIpSetting
             m_Snmpmgr.Objects.Add(New SNMPObject With {.Oid = CMibDefine.OID_MIB2_SYSOID})
             m_Snmpmgr.SendGetRequest()
             m_getSysOID = m_Snmpmgr.Objects.Item(0).Value
-            oGetSysNameSetting = createSetRequest()
+            oGetSysNameSetting = createGetRequest()
             ' Fills Objects with the OIDs to read. The Fiery implementation also sets Timeout to
             ' three seconds on this shared manager.
             oGetSysNameSetting.SetRequest(m_SourceIP, m_Snmpmgr)
@@ -134,7 +134,7 @@ Public Class CAutoIpSetting
     ''' Order matters. The CDefineTigris list lies inside the broader 18334.1 prefix tested next, so
     ''' it must be checked first. Anything unmatched falls to CGetSysNameSettingNDL.
     ''' </summary>
-    Private Function createSetRequest() As IGetSysNameSetting
+    Private Function createGetRequest() As IGetSysNameSetting
         If CDefineTigris.IsTarget(m_getSysOID) Then
             Return New CGetSysNameSettingTigris()
 

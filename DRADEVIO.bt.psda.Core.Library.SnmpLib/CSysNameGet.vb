@@ -134,7 +134,7 @@ Public Class CSysNameGet
     End Property
 
     ''' <summary>
-    ''' Changing this before Execute changes which reader createSetRequest picks.
+    ''' Changing this before Execute changes which reader createGetRequest picks.
     ''' </summary>
     Public Property TaretSysOID() As String
         Get
@@ -187,7 +187,7 @@ Public Class CSysNameGet
 
             ' The reader is replaced on every call, so the getters reflect only the latest
             ' Execute.
-            Me.oGetSysNameSetting = Me.createSetRequest()
+            Me.oGetSysNameSetting = Me.createGetRequest()
             Me.oGetSysNameSetting.SetRequest(Me.m_SourceIP, m_Snmpmgr)
             ' Attached after SetRequest has loaded the objects and before sending, so the
             ' reader's handler receives the reply.
@@ -223,7 +223,7 @@ Public Class CSysNameGet
     ''' The first match wins. Fiery and Tigris are tested before the 1.3.6.1.4.1.18334.1.
     ''' prefix, while Tss2 is reached only by OIDs outside that prefix. NDL is the fallback.
     ''' </summary>
-    Private Function createSetRequest() As IGetSysNameSetting
+    Private Function createGetRequest() As IGetSysNameSetting
         If CDefineFiery.IsFiery(m_TargetSysOID) Then
             Return New CGetSysNameSettingFiery
         End If
