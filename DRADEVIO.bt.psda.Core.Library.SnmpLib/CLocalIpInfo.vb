@@ -22,7 +22,7 @@ Public Class CLocalIpInfo
     Public Sub Init()
         ' Starting at Integer.MaxValue lets the first Ethernet adapter always win, and a later one
         ' replaces it only with a lower index; indexes 12 and 5 give 5.
-        Dim ipv4 As Integer = Integer.MaxValue
+        Dim lowestIndex As Integer = Integer.MaxValue
         For Each netIFaceProp As NetworkInterface In NetworkInterface.GetAllNetworkInterfaces
 
             ' Exact match on the upper-cased enum name, so only the plain Ethernet type counts,
@@ -31,9 +31,9 @@ Public Class CLocalIpInfo
                 Dim ipProps As IPInterfaceProperties = netIFaceProp.GetIPProperties()
                 Dim ipv4Props As IPv4InterfaceProperties = ipProps.GetIPv4Properties()
                 ' All fields are overwritten together, so they always describe the same adapter.
-                If (ipv4Props.Index < ipv4) Then
-                    ipv4 = ipv4Props.Index
-                    Me.DeviceIndex = ipv4
+                If (ipv4Props.Index < lowestIndex) Then
+                    lowestIndex = ipv4Props.Index
+                    Me.DeviceIndex = lowestIndex
                     Dim ipv4Addr As UnicastIPAddressInformation = ipProps.UnicastAddresses.FirstOrDefault(Function(u) u.Address.AddressFamily = Sockets.AddressFamily.InterNetwork)
                     Me.IPAddress = If(ipv4Addr Is Nothing, "", ipv4Addr.Address.ToString())
                     Me.Subnet = If(ipv4Addr Is Nothing, "", ipv4Addr.IPv4Mask.ToString())

@@ -15,12 +15,12 @@ Public Class IPUtility
 
         If sIPAddress.Length = 4 AndAlso sSubnet.Length = 4 Then
 
-            Dim iBroadCast(3) As String
+            Dim sBroadCast(3) As String
             For i As Int32 = 0 To 3
-                iBroadCast(i) = (ApplyMask(Convert.ToInt32(sIPAddress(i)), Convert.ToInt32(sSubnet(i)))).ToString
+                sBroadCast(i) = (ApplyMask(Convert.ToInt32(sIPAddress(i)), Convert.ToInt32(sSubnet(i)))).ToString
             Next
 
-            Return String.Join(".", iBroadCast)
+            Return String.Join(".", sBroadCast)
 
         Else
 
