@@ -105,17 +105,17 @@ Public Class CSnmpMgr
         m_Snmpmgr.Timeout = 0
         m_Snmpmgr.Objects.Clear()
 
-        Dim ObjectIPAddress As New SNMPObject
-        ObjectIPAddress.Oid = OID_KM_SUBNET + sIfIndex
-        m_Snmpmgr.Objects.Add(ObjectIPAddress)
+        Dim obj As New SNMPObject
+        obj.Oid = OID_KM_SUBNET + sIfIndex
+        m_Snmpmgr.Objects.Add(obj)
 
-        ObjectIPAddress = New SNMPObject
-        ObjectIPAddress.Oid = OID_KM_GATEWAY + sIfIndex
-        m_Snmpmgr.Objects.Add(ObjectIPAddress)
+        obj = New SNMPObject
+        obj.Oid = OID_KM_GATEWAY + sIfIndex
+        m_Snmpmgr.Objects.Add(obj)
 
-        ObjectIPAddress = New SNMPObject
-        ObjectIPAddress.Oid = OID_KM_BOOT_PROTOCOL_ENABLE + sIfIndex
-        m_Snmpmgr.Objects.Add(ObjectIPAddress)
+        obj = New SNMPObject
+        obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE + sIfIndex
+        m_Snmpmgr.Objects.Add(obj)
 
         ' Attached before sending, because with Timeout 0 the response may arrive at any time
         ' after the send.
