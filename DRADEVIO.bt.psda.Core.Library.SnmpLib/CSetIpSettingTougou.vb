@@ -122,11 +122,11 @@ Public Class CSetIpSettingTougou
             ' stored value is negative or above 255.
             Dim ba As System.Collections.BitArray = _
                                 New System.Collections.BitArray(New Byte() {Convert.ToByte(Me.m_BootProtocolEnable)})
-            ' Indices 2 and 3 are 29 - 27 and 29 - 26. For 29 both bits are set, so the result is
+            ' Bits 2 and 3 (values 4 and 8). For 29 both bits are set, so the result is
             ' True. For 17 neither is set, so the result is False. Either bit alone also counts as
             ' auto.
-            If ba.Get(BOOT_PROTOCOL_AUTO - 27) OrElse _
-                ba.Get(BOOT_PROTOCOL_AUTO - 26) Then
+            If ba.Get(2) OrElse _
+                ba.Get(3) Then
                 Return True
             Else
                 Return False
@@ -138,11 +138,11 @@ Public Class CSetIpSettingTougou
             Dim ba As System.Collections.BitArray = _
                                     New System.Collections.BitArray(New Byte() {Convert.ToByte(Me.m_BootProtocolEnable)})
             If Value = True Then
-                ba.Set(BOOT_PROTOCOL_AUTO - 27, True)
-                ba.Set(BOOT_PROTOCOL_AUTO - 26, True)
+                ba.Set(2, True)
+                ba.Set(3, True)
             Else
-                ba.Set(BOOT_PROTOCOL_AUTO - 27, False)
-                ba.Set(BOOT_PROTOCOL_AUTO - 26, False)
+                ba.Set(2, False)
+                ba.Set(3, False)
             End If
             ' One byte is enough because the BitArray holds exactly 8 bits.
             Dim bytes As Byte() = New Byte(0) {}
