@@ -70,7 +70,7 @@ Public Class CAutoIpSetting
             Dim o As New SNMPObject
             o.Oid = OID_KM_SUBNET + sIfIndex
             o.Value = m_NewSubnet
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
             ' Objects is cleared before each add, so every request carries exactly one varbind.
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
@@ -79,7 +79,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject()
             o.Oid = OID_KM_GATEWAY + sIfIndex
             o.Value = m_NewGateway
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
             m_Snmpmgr.SendSetRequest()
@@ -88,7 +88,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject()
             o.Oid = OID_KM_BOOT_PROTOCOL_ENABLE + sIfIndex
             o.Value = KM_BOOT_PROTOCOL_ENABLE_VAL.ToString()
-            o.ObjectType = SNMPObjectTypes.soInteger
+            o.ObjectType = SNMPObjectTypes.otInteger
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
             m_Snmpmgr.SendSetRequest()
@@ -96,7 +96,7 @@ Public Class CAutoIpSetting
             o = New SNMPObject
             o.Oid = OID_KM_IPADDRESS + sIfIndex
             o.Value = m_NewIP
-            o.ObjectType = SNMPObjectTypes.soIPAddress
+            o.ObjectType = SNMPObjectTypes.otIPAddress
 
             m_Snmpmgr.Objects.Clear()
             m_Snmpmgr.Objects.Add(o)
@@ -112,7 +112,7 @@ Public Class CAutoIpSetting
             m_Snmpmgr.Objects.Add(New SNMPObject With {.Oid = CMibDefine.OID_MIB2_SYSOID})
             m_Snmpmgr.SendGetRequest()
             m_getSysOID = m_Snmpmgr.Objects.Item(0).Value
-            oGetSysNameSetting = createSetRequest()
+            oGetSysNameSetting = createGetRequest()
             ' Fills Objects with the OIDs to read. The Fiery implementation also sets Timeout to
             ' three seconds on this shared manager.
             oGetSysNameSetting.SetRequest(m_SourceIP, m_Snmpmgr)
@@ -134,7 +134,7 @@ Public Class CAutoIpSetting
     ''' Order matters. The CDefineTigris list lies inside the broader 18334.1 prefix tested next, so
     ''' it must be checked first. Anything unmatched falls to CGetSysNameSettingNDL.
     ''' </summary>
-    Private Function createSetRequest() As IGetSysNameSetting
+    Private Function createGetRequest() As IGetSysNameSetting
         If CDefineTigris.IsTarget(m_getSysOID) Then
             Return New CGetSysNameSettingTigris()
 

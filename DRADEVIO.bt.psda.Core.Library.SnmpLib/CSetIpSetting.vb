@@ -127,7 +127,7 @@ Public Class CSetIpSetting
                 m_Snmpmgr.RemoteHost = m_SourceIP
                 m_Snmpmgr.RemotePort = m_Port
                 m_Snmpmgr.Community = m_WriteCommunityName
-                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.sASnmpV1
+                m_Snmpmgr.SNMPVersion = SnmpmgrSNMPVersions.snmpverV1
                 ' Each set request waits at most one second for a reply.
                 m_Snmpmgr.Timeout = 1
 
@@ -243,7 +243,7 @@ Public Class CSetIpSetting
 
         For i As Integer = 0 To mgr.Objects.Count - 1
             Select Case mgr.Objects(i).Oid
-                Case "1.3.6.1.2.1.1.2.0"
+                Case CMibDefine.OID_MIB2_SYSOID
                     m_TargetSysOID = mgr.Objects.Item(i).Value
             End Select
         Next

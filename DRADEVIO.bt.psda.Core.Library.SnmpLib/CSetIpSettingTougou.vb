@@ -122,11 +122,11 @@ Public Class CSetIpSettingTougou
             ' stored value is negative or above 255.
             Dim ba As System.Collections.BitArray = _
                                 New System.Collections.BitArray(New Byte() {Convert.ToByte(Me.m_BootProtocolEnable)})
-            ' Indices 2 and 3 are 29 - 27 and 29 - 26. For 29 both bits are set, so the result is
+            ' Bits 2 and 3 (values 4 and 8). For 29 both bits are set, so the result is
             ' True. For 17 neither is set, so the result is False. Either bit alone also counts as
             ' auto.
-            If ba.Get(BOOT_PROTOCOL_AUTO - 27) OrElse _
-                ba.Get(BOOT_PROTOCOL_AUTO - 26) Then
+            If ba.Get(2) OrElse _
+                ba.Get(3) Then
                 Return True
             Else
                 Return False
@@ -138,11 +138,11 @@ Public Class CSetIpSettingTougou
             Dim ba As System.Collections.BitArray = _
                                     New System.Collections.BitArray(New Byte() {Convert.ToByte(Me.m_BootProtocolEnable)})
             If Value = True Then
-                ba.Set(BOOT_PROTOCOL_AUTO - 27, True)
-                ba.Set(BOOT_PROTOCOL_AUTO - 26, True)
+                ba.Set(2, True)
+                ba.Set(3, True)
             Else
-                ba.Set(BOOT_PROTOCOL_AUTO - 27, False)
-                ba.Set(BOOT_PROTOCOL_AUTO - 26, False)
+                ba.Set(2, False)
+                ba.Set(3, False)
             End If
             ' One byte is enough because the BitArray holds exactly 8 bits.
             Dim bytes As Byte() = New Byte(0) {}
@@ -160,7 +160,7 @@ Public Class CSetIpSettingTougou
         Dim obj As SNMPObject = New SNMPObject()
         obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
         obj.Value = BOOT_PROTOCOL_AUTO.ToString()
-        obj.ObjectType = SNMPObjectTypes.sotInteger
+        obj.ObjectType = SNMPObjectTypes.otInteger
         target.Objects.Add(obj)
     End Sub
 
@@ -192,14 +192,14 @@ Public Class CSetIpSettingTougou
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_SUBNET & sIfIndex
                 obj.Value = m_Subnet
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
             Case 1
                 'デフォルトゲートウェイ
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_GATEWAY & sIfIndex
                 obj.Value = m_Gateway
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
             Case 2
                 'ブートプロトコル
@@ -207,14 +207,14 @@ Public Class CSetIpSettingTougou
                 obj.Oid = OID_KM_BOOT_PROTOCOL_ENABLE & sIfIndex
                 ' Switching to manual here comes before the address is written at index 3.
                 obj.Value = BOOT_PROTOCOL_MANUAL.ToString()
-                obj.ObjectType = SNMPObjectTypes.sotInteger
+                obj.ObjectType = SNMPObjectTypes.otInteger
                 target.Objects.Add(obj)
             Case 3
                 'IPアドレス
                 Dim obj As SNMPObject = New SNMPObject()
                 obj.Oid = OID_KM_IPADDRESS & sIfIndex
                 obj.Value = m_IP
-                obj.ObjectType = SNMPObjectTypes.sotIPAddress
+                obj.ObjectType = SNMPObjectTypes.otIPAddress
                 target.Objects.Add(obj)
         End Select
 
