@@ -1,5 +1,6 @@
-' Example of the SNMP library (folder 004): runs one of its jobs against the device at --address
-' with --community and the values given as --name value pairs, and prints what it got.
+' Example of the SNMP library (DRADEVIO.bt.psda.Core.Library.SnmpLib): runs one of its jobs against
+' the device at --address with --community and the values given as --name value pairs, and prints
+' what it got.
 '   SnmpLibExample.exe <job> --address 127.0.0.1 --community public [--name value ...]
 ' Jobs: get, setname, setip, autoip, dhcp, networksetup, getip, setvalue, ipv6, ipcheck.
 Imports System.Threading

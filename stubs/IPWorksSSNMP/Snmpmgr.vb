@@ -1,6 +1,7 @@
 ' Stand-in for the SNMP manager component of the commercial nsoftware.IPWorksSSNMP (not
 ' available here): SNMP v1 GetRequest and SetRequest over UDP, only the members the SNMP library
-' (folder 004) uses. Timeout > 0 makes a send block until the reply with its request id arrives
+' (DRADEVIO.bt.psda.Core.Library.SnmpLib) uses. Timeout > 0 makes a send block until the reply
+' with its request id arrives
 ' (OnResponse is raised before the send returns; no reply throws; Interrupt during the send
 ' makes it throw). Timeout 0 returns at once and OnResponse is raised on a receive thread.
 Imports System.ComponentModel
