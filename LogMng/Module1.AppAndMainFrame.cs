@@ -62,7 +62,7 @@ unsafe partial class Module1 {
     internal static unsafe int LogMngAppOnUserActivity(CLogMngApp* p) {
         COperateLock* pLock = (COperateLock*)((byte*)(p) + 4464);
         if (OperateLockIsEnabled(pLock) == 1) {
-            awm = awm+1;
+            g_nUserActivityCount = g_nUserActivityCount+1;
             OperateLockRestartIdleTimer(pLock);
         }
         return 1;
@@ -118,8 +118,8 @@ unsafe partial class Module1 {
     internal static unsafe void LogMngAppCallOnDeviceOpenApiInfoChanged(CLogMngApp* p, V4Action v4Action, sbyte* pszKey, sbyte* pszOpenApiLoginName, sbyte* pszOpenApiPassword, int bOpenApiPasswordSaved) =>
         ProcessManagerGcRootGetTarget((ProcessManagerGcRoot*)((byte*)(p) + 4672)).CallOnDeviceOpenApiInfoChanged(v4Action, pszKey, pszOpenApiLoginName, pszOpenApiPassword, bOpenApiPasswordSaved);
 
-    internal static unsafe int LogMngAppGetFolder(CLogMngApp* p, ATL.n* strFolder) {
-        StringAssign(strFolder, (ATL.n*)((byte*)(p) + 4644));
+    internal static unsafe int LogMngAppGetFolder(CLogMngApp* p, ATL.CStringT* strFolder) {
+        StringAssign(strFolder, (ATL.CStringT*)((byte*)(p) + 4644));
         return 1;
     }
 
@@ -136,7 +136,7 @@ unsafe partial class Module1 {
     }
 
     internal static int GetIntervalSeconds() {
-        return axh;
+        return g_nIntervalSeconds;
     }
 
     internal static int dke() {
@@ -168,7 +168,7 @@ unsafe partial class Module1 {
         case 518:
             COperateLock* pLock = (COperateLock*)((byte*)(p) + 4464);
             if (OperateLockIsEnabled(pLock) == 1) {
-                awm = awm+1;
+                g_nUserActivityCount = g_nUserActivityCount+1;
                 OperateLockRestartIdleTimer(pLock);
             }
             break;
@@ -315,10 +315,10 @@ unsafe partial class Module1 {
     }
 
     internal static unsafe CRuntimeClass* MainFrameGetBaseClass() =>
-        emh();
+        FrameWndGetThisClass();
 
     internal static unsafe AFX_MSGMAP* MainFrameGetMessageMap(CMainFrame* p) =>
-        dlq();
+        MainFrameGetThisMessageMap();
 
     /// <summary>
     /// Ends the first action, in fixed priority order, that is not disabled for low capacity. If
@@ -363,7 +363,7 @@ unsafe partial class Module1 {
     /// Only wParam 0 asks the app. 1112363332 is the value returned when that request is refused;
     /// every other path returns 1.
     /// </summary>
-    internal static unsafe int dlz(CMainFrame* p, uint wParam, int lParam) {
+    internal static unsafe int MainFrameOnPowerBroadcast(CMainFrame* p, uint wParam, int lParam) {
         CLogMngApp* app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
         if (wParam == 0 && LogMngAppSendEvent(app, 1006, 0, 0) != 1) {
             return 1112363332;
@@ -382,7 +382,7 @@ unsafe partial class Module1 {
     }
 
     /// <summary>
-    /// azs is a reentrancy guard, so a second request arriving while LogMngAppSendEvent runs is dropped. Unknown
+    /// g_bForwardingEvent is a reentrancy guard, so a second request arriving while LogMngAppSendEvent runs is dropped. Unknown
     /// lParam values return 0 and are never forwarded.
     /// </summary>
     internal static unsafe int MainFrameForwardEvent(CMainFrame* p, uint wParam, int lParam) {
@@ -397,13 +397,13 @@ unsafe partial class Module1 {
         case 1010:
         case 1013:
         case 1014:
-            if (azs == 1) {
+            if (g_bForwardingEvent == 1) {
                 break;
             }
-            azs = 1;
+            g_bForwardingEvent = 1;
             app = *(CLogMngApp**)((byte*)(AfxGetModuleState()) + 4);
             LogMngAppSendEvent(app, (uint)lParam, 0, 0);
-            azs = 0;
+            g_bForwardingEvent = 0;
             break;
         }
         return 1;
@@ -515,7 +515,7 @@ unsafe partial class Module1 {
     /// </summary>
     internal static unsafe int BitmapLoadBitmap(CBitmap* p, uint nIDResource) {
         ushort nIDResource_ = (ushort)nIDResource;
-        return ecx((CGdiObject*)(p), LoadBitmapW(AfxFindResourceHandle(nIDResource_, 2), nIDResource_));
+        return GdiObjectAttach((CGdiObject*)(p), LoadBitmapW(AfxFindResourceHandle(nIDResource_, 2), nIDResource_));
     }
 
     /// <summary>
@@ -523,36 +523,36 @@ unsafe partial class Module1 {
     /// its DDX_Text.
     /// </summary>
     internal static unsafe void OpenApiDlgDoDataExchange(COpenApiDlg* p, CDataExchange* pDX) {
-        DDX_Text(pDX, 1003, (ATL.n*)((byte*)(p)+156));
-        DDX_Text(pDX, 1004, (ATL.n*)((byte*)(p)+160));
-        DDX_Text(pDX, 1149, (ATL.n*)((byte*)(p)+164));
-        DDX_Text(pDX, 1065, (ATL.n*)((byte*)(p)+168));
+        DDX_Text(pDX, 1003, (ATL.CStringT*)((byte*)(p)+156));
+        DDX_Text(pDX, 1004, (ATL.CStringT*)((byte*)(p)+160));
+        DDX_Text(pDX, 1149, (ATL.CStringT*)((byte*)(p)+164));
+        DDX_Text(pDX, 1065, (ATL.CStringT*)((byte*)(p)+168));
         DDX_Check(pDX, 1063, (int*)((byte*)(p)+180));
         DDX_Control(pDX, 1063, (CWnd*)((byte*)(p)+420));
         COpenApiDlg* thirdText;
         COpenApiDlg* secondText;
         COpenApiDlg* firstText = (COpenApiDlg*)((byte*)(p) + 172);
-        DDX_Text(pDX, 1236, (ATL.n*)(firstText));
-        DDV_MaxChars(pDX, (ATL.n*)(firstText), 64);
+        DDX_Text(pDX, 1236, (ATL.CStringT*)(firstText));
+        DDV_MaxChars(pDX, (ATL.CStringT*)(firstText), 64);
         secondText = (COpenApiDlg*)((byte*)(p) + 176);
-        DDX_Text(pDX, 1079, (ATL.n*)(secondText));
-        DDV_MaxChars(pDX, (ATL.n*)(secondText), 64);
+        DDX_Text(pDX, 1079, (ATL.CStringT*)(secondText));
+        DDV_MaxChars(pDX, (ATL.CStringT*)(secondText), 64);
         DDX_Control(pDX, 1079, (CWnd*)((byte*)(p)+536));
         thirdText = (COpenApiDlg*)((byte*)(p) + 184);
-        DDX_Text(pDX, 1060, (ATL.n*)(thirdText));
-        DDV_MaxChars(pDX, (ATL.n*)(thirdText), 64);
+        DDX_Text(pDX, 1060, (ATL.CStringT*)(thirdText));
+        DDV_MaxChars(pDX, (ATL.CStringT*)(thirdText), 64);
         DDX_Control(pDX, 1060, (CWnd*)((byte*)(p)+188));
         DDX_Control(pDX, 1239, (CWnd*)((byte*)(p)+304));
     }
 
     internal static unsafe AFX_MSGMAP* OpenApiDlgGetMessageMap(COpenApiDlg* p) =>
-        dnj();
+        OpenApiDlgGetThisMessageMap();
 
     internal static unsafe int OpenApiDlgSetMfpInfo(COpenApiDlg* p, tagUTIL_MFPINFO* mfpInfo) {
-        StringAssign((ATL.n*)((byte*)(p)+156), (char*)((byte*)(mfpInfo) + 22));
-        StringAssign((ATL.n*)((byte*)(p)+160), (sbyte*)((byte*)(mfpInfo) + 623));
-        StringAssign((ATL.n*)((byte*)(p)+164), (sbyte*)((byte*)(mfpInfo) + 704));
-        StringAssign((ATL.n*)((byte*)(p)+168), (sbyte*)((byte*)(mfpInfo) + 542));
+        StringAssign((ATL.CStringT*)((byte*)(p)+156), (char*)((byte*)(mfpInfo) + 22));
+        StringAssign((ATL.CStringT*)((byte*)(p)+160), (sbyte*)((byte*)(mfpInfo) + 623));
+        StringAssign((ATL.CStringT*)((byte*)(p)+164), (sbyte*)((byte*)(mfpInfo) + 704));
+        StringAssign((ATL.CStringT*)((byte*)(p)+168), (sbyte*)((byte*)(mfpInfo) + 542));
         return 1;
     }
 
@@ -574,12 +574,12 @@ unsafe partial class Module1 {
         BaseDialogGetThisClass();
 
     internal static unsafe void LogAccessDenyDlgDoDataExchange(CLogAccessDenyDlg* p, CDataExchange* pDX) {
-        DDX_Text(pDX, 1122, (ATL.n*)((byte*)(p)+156));
+        DDX_Text(pDX, 1122, (ATL.CStringT*)((byte*)(p)+156));
         DDX_Control(pDX, 1031, (CWnd*)((byte*)(p)+160));
     }
 
     internal static unsafe AFX_MSGMAP* LogAccessDenyDlgGetMessageMap(CLogAccessDenyDlg* p) =>
-        dnv();
+        LogAccessDenyDlgGetThisMessageMap();
 
     /// <summary>
     /// The icon handle is kept in the dialog because WM_SETICON (368) needs it.

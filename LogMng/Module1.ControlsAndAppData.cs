@@ -12,9 +12,9 @@ internal partial class Module1
         DDX_Control(pDX, 1000, (CWnd*)((nint)p + 628));
     }
 
-    internal static unsafe int DialogConstruct(CDialog* p, uint nIDTemplate, CWnd* pParentWnd)
+    internal static unsafe int DialogCreate(CDialog* p, uint nIDTemplate, CWnd* pParentWnd)
     {
-        return bqp(p, (ushort)nIDTemplate, pParentWnd);
+        return DialogCreateFromResource(p, (ushort)nIDTemplate, pParentWnd);
     }
 
     internal static unsafe int RectWidth(CRect* p)
@@ -82,7 +82,7 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* ToolTipCtrlExGetBaseClass()
     {
-        return egf();
+        return ToolTipCtrlGetThisClass();
     }
 
     internal static unsafe AFX_MSGMAP* ToolTipCtrlExGetMessageMap(CToolTipCtrlEx* p)
@@ -102,7 +102,7 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* HeaderCtrlExGetBaseClass()
     {
-        return efc();
+        return HeaderCtrlGetThisClass();
     }
 
     internal static unsafe AFX_MSGMAP* HeaderCtrlExGetMessageMap(CHeaderCtrlEx* p)
@@ -112,12 +112,12 @@ internal partial class Module1
 
     internal static unsafe void HeaderInfoDestruct(CHeaderCtrlEx.tagHEADERINFO* p)
     {
-        StringDestruct((ATL.n*)((nint)p + 4));
+        StringDestruct((ATL.CStringT*)((nint)p + 4));
     }
 
     internal static unsafe void HeaderCtrlExPreSubclassWindow(CHeaderCtrlEx* p)
     {
-        efv((CWnd*)p, 1);
+        WndEnableToolTips((CWnd*)p, 1);
         WndPreSubclassWindow((CWnd*)p);
     }
 
@@ -432,8 +432,8 @@ internal partial class Module1
     internal static unsafe void BitmapBtnOnSysColorChange(CBitmapBtn* p)
     {
         WndOnSysColorChange((CWnd*)p);
-        eel((CDC*)((nint)p + 404));
-        ecy((CGdiObject*)((nint)p + 420));
+        DCDeleteDC((CDC*)((nint)p + 404));
+        GdiObjectDeleteObject((CGdiObject*)((nint)p + 420));
         BitmapBtnSetDefaultColors(p, 0);
     }
 
@@ -612,7 +612,7 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* GenericEditGetBaseClass()
     {
-        return edy();
+        return EditGetThisClass();
     }
 
     internal static unsafe AFX_MSGMAP* GenericEditGetMessageMap(CGenericEdit* p)
@@ -665,7 +665,7 @@ internal partial class Module1
         return 0;
     }
 
-    internal static unsafe int GenericEditGetDecimalCount(CGenericEdit* p, ATL.n* strValue)
+    internal static unsafe int GenericEditGetDecimalCount(CGenericEdit* p, ATL.CStringT* strValue)
     {
         int index, dotPos;
         int count = 0;
@@ -684,18 +684,18 @@ internal partial class Module1
         index = dotPos;
         // The scan starts at the dot itself, which is not a digit, so "12.345" gives 3. Digits
         // before the dot are never counted.
-        if (dotPos < SimpleStringGetLength((ATL.r*)strValue))
+        if (dotPos < SimpleStringGetLength((ATL.CSimpleStringT*)strValue))
         {
             do
             {
-                if (isdigit(SimpleStringGetAt((ATL.r*)strValue, index)) != 0)
+                if (isdigit(SimpleStringGetAt((ATL.CSimpleStringT*)strValue, index)) != 0)
                 {
                     count = count + 1;
                 }
 
                 index = index + 1;
             }
-            while (index < SimpleStringGetLength((ATL.r*)strValue));
+            while (index < SimpleStringGetLength((ATL.CSimpleStringT*)strValue));
         }
 
         return count;
@@ -735,7 +735,7 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* SafePassEditGetBaseClass()
     {
-        return edy();
+        return EditGetThisClass();
     }
 
     internal static unsafe AFX_MSGMAP* SafePassEditGetMessageMap(CSafePassEdit* p)
@@ -755,11 +755,11 @@ internal partial class Module1
 
     internal static unsafe void ComboBoxExToolTipPreSubclassWindow(CComboBoxExToolTip* p)
     {
-        efv((CWnd*)p, 1);
+        WndEnableToolTips((CWnd*)p, 1);
         WndPreSubclassWindow((CWnd*)p);
     }
 
-    internal static unsafe void HeaderInfoArraySetAtGrow(ab* p, int nIndex, CHeaderCtrlEx.tagHEADERINFO* newElement)
+    internal static unsafe void HeaderInfoArraySetAtGrow(HeaderInfoArray* p, int nIndex, CHeaderCtrlEx.tagHEADERINFO* newElement)
     {
         if (nIndex < 0)
         {
@@ -777,10 +777,10 @@ internal partial class Module1
         // its own copy routine rather than copied as raw bits.
         CHeaderCtrlEx.tagHEADERINFO* element = (CHeaderCtrlEx.tagHEADERINFO*)(nIndex * 8 + *(int*)((nint)p + 4));
         *(int*)element = *(int*)newElement;
-        StringAssign((ATL.n*)((nint)element + 4), (ATL.n*)((nint)newElement + 4));
+        StringAssign((ATL.CStringT*)((nint)element + 4), (ATL.CStringT*)((nint)newElement + 4));
     }
 
-    internal static unsafe void HeaderInfoArraySerialize(ab* p, CArchive* archive)
+    internal static unsafe void HeaderInfoArraySerialize(HeaderInfoArray* p, CArchive* archive)
     {
         // Bit 1 of the archive mode marks loading. On store the element count goes out first; on
         // load it is read back and the array is resized to it before the elements are filled in.
@@ -939,21 +939,21 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int AppDataGetFileName(CAppData* p, ATL.n* strFileName)
+    internal static unsafe int AppDataGetFileName(CAppData* p, ATL.CStringT* strFileName)
     {
-        StringAssign(strFileName, (ATL.n*)((nint)p + 8));
+        StringAssign(strFileName, (ATL.CStringT*)((nint)p + 8));
         return 1;
     }
 
-    internal static unsafe int AppDataGetProduct(CAppData* p, ATL.n* strProduct)
+    internal static unsafe int AppDataGetProduct(CAppData* p, ATL.CStringT* strProduct)
     {
-        StringAssign(strProduct, (ATL.n*)((nint)p + 12));
+        StringAssign(strProduct, (ATL.CStringT*)((nint)p + 12));
         return 1;
     }
 
-    internal static unsafe int AppDataGetResource(CAppData* p, ATL.n* strRes)
+    internal static unsafe int AppDataGetResource(CAppData* p, ATL.CStringT* strRes)
     {
-        StringAssign(strRes, (ATL.n*)((nint)p + 20));
+        StringAssign(strRes, (ATL.CStringT*)((nint)p + 20));
         return 1;
     }
 
@@ -969,27 +969,27 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int AppDataSetInitDir(CAppData* p, ATL.n* strInitDir)
+    internal static unsafe int AppDataSetInitDir(CAppData* p, ATL.CStringT* strInitDir)
     {
         // A directory is stored only when the check on its text passes; otherwise the old value
         // stays.
-        if (dwd(SimpleStringGetString((ATL.r*)strInitDir)) == 0)
+        if (dwd(SimpleStringGetString((ATL.CSimpleStringT*)strInitDir)) == 0)
         {
             return 0;
         }
 
-        StringAssign((ATL.n*)((nint)p + 40), strInitDir);
+        StringAssign((ATL.CStringT*)((nint)p + 40), strInitDir);
         return 1;
     }
 
-    internal static unsafe int AppDataSetExportDir(CAppData* p, ATL.n* strExportDir)
+    internal static unsafe int AppDataSetExportDir(CAppData* p, ATL.CStringT* strExportDir)
     {
-        if (dwd(SimpleStringGetString((ATL.r*)strExportDir)) == 0)
+        if (dwd(SimpleStringGetString((ATL.CSimpleStringT*)strExportDir)) == 0)
         {
             return 0;
         }
 
-        StringAssign((ATL.n*)((nint)p + 44), strExportDir);
+        StringAssign((ATL.CStringT*)((nint)p + 44), strExportDir);
         return 1;
     }
 
@@ -1051,15 +1051,15 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int AppDataGetAutoExportDir(CAppData* p, ATL.n* strExportDir)
+    internal static unsafe int AppDataGetAutoExportDir(CAppData* p, ATL.CStringT* strExportDir)
     {
-        StringAssign(strExportDir, (ATL.n*)((nint)p + 92));
+        StringAssign(strExportDir, (ATL.CStringT*)((nint)p + 92));
         return 1;
     }
 
-    internal static unsafe int AppDataGetJobLogDir(CAppData* p, ATL.n* strJobLogDir)
+    internal static unsafe int AppDataGetJobLogDir(CAppData* p, ATL.CStringT* strJobLogDir)
     {
-        StringAssign(strJobLogDir, (ATL.n*)((nint)p + 232));
+        StringAssign(strJobLogDir, (ATL.CStringT*)((nint)p + 232));
         return 1;
     }
 
@@ -1133,17 +1133,17 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int AppDataGetLocale(CAppData* p, ATL.n* strLocal, int bNeutralCulture)
+    internal static unsafe int AppDataGetLocale(CAppData* p, ATL.CStringT* strLocal, int bNeutralCulture)
     {
-        StringAssign(strLocal, (ATL.n*)((nint)p + 236));
+        StringAssign(strLocal, (ATL.CStringT*)((nint)p + 236));
         if (bNeutralCulture == 1)
         {
             CultureInfo culture;
             void* buffer;
-            IntPtr localePtr = new IntPtr((void*)SimpleStringGetBuffer((ATL.r*)strLocal));
+            IntPtr localePtr = new IntPtr((void*)SimpleStringGetBuffer((ATL.CSimpleStringT*)strLocal));
             string localeName = System.Runtime.InteropServices.Marshal.PtrToStringUni(localePtr);
             // The raw buffer must be released before the string is reassigned below.
-            SimpleStringReleaseBuffer((ATL.r*)strLocal, -1);
+            SimpleStringReleaseBuffer((ATL.CSimpleStringT*)strLocal, -1);
             culture = new CultureInfo(localeName);
             // A specific culture such as "en-US" is replaced by its neutral parent "en". A name
             // that is already neutral is kept.
@@ -1196,9 +1196,9 @@ internal partial class Module1
         return 1;
     }
 
-    internal static unsafe int TargetInfoGetLogPath(CTargetInfo* p, ATL.n* strLogPath)
+    internal static unsafe int TargetInfoGetLogPath(CTargetInfo* p, ATL.CStringT* strLogPath)
     {
-        StringAssign(strLogPath, (ATL.n*)((nint)p + 4));
+        StringAssign(strLogPath, (ATL.CStringT*)((nint)p + 4));
         return 1;
     }
 
@@ -1251,7 +1251,7 @@ internal partial class Module1
         CTargetManager* targets = (CTargetManager*)((nint)p + 4);
         // The stored list is emptied first, so the new array replaces the old targets rather than
         // adding to them.
-        TargetInfoArraySetSize((z*)targets, 0, -1);
+        TargetInfoArraySetSize((TargetInfoArray*)targets, 0, -1);
         int index = 0;
         int count = *(int*)((nint)pTargetInfoArray + 8);
         int offset = 0;
@@ -1265,7 +1265,7 @@ internal partial class Module1
                 break;
             }
 
-            TargetInfoArrayAdd((z*)targets, *(int*)((nint)pTargetInfoArray + 4) + offset);
+            TargetInfoArrayAdd((TargetInfoArray*)targets, *(int*)((nint)pTargetInfoArray + 4) + offset);
             index = index + 1;
             offset = offset + 1344;
             count = *(int*)((nint)pTargetInfoArray + 8);
@@ -1304,8 +1304,8 @@ internal partial class Module1
             offset = offset + 1344;
         }
 
-        TargetInfoArraySetSize((z*)((nint)p + 4), 0, -1);
-        TargetInfoArraySetSize((z*)((nint)p + 24), 0, -1);
+        TargetInfoArraySetSize((TargetInfoArray*)((nint)p + 4), 0, -1);
+        TargetInfoArraySetSize((TargetInfoArray*)((nint)p + 24), 0, -1);
         TargetManagerNotifyUpdate(p, uint.MaxValue);
         int result;
         if (chw((CDataManager*)((nint)p + 48)) != 0)

@@ -13,7 +13,7 @@ static partial class Module1
         return LoadIconW(AfxFindResourceHandle(s, 14), s);
     }
 
-    internal static unsafe int StringArrayAdd(CStringArray* p, ATL.n* newElement)
+    internal static unsafe int StringArrayAdd(CStringArray* p, ATL.CStringT* newElement)
     {
         // The current size becomes the new element's index, so the value returned is the position
         // of the appended string.
@@ -61,7 +61,7 @@ static partial class Module1
     {
         return *(int*)((byte*)p + 28);
     }
-    internal static unsafe int DataManagerGetLogItemName(CDataManager* p, int nTypeIndex, int nItemIndex, ATL.n* strItemName, int bAccel)
+    internal static unsafe int DataManagerGetLogItemName(CDataManager* p, int nTypeIndex, int nItemIndex, ATL.CStringT* strItemName, int bAccel)
     {
         // Lookups are refused until the flag at 1896 is 1, and a type index outside the count at
         // 1920 is refused too. Each log type entry is 4240 bytes wide.
@@ -82,7 +82,7 @@ static partial class Module1
         {
             if (nItemIndex >= 0 && nItemIndex < *(int*)((byte*)accelerators + 8))
             {
-                StringAssign(strItemName, (ATL.n*)(*(int*)((byte*)accelerators + 4) + nItemIndex * 4));
+                StringAssign(strItemName, (ATL.CStringT*)(*(int*)((byte*)accelerators + 4) + nItemIndex * 4));
                 return 1;
             }
         }
@@ -90,7 +90,7 @@ static partial class Module1
         {
             if (nItemIndex >= 0 && nItemIndex < *(int*)((byte*)items + 8))
             {
-                StringAssign(strItemName, (ATL.n*)(*(int*)((byte*)items + 4) + nItemIndex * 4));
+                StringAssign(strItemName, (ATL.CStringT*)(*(int*)((byte*)items + 4) + nItemIndex * 4));
                 return 1;
             }
         }
@@ -294,7 +294,7 @@ static partial class Module1
         return result;
     }
 
-    internal static unsafe int ckl(CDataManager* p, int nRecvLogCount)
+    internal static unsafe int DataManagerGetRecvLogStep(CDataManager* p, int nRecvLogCount)
     {
         int num;
         // The divisor grows with the count, so larger totals give coarser steps. For example, 50
@@ -694,14 +694,14 @@ static partial class Module1
         *(int*)((byte*)p + 4) = 0;
         *(int*)((byte*)p + 20) = 0;
         agm = 0;
-        agl = null;
+        g_hWndDeviceNotify = null;
         agk = 0;
         return 1;
     }
     internal static unsafe int DeviceConnect(CDevice* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nPortNo, int nLoginMode, sbyte* pszPassword, int* bCanceled, HWND__* hWndNotify)
     {
         // The notify window is stored before connecting so that the connect call can use it.
-        agl = hWndNotify;
+        g_hWndDeviceNotify = hWndNotify;
         return DeviceConnect(p, pszDevAddr, pszMacAddr, nPortNo, nLoginMode, pszPassword, bCanceled);
     }
     internal static unsafe int DeviceDisconnect(CDevice* p, int bLogout, int* pbSucceeded)

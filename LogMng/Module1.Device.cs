@@ -407,7 +407,7 @@ internal partial class Module1
 		return 0;
 	}
 
-	internal static unsafe int DeviceGetCertificateInfo(CDevice* p, ATL.n* strIssuer, ATL.n* strSubject, ATL.n* strNotBefore, ATL.n* strNotAfter)
+	internal static unsafe int DeviceGetCertificateInfo(CDevice* p, ATL.CStringT* strIssuer, ATL.CStringT* strSubject, ATL.CStringT* strNotBefore, ATL.CStringT* strNotAfter)
 	{
 		return 0;
 	}
@@ -549,10 +549,10 @@ internal partial class Module1
 			*(int*)((byte*)p + 36) = -1;
 			// The four string slots are set to an empty string, not freed, so their GCHandles stay
 			// allocated for later reuse.
-			StringGcRootAssign((en*)((byte*)p + 48), "");
-			StringGcRootAssign((en*)((byte*)p + 52), "");
-			StringGcRootAssign((en*)((byte*)p + 56), "");
-			StringGcRootAssign((en*)((byte*)p + 60), "");
+			StringGcRootAssign((StringGcRoot*)((byte*)p + 48), "");
+			StringGcRootAssign((StringGcRoot*)((byte*)p + 52), "");
+			StringGcRootAssign((StringGcRoot*)((byte*)p + 56), "");
+			StringGcRootAssign((StringGcRoot*)((byte*)p + 60), "");
 			*(sbyte*)((byte*)p + 44) = 0;
 			*(int*)((byte*)p + 40) = -1;
 			*(int*)((byte*)p + 72) = 0;
@@ -646,7 +646,7 @@ internal partial class Module1
 			{
 				// If converter setup fails, the reader that was just opened is closed again, so a
 				// failed open leaves no file held.
-				if (KMBC_Initialize(0U, SimpleStringGetString((ATL.r*)((byte*)p + 88))) != 1)
+				if (KMBC_Initialize(0U, SimpleStringGetString((ATL.CSimpleStringT*)((byte*)p + 88))) != 1)
 				{
 					uint lastError2 = KMBC_GetLastError();
 					ReportError(9089U, lastError2, 0, 0);
@@ -826,7 +826,7 @@ internal partial class Module1
 
 	internal static unsafe uint DonauDeviceThreadProc(void* pParam)
 	{
-		return cou((CDonauDevice*)pParam);
+		return DonauDeviceRunThread((CDonauDevice*)pParam);
 	}
 
 	/// <summary>
@@ -853,12 +853,12 @@ internal partial class Module1
 		return 1;
 	}
 
-	internal static unsafe int cpd(CDeviceManager* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nComMode, int nPortNo, tagUTIL_TIMEOUTINFO* ti, int* bCanceled, CDevice** ppDev, HWND__* hWndNotify)
+	internal static unsafe int DeviceManagerConnect(CDeviceManager* p, sbyte* pszDevAddr, sbyte* pszMacAddr, int nComMode, int nPortNo, tagUTIL_TIMEOUTINFO* ti, int* bCanceled, CDevice** ppDev, HWND__* hWndNotify)
 	{
-		// The notify window is kept in a static field before the call to the shorter cpd overload,
+		// The notify window is kept in a static field before the call to the shorter DeviceManagerConnect overload,
 		// so later notifications go to the most recent caller's window.
-		afy = hWndNotify;
-		return cpd(p, pszDevAddr, pszMacAddr, nComMode, nPortNo, ti, bCanceled, ppDev);
+		g_hWndDeviceManagerNotify = hWndNotify;
+		return DeviceManagerConnect(p, pszDevAddr, pszMacAddr, nComMode, nPortNo, ti, bCanceled, ppDev);
 	}
 
 	internal static unsafe int DeviceManagerSetTrace(CDeviceManager* p, int bTrace)
@@ -867,7 +867,7 @@ internal partial class Module1
 		return 1;
 	}
 
-	internal static unsafe int cpg(CDeviceManager* p, sbyte* pszSysObjectID)
+	internal static unsafe int DeviceManagerFindSysObjectId(CDeviceManager* p, sbyte* pszSysObjectID)
 	{
 		int result;
 		if (pszSysObjectID == null)
@@ -883,20 +883,20 @@ internal partial class Module1
 			}
 			else
 			{
-				result = byk(searchMIBList, pszSysObjectID);
+				result = SearchMIBListFindSysObjectId(searchMIBList, pszSysObjectID);
 			}
 		}
 		return result;
 	}
 
 	/// <summary>
-	/// Each slot holds a GCHandle as a 32-bit int. The cp* helpers allocate it with a null target,
+	/// Each slot holds a GCHandle as a 32-bit int. The GcRoot helpers allocate it with a null target,
 	/// set or read the target, and free it and zero the slot. Slots must be allocated before any
 	/// get or set call, and freed only once.
 	/// </summary>
 	[SecuritySafeCritical]
 	[DebuggerStepThrough]
-	internal static unsafe en* StringGcRootConstruct(en* p)
+	internal static unsafe StringGcRoot* StringGcRootConstruct(StringGcRoot* p)
 	{
 		IntPtr handlePtr = (IntPtr)GCHandle.Alloc(null);
 		*(int*)p = handlePtr.ToInt32();
@@ -905,7 +905,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecurityCritical]
-	internal static unsafe void StringGcRootDestruct(en* p)
+	internal static unsafe void StringGcRootDestruct(StringGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -915,7 +915,7 @@ internal partial class Module1
 
 	[DebuggerStepThrough]
 	[SecurityCritical]
-	internal static unsafe en* StringGcRootAssign(en* p, string value)
+	internal static unsafe StringGcRoot* StringGcRootAssign(StringGcRoot* p, string value)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -924,7 +924,7 @@ internal partial class Module1
 	}
 
 	[SecuritySafeCritical]
-	internal static unsafe string StringGcRootGet(en* p)
+	internal static unsafe string StringGcRootGet(StringGcRoot* p)
 	{
 		IntPtr handlePtr = new IntPtr(*(int*)p);
 		GCHandle handle = (GCHandle)handlePtr;
@@ -1048,17 +1048,17 @@ internal partial class Module1
 	/// </summary>
 	internal static unsafe void MfpPassDlgDoDataExchange(CMfpPassDlg* p, CDataExchange* pDX)
 	{
-		DDX_Text(pDX, 1149, (ATL.n*)((byte*)p + 156));
-		DDX_Text(pDX, 1065, (ATL.n*)((byte*)p + 160));
-		DDX_Text(pDX, 1004, (ATL.n*)((byte*)p + 164));
-		ATL.n* firstLimitedText = (ATL.n*)((byte*)p + 168);
+		DDX_Text(pDX, 1149, (ATL.CStringT*)((byte*)p + 156));
+		DDX_Text(pDX, 1065, (ATL.CStringT*)((byte*)p + 160));
+		DDX_Text(pDX, 1004, (ATL.CStringT*)((byte*)p + 164));
+		ATL.CStringT* firstLimitedText = (ATL.CStringT*)((byte*)p + 168);
 		DDX_Text(pDX, 1079, firstLimitedText);
 		DDV_MaxChars(pDX, firstLimitedText, 64);
-		DDX_Text(pDX, 1003, (ATL.n*)((byte*)p + 172));
+		DDX_Text(pDX, 1003, (ATL.CStringT*)((byte*)p + 172));
 		DDX_Check(pDX, 1063, (int*)((byte*)p + 176));
 		DDX_Control(pDX, 1063, (CWnd*)((byte*)p + 184));
 		DDX_Control(pDX, 1079, (CWnd*)((byte*)p + 300));
-		ATL.n* secondLimitedText = (ATL.n*)((byte*)p + 416);
+		ATL.CStringT* secondLimitedText = (ATL.CStringT*)((byte*)p + 416);
 		DDX_Text(pDX, 1060, secondLimitedText);
 		DDV_MaxChars(pDX, secondLimitedText, 64);
 		DDX_Control(pDX, 1060, (CWnd*)((byte*)p + 420));
@@ -1129,7 +1129,7 @@ internal partial class Module1
 		WndUpdateData((CWnd*)p, 0);
 	}
 
-	internal static unsafe void cqw(CLogDeleteDlg* p)
+	internal static unsafe void LogDeleteDlgOnHelp(CLogDeleteDlg* p)
 	{
 		BaseDialogOnHelp((CBaseDialog*)p);
 	}
@@ -1248,7 +1248,7 @@ internal partial class Module1
 		return 1;
 	}
 
-	internal static unsafe int crc(CLogDeleteDlg* p, int bSetPart)
+	internal static unsafe int LogDeleteDlgSetPart(CLogDeleteDlg* p, int bSetPart)
 	{
 		*(int*)((byte*)p + 192) = bSetPart;
 		return 1;
@@ -1350,7 +1350,7 @@ internal partial class Module1
 					AfxThrowInvalidArgException();
 					break;
 				}
-				char* itemText = SimpleStringGetString((ATL.r*)(i * 4 + *(int*)((byte*)aItem + 4)));
+				char* itemText = SimpleStringGetString((ATL.CSimpleStringT*)(i * 4 + *(int*)((byte*)aItem + 4)));
 				ListCtrlInsertItem((CListCtrl*)((byte*)p + 3372), 1U, i, itemText, 0U, 0U, 0, 0);
 				i++;
 				// The count is re-read every pass, so the loop follows any size change of the
@@ -1367,7 +1367,7 @@ internal partial class Module1
 				AfxThrowInvalidArgException();
 				break;
 			}
-			ListCtrlSetItemText((CListCtrl*)((byte*)p + 3372), j, 1, SimpleStringGetString((ATL.r*)(j * 4 + *(int*)((byte*)aContent + 4))));
+			ListCtrlSetItemText((CListCtrl*)((byte*)p + 3372), j, 1, SimpleStringGetString((ATL.CSimpleStringT*)(j * 4 + *(int*)((byte*)aContent + 4))));
 			j++;
 			contentCount = *(int*)((byte*)aContent + 8);
 		}

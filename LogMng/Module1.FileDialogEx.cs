@@ -1,6 +1,6 @@
 unsafe partial class Module1 {
     /// <summary>
-    /// Subclasses the parent window; bda keeps the old procedure for chaining, so it must be set
+    /// Subclasses the parent window; g_pfnOldParentWndProc keeps the old procedure for chaining, so it must be set
     /// before FileDialogParentWndProc runs.
     /// </summary>
     internal static unsafe int FileDialogExSubclassParent(CFileDialogEx* p) {
@@ -11,9 +11,9 @@ unsafe partial class Module1 {
         } else {
             parentHwnd = 0;
         }
-        bda = SetWindowLongW(parentHwnd, -4, bdq);
+        g_pfnOldParentWndProc = SetWindowLongW(parentHwnd, -4, g_pfnParentWndProc);
         int result;
-        if (bda != null) {
+        if (g_pfnOldParentWndProc != null) {
             result = 1;
         } else {
             result = 0;
@@ -42,6 +42,6 @@ unsafe partial class Module1 {
             LogMngAppOnUserActivity(app);
             break;
         }
-        return CallWindowProcW(bda, hWnd, message, wParam, lParam);
+        return CallWindowProcW(g_pfnOldParentWndProc, hWnd, message, wParam, lParam);
     }
 }

@@ -2,8 +2,8 @@ using ATL;
 
 unsafe partial class Module1 {
     /// <summary>
-    /// Returns the runtime class through emk.
+    /// Returns the runtime class through FileDialogGetThisClass.
     /// </summary>
     internal static unsafe CRuntimeClass* FileDialogExGetBaseClass() =>
-        emk();
+        FileDialogGetThisClass();
 }

@@ -8,14 +8,14 @@ unsafe partial class Module1 {
         OpeLockDialogGetThisMessageMap();
 
     /// <summary>
-    /// dpm, OpeLockDialogOnHelpInfo and dpp forward to the shared base dialog handlers, so behaviour is defined there.
+    /// OpeLockDialogOnHelp, OpeLockDialogOnHelpInfo and OpeLockDialogOnEvent forward to the shared base dialog handlers, so behaviour is defined there.
     /// </summary>
-    internal static unsafe void dpm(COpeLockDialog* p) =>
+    internal static unsafe void OpeLockDialogOnHelp(COpeLockDialog* p) =>
         BaseDialogOnHelp((CBaseDialog*)(p));
 
     internal static unsafe int OpeLockDialogOnHelpInfo(COpeLockDialog* p, tagHELPINFO* pHelpInfo) =>
-        dyz((CBaseDialog*)(p), pHelpInfo);
+        BaseDialogOnHelpInfo((CBaseDialog*)(p), pHelpInfo);
 
-    internal static unsafe int dpp(COpeLockDialog* p, uint dwEventID, uint wParam, int lParam) =>
+    internal static unsafe int OpeLockDialogOnEvent(COpeLockDialog* p, uint dwEventID, uint wParam, int lParam) =>
         BaseDialogOnEvent((CBaseDialog*)(p), dwEventID, wParam, lParam);
 }

@@ -7,7 +7,7 @@ unsafe partial class Module1 {
     /// <summary>
     /// Stops the idle timer before ending the window so no timer message reaches a dead window.
     /// </summary>
-    internal static unsafe void dof(COperateLock* p) {
+    internal static unsafe void OperateLockDestroy(COperateLock* p) {
         OperateLockKillIdleTimer(p);
         WndDestroyWindow((CWnd*)(p));
     }
@@ -15,7 +15,7 @@ unsafe partial class Module1 {
     internal static unsafe int OperateLockGetLockInfo(COperateLock* p, COperateLockInfo* obj) {
         COperateLockInfo* info = (COperateLockInfo*)((byte*)(p)+116);
         *((int*)(obj) + 1) = *((int*)(info) + 1);
-        StringAssign((ATL.n*)((byte*)(obj)+8), (ATL.n*)((byte*)(info)+8));
+        StringAssign((ATL.CStringT*)((byte*)(obj)+8), (ATL.CStringT*)((byte*)(info)+8));
         *((int*)(obj) + 3) = *((int*)(info) + 3);
         return 1;
     }
@@ -30,7 +30,7 @@ unsafe partial class Module1 {
         }
         COperateLockInfo* info = (COperateLockInfo*)((byte*)(p)+116);
         *((int*)(info) + 1) = *((int*)(pObj) + 1);
-        StringAssign((ATL.n*)((byte*)(info)+8), (ATL.n*)((byte*)(pObj)+8));
+        StringAssign((ATL.CStringT*)((byte*)(info)+8), (ATL.CStringT*)((byte*)(pObj)+8));
         *((int*)(info) + 3) = *((int*)(pObj) + 3);
         if (*((int*)(p)+30) != 1) {
             OperateLockKillIdleTimer(p);
@@ -192,7 +192,7 @@ unsafe partial class Module1 {
         if ((int)((byte*)(ptr)-(byte*)(pszPasswdHash)) != 32) {
             return 0;
         }
-        StringAssign((ATL.n*)((byte*)(p) + 8), pszPasswdHash);
+        StringAssign((ATL.CStringT*)((byte*)(p) + 8), pszPasswdHash);
         *((int*)(p) + 1) = 1;
         return 1;
     }
@@ -202,7 +202,7 @@ unsafe partial class Module1 {
             return 0;
         }
         *((int*)(p) + 1) = 0;
-        SimpleStringEmpty((ATL.r*)((byte*)(p) + 8));
+        SimpleStringEmpty((ATL.CSimpleStringT*)((byte*)(p) + 8));
         return 1;
     }
 
@@ -243,7 +243,7 @@ unsafe partial class Module1 {
         if ((int)((byte*)(ptr)-(byte*)(pszNewPasswdHash)) != 32) {
             return 0;
         }
-        StringAssign((ATL.n*)((byte*)(p) + 8), pszNewPasswdHash);
+        StringAssign((ATL.CStringT*)((byte*)(p) + 8), pszNewPasswdHash);
         return 1;
     }
 }

@@ -9,11 +9,11 @@ unsafe partial class Module1 {
     /// </summary>
     internal static unsafe void ProtectUnlockDlgDoDataExchange(CProtectUnlockDlg* p, CDataExchange* pDX) {
         DDX_Control(pDX, 1079, (CWnd*)((byte*)(p) + 180));
-        DDX_Text(pDX, 1079, (ATL.n*)((byte*)(p) + 296));
+        DDX_Text(pDX, 1079, (ATL.CStringT*)((byte*)(p) + 296));
     }
 
     internal static unsafe AFX_MSGMAP* ProtectUnlockDlgGetMessageMap(CProtectUnlockDlg* p) =>
-        dqe();
+        ProtectUnlockDlgGetThisMessageMap();
 
     internal static unsafe void ProtectUnlockDlgOnOK(CProtectUnlockDlg* p) =>
         DialogOnOK((CDialog*)(p));

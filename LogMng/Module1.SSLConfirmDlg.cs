@@ -2,17 +2,17 @@ using ATL;
 
 unsafe partial class Module1 {
     internal static unsafe CRuntimeClass* SSLConfirmDlgGetBaseClass() =>
-        eia();
+        DialogGetThisClass();
 
     internal static unsafe void SSLConfirmDlgDoDataExchange(CSSLConfirmDlg* p, CDataExchange* pDX) {
-        DDX_Text(pDX, 1061, (ATL.n*)((byte*)(p) + 152));
-        DDX_Text(pDX, 1071, (ATL.n*)((byte*)(p) + 156));
-        DDX_Text(pDX, 1070, (ATL.n*)((byte*)(p) + 160));
+        DDX_Text(pDX, 1061, (ATL.CStringT*)((byte*)(p) + 152));
+        DDX_Text(pDX, 1071, (ATL.CStringT*)((byte*)(p) + 156));
+        DDX_Text(pDX, 1070, (ATL.CStringT*)((byte*)(p) + 160));
         DDX_Control(pDX, 1031, (CWnd*)((byte*)(p) + 164));
     }
 
     internal static unsafe AFX_MSGMAP* SSLConfirmDlgGetMessageMap(CSSLConfirmDlg* p) =>
-        dqy();
+        SSLConfirmDlgGetThisMessageMap();
 
     /// <summary>
     /// The icon is stored in the dialog because WM_SETICON needs a live handle. The stock icon id

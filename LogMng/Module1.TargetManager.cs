@@ -109,12 +109,12 @@ partial class Module1
     /// The notify window and the global counters are set up before the work is delegated to the
     /// overload without the window argument.
     /// </summary>
-    unsafe internal static int cco(CTargetManager* p, CTargetInfo* ti, CDevice* pDev, int* bCanceled, ATL.n* strStatus, ATL.n* strInfo, int* nIconIndex, char* pszExportDir, char* pszJobLogSaveDir, tagUTIL_MFPINFO* mfpInfo, HWND__* hWndNotify)
+    unsafe internal static int TargetManagerReceiveLog(CTargetManager* p, CTargetInfo* ti, CDevice* pDev, int* bCanceled, ATL.CStringT* strStatus, ATL.CStringT* strInfo, int* nIconIndex, char* pszExportDir, char* pszJobLogSaveDir, tagUTIL_MFPINFO* mfpInfo, HWND__* hWndNotify)
     {
         HWND = hWndNotify;
         g_iLogFlush = 0;
         g_iter = 0;
-        return cco(p, ti, pDev, bCanceled, strStatus, strInfo, nIconIndex, pszExportDir, pszJobLogSaveDir, mfpInfo);
+        return TargetManagerReceiveLog(p, ti, pDev, bCanceled, strStatus, strInfo, nIconIndex, pszExportDir, pszJobLogSaveDir, mfpInfo);
     }
 
     /// <summary>
@@ -180,7 +180,7 @@ partial class Module1
     }
 
 
-    unsafe internal static int cce(CTargetManager* p, dv* aLogTypeInfo)
+    unsafe internal static int cce(CTargetManager* p, LogTypeInfoArray* aLogTypeInfo)
     {
         return cce(p, *Field(p, CurrentTargetOffset), aLogTypeInfo);
     }
@@ -287,7 +287,7 @@ partial class Module1
     /// A log type index is valid only in the range 0 to typeCount - 1. With no target selected,
     /// typeCount is 0, so every type is rejected.
     /// </summary>
-    unsafe internal static int TargetManagerGetLogTypeName(CTargetManager* p, int nLogType, ATL.n* strName)
+    unsafe internal static int TargetManagerGetLogTypeName(CTargetManager* p, int nLogType, ATL.CStringT* strName)
     {
         int typeCount;
         int result;
@@ -309,7 +309,7 @@ partial class Module1
     /// <summary>
     /// Same check as TargetManagerGetLogTypeName, but the final flag asks the data manager for the menu form of the name.
     /// </summary>
-    unsafe internal static int TargetManagerGetLogTypeMenuString(CTargetManager* p, int nLogType, ATL.n* strMenu, int bMenuString)
+    unsafe internal static int TargetManagerGetLogTypeMenuString(CTargetManager* p, int nLogType, ATL.CStringT* strMenu, int bMenuString)
     {
         int typeCount;
         if (TargetManagerGetCurrentTarget(p) >= 0) {
@@ -400,7 +400,7 @@ partial class Module1
     /// <summary>
     /// The item id must also be valid for this specific log type, not just for any type.
     /// </summary>
-    unsafe internal static int TargetManagerGetLogItemName(CTargetManager* p, int nLogType, int nLogItemID, ATL.n* strName, int bAccel)
+    unsafe internal static int TargetManagerGetLogItemName(CTargetManager* p, int nLogType, int nLogItemID, ATL.CStringT* strName, int bAccel)
     {
         int typeCount;
         if (TargetManagerGetCurrentTarget(p) >= 0) {
@@ -714,7 +714,7 @@ partial class Module1
     /// <summary>
     /// Bit 0x20000 is ORed into the id before it is passed on. For example, id 5 becomes 0x20005.
     /// </summary>
-    unsafe internal static int cez(uint uiID)
+    unsafe internal static int ShowHelpContext(uint uiID)
     {
         LogMngAppShowHelp(*Field(AfxGetModuleState(), 4), 15u, uiID | 131072u);
         return 1;
@@ -744,7 +744,7 @@ partial class Module1
     /// nIndex 2 and nCount 3, the 5 elements from index 5 move to index 2 and the size becomes 7.
     /// Removing nothing only rechecks the bounds.
     /// </summary>
-    unsafe internal static void LogItemInfoArrayPtrArrayRemoveAt(x* p, int nIndex, int nCount)
+    unsafe internal static void LogItemInfoArrayPtrArrayRemoveAt(LogItemInfoArrayPtrArray* p, int nIndex, int nCount)
     {
         int end = nIndex + nCount;
         if (nIndex >= 0 && nCount >= 0)
@@ -782,7 +782,7 @@ partial class Module1
         AfxThrowInvalidArgException();
     }
 
-    unsafe internal static void LogItemInfoArrayPtrArraySerialize(x* p, CArchive* A_0)
+    unsafe internal static void LogItemInfoArrayPtrArraySerialize(LogItemInfoArrayPtrArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
@@ -793,14 +793,14 @@ partial class Module1
             uint count = ArchiveReadCount(A_0);
             LogItemInfoArrayPtrArraySetSize(p, (int)count, -1);
         }
-        SerializeLogItemInfoArrayPtrElements(A_0, (ad**)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
+        SerializeLogItemInfoArrayPtrElements(A_0, (LogItemInfoArray**)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
     /// <summary>
     /// The element stride is 8 bytes. An index out of range throws rather than returning null to
     /// the caller.
     /// </summary>
-    unsafe internal static tagUTIL_SORTINFO* SortInfoArrayElementAt(y* p, int nIndex)
+    unsafe internal static tagUTIL_SORTINFO* SortInfoArrayElementAt(SortInfoArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -810,7 +810,7 @@ partial class Module1
         return null;
     }
 
-    unsafe internal static void SortInfoArraySerialize(y* p, CArchive* A_0)
+    unsafe internal static void SortInfoArraySerialize(SortInfoArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
@@ -828,7 +828,7 @@ partial class Module1
     /// Appends a copy of newElement and returns its index, which is the old size. The array grows
     /// by one before the copy, so the slot exists.
     /// </summary>
-    unsafe internal static int TargetInfoArrayAdd(z* p, CTargetInfo* newElement)
+    unsafe internal static int TargetInfoArrayAdd(TargetInfoArray* p, CTargetInfo* newElement)
     {
         int nSize = *Field(p, ArraySizeOffset);
         if (nSize < 0)
@@ -840,7 +840,7 @@ partial class Module1
         return nSize;
     }
 
-    unsafe internal static void TargetInfoArraySerialize(z* p, CArchive* A_0)
+    unsafe internal static void TargetInfoArraySerialize(TargetInfoArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
@@ -857,7 +857,7 @@ partial class Module1
     /// <summary>
     /// The element stride is 20 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static tagUTIL_LOGITEMINFO* LogItemInfoArrayElementAt(ad* p, int nIndex)
+    unsafe internal static tagUTIL_LOGITEMINFO* LogItemInfoArrayElementAt(LogItemInfoArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -867,7 +867,7 @@ partial class Module1
         return null;
     }
 
-    unsafe internal static void LogItemInfoArraySerialize(ad* p, CArchive* A_0)
+    unsafe internal static void LogItemInfoArraySerialize(LogItemInfoArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
@@ -881,7 +881,7 @@ partial class Module1
         SerializeLogItemInfoElements(A_0, (tagUTIL_LOGITEMINFO*)*Field(p, ArrayDataOffset), *Field(p, ArraySizeOffset));
     }
 
-    unsafe internal static void LogTypeInfoArraySerialize(dv* p, CArchive* A_0)
+    unsafe internal static void LogTypeInfoArraySerialize(LogTypeInfoArray* p, CArchive* A_0)
     {
         if ((*Field(A_0, ArchiveModeOffset) & 1) == 0)
         {
@@ -969,7 +969,7 @@ partial class Module1
         }
     }
 
-    unsafe internal static void SerializeLogItemInfoArrayPtrElements(CArchive* ar, ad** pElements, int nCount)
+    unsafe internal static void SerializeLogItemInfoArrayPtrElements(CArchive* ar, LogItemInfoArray** pElements, int nCount)
     {
         if (nCount != 0 && pElements == null)
         {
@@ -978,7 +978,7 @@ partial class Module1
         if ((*Field(ar, ArchiveModeOffset) & 1) == 0)
         {
             uint remaining = (uint)nCount;
-            ad** ptr = pElements;
+            LogItemInfoArray** ptr = pElements;
             if ((uint)nCount > 0u)
             {
                 do
@@ -990,7 +990,7 @@ partial class Module1
                         chunk = remaining;
                     ArchiveWrite(ar, ptr, chunk * 4u);
                     remaining -= chunk;
-                    ptr = (ad**)((byte*)ptr + chunk * 4u);
+                    ptr = (LogItemInfoArray**)((byte*)ptr + chunk * 4u);
                 }
                 while (remaining > 0u);
             }
@@ -998,7 +998,7 @@ partial class Module1
         else
         {
             uint remaining = (uint)nCount;
-            ad** ptr = pElements;
+            LogItemInfoArray** ptr = pElements;
             if ((uint)nCount > 0u)
             {
                 do
@@ -1015,7 +1015,7 @@ partial class Module1
                         return;
                     }
                     remaining -= chunk;
-                    ptr = (ad**)((byte*)ptr + bytes);
+                    ptr = (LogItemInfoArray**)((byte*)ptr + bytes);
                 }
                 while (remaining > 0u);
             }
@@ -1081,7 +1081,7 @@ partial class Module1
     /// <summary>
     /// The element stride is TargetInfoSize, which is 1344 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static CTargetInfo* TargetInfoArrayElementAt(z* p, int nIndex)
+    unsafe internal static CTargetInfo* TargetInfoArrayElementAt(TargetInfoArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {
@@ -1095,7 +1095,7 @@ partial class Module1
     /// Writing past the end grows the array to nIndex + 1 first. Writing inside it overwrites the
     /// record in place.
     /// </summary>
-    unsafe internal static void TargetInfoArraySetAtGrow(z* p, int nIndex, CTargetInfo* newElement)
+    unsafe internal static void TargetInfoArraySetAtGrow(TargetInfoArray* p, int nIndex, CTargetInfo* newElement)
     {
         if (nIndex < 0)
         {
@@ -1223,7 +1223,7 @@ partial class Module1
     /// <summary>
     /// The element stride is 4128 bytes. An index out of range throws.
     /// </summary>
-    unsafe internal static tagUTIL_LOGTYPEINFO* LogTypeInfoArrayElementAt(dv* p, int nIndex)
+    unsafe internal static tagUTIL_LOGTYPEINFO* LogTypeInfoArrayElementAt(LogTypeInfoArray* p, int nIndex)
     {
         if (nIndex >= 0 && nIndex < *Field(p, ArraySizeOffset))
         {

@@ -10,7 +10,7 @@ internal partial class Module1
     // CLogRecvDlg メッセージ ハンドラー
     internal static unsafe AFX_MSGMAP* LogRecvDlgGetMessageMap(CLogRecvDlg* p)
     {
-        return drk();
+        return LogRecvDlgGetThisMessageMap();
     }
 
     internal static unsafe void LogRecvDlgOnListItem(CLogRecvDlg* p, tagNMHDR* pNMHDR, int* pResult)
@@ -24,7 +24,7 @@ internal partial class Module1
             {
                 CReceiveInfo* cReceiveInfo = (CReceiveInfo*)(*(int*)((nint)receiveList + 4L) + *(int*)((nint)pNMHDR + 12L) * 1324);
                 // Copies the strings at offsets 12 and 16 of the chosen entry into two controls.
-                WndSetWindowText((CWnd*)((nint)p + 388L), SimpleStringGetString((ATL.r*)((nint)cReceiveInfo + 12L)));
+                WndSetWindowText((CWnd*)((nint)p + 388L), SimpleStringGetString((ATL.CSimpleStringT*)((nint)cReceiveInfo + 12L)));
             }
             else
             {
@@ -33,7 +33,7 @@ internal partial class Module1
             if (*(int*)((nint)pNMHDR + 12L) >= 0 && *(int*)((nint)pNMHDR + 12L) < *(int*)((nint)receiveList + 8L))
             {
                 CReceiveInfo* cReceiveInfo2 = (CReceiveInfo*)(*(int*)((nint)receiveList + 4L) + *(int*)((nint)pNMHDR + 12L) * 1324);
-                WndSetWindowText((CWnd*)((nint)p + 272L), SimpleStringGetString((ATL.r*)((nint)cReceiveInfo2 + 16L)));
+                WndSetWindowText((CWnd*)((nint)p + 272L), SimpleStringGetString((ATL.CSimpleStringT*)((nint)cReceiveInfo2 + 16L)));
             }
             else
             {
@@ -56,7 +56,7 @@ internal partial class Module1
             *(CTargetInfoStore**)((nint)p + 1460L) = ptiStore;
             CWnd* desktopWindow = WndFromHandle(GetDesktopWindow());
             // Template 179 is created with the desktop window as parent.
-            return bqp((CDialog*)p, 179, desktopWindow) != 0 ? 1 : 0;
+            return DialogCreateFromResource((CDialog*)p, 179, desktopWindow) != 0 ? 1 : 0;
         }
         return 0;
     }
@@ -69,7 +69,7 @@ internal partial class Module1
             return 0;
         }
         CLogRecvDlg* targetList = (CLogRecvDlg*)((nint)p + 1496L);
-        TargetInfoArraySetSize((z*)targetList, 0, -1);
+        TargetInfoArraySetSize((TargetInfoArray*)targetList, 0, -1);
         int index = 0;
         int count = *(int*)((nint)aTargetInfo + 8L);
         if (0 < count)
@@ -81,7 +81,7 @@ internal partial class Module1
                 {
                     AfxThrowInvalidArgException();
                 }
-                TargetInfoArrayAdd((z*)targetList, *(int*)((nint)aTargetInfo + 4L) + offset);
+                TargetInfoArrayAdd((TargetInfoArray*)targetList, *(int*)((nint)aTargetInfo + 4L) + offset);
                 index++;
                 offset += 1344;
                 // The count is read again after each add. Entries are 1344 bytes apart.
@@ -317,7 +317,7 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* SelectViewGetMessageMap(CSelectView* p)
     {
-        return dtj();
+        return SelectViewGetThisMessageMap();
     }
 
     internal static unsafe void SelectViewDoDataExchange(CSelectView* p, CDataExchange* pDX)
@@ -459,7 +459,7 @@ internal partial class Module1
     {
         CLogMngDoc* doc = *(CLogMngDoc**)((nint)p + 116L);
         int count = dbe(doc);
-        eki((CImageList*)((nint)p + 672L), 16, 16, 25u, 0, 0);
+        ImageListCreate((CImageList*)((nint)p + 672L), 16, 16, 25u, 0, 0);
         int index = 0;
         if (0 < count)
         {
@@ -487,9 +487,9 @@ internal partial class Module1
         // An existing list at +684 is destroyed first, so repeated calls start from a fresh list.
         if (*(int*)((nint)p + 684L) != 0)
         {
-            ekj((CImageList*)((nint)p + 680L));
+            ImageListDeleteImageList((CImageList*)((nint)p + 680L));
         }
-        eki((CImageList*)((nint)p + 680L), 16, 16, 25u, 0, 0);
+        ImageListCreate((CImageList*)((nint)p + 680L), 16, 16, 25u, 0, 0);
         int index = 0;
         if (0 < count)
         {
@@ -565,26 +565,26 @@ internal partial class Module1
 
     internal static unsafe void SelectViewOnNotifySetFocus(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
     {
-        dcp(*(CLogMngDoc**)((nint)p + 116L), 1);
+        LogMngDocSetSelectViewFocus(*(CLogMngDoc**)((nint)p + 116L), 1);
         *(int*)((nint)p + 712L) = *(int*)((nint)pNMHDR + 4L);
         *pResult = 0;
     }
 
     internal static unsafe void SelectViewOnNotifyKillFocus(CSelectView* p, tagNMHDR* pNMHDR, int* pResult)
     {
-        dcp(*(CLogMngDoc**)((nint)p + 116L), 0);
+        LogMngDocSetSelectViewFocus(*(CLogMngDoc**)((nint)p + 116L), 0);
         *pResult = 0;
     }
 
     internal static unsafe void SelectViewOnComboSetFocus(CSelectView* p)
     {
-        dcp(*(CLogMngDoc**)((nint)p + 116L), 1);
+        LogMngDocSetSelectViewFocus(*(CLogMngDoc**)((nint)p + 116L), 1);
         *(int*)((nint)p + 712L) = WndGetDlgCtrlID((CWnd*)((nint)p + 200L));
     }
 
     internal static unsafe void SelectViewOnComboKillFocus(CSelectView* p)
     {
-        dcp(*(CLogMngDoc**)((nint)p + 116L), 0);
+        LogMngDocSetSelectViewFocus(*(CLogMngDoc**)((nint)p + 116L), 0);
     }
 
     internal static unsafe int SelectViewSelectRootItem(CSelectView* p, int nRootIndex)
@@ -712,7 +712,7 @@ internal partial class Module1
     internal static unsafe int CopyStringsToClipboard(CWnd* pWnd, CStringArray* aString)
     {
         int result = 0;
-        void* clipData = dxl(aString);
+        void* clipData = CreateClipboardText(aString);
         if (clipData != null)
         {
             int opened;
@@ -789,12 +789,12 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* BaseViewGetBaseClass()
     {
-        return enk();
+        return FormViewGetThisClass();
     }
 
     internal static unsafe int BaseViewPreCreateWindow(CBaseView* p, tagCREATESTRUCTW* cs)
     {
-        return eng((CView*)p, cs) != 0 ? 1 : 0;
+        return ViewPreCreateWindow((CView*)p, cs) != 0 ? 1 : 0;
     }
 
     internal static unsafe int BaseViewPreTranslateMessage(CBaseView* p, tagMSG* pMsg)
@@ -827,7 +827,7 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* BaseViewGetMessageMap(CBaseView* p)
     {
-        return dym();
+        return BaseViewGetThisMessageMap();
     }
 
     internal static unsafe void BaseViewOnHelp(CBaseView* p)
@@ -842,12 +842,12 @@ internal partial class Module1
 
     internal static unsafe CRuntimeClass* BaseDialogGetBaseClass()
     {
-        return eia();
+        return DialogGetThisClass();
     }
 
     internal static unsafe AFX_MSGMAP* BaseDialogGetMessageMap(CBaseDialog* p)
     {
-        return dyx();
+        return BaseDialogGetThisMessageMap();
     }
 
     internal static unsafe void BaseDialogOnHelp(CBaseDialog* p)
@@ -889,7 +889,7 @@ internal partial class Module1
 
     internal static unsafe AFX_MSGMAP* WaitAnimateDlgGetMessageMap(CWaitAnimateDlg* p)
     {
-        return dzk();
+        return WaitAnimateDlgGetThisMessageMap();
     }
 
     internal static unsafe void WaitAnimateDlgClose(CWaitAnimateDlg* p)
@@ -912,7 +912,7 @@ internal partial class Module1
         dzt(p);
         if (IsWindowVisible(*(HWND__**)((nint)p + 32L)) == 0)
         {
-            eiz((CCmdTarget*)p);
+            CmdTargetRestoreWaitCursor((CCmdTarget*)p);
         }
         return *(int*)((nint)p + 164L);
     }
@@ -943,7 +943,7 @@ internal partial class Module1
             else
             {
                 SetTimer(*(HWND__**)((nint)p + 32L), 1u, 10u, null);
-                ejb((CCmdTarget*)p);
+                CmdTargetBeginWaitCursor((CCmdTarget*)p);
             }
             return 1;
         }
@@ -961,7 +961,7 @@ internal partial class Module1
         {
             SendMessageW(*(HWND__**)((nint)p + 444L), 1125u, uint.MaxValue, -65536);
             WndShowWindow((CWnd*)p, 5);
-            eja((CCmdTarget*)p);
+            CmdTargetEndWaitCursor((CCmdTarget*)p);
             KillTimer(*(HWND__**)((nint)p + 32L), 1u);
         }
         WndDefault((CWnd*)p);
@@ -974,14 +974,14 @@ internal partial class Module1
             return 0;
         }
         CWaitAnimateDlg* title = (CWaitAnimateDlg*)((nint)p + 172L);
-        StringAssign((ATL.n*)title, pszTitlte);
+        StringAssign((ATL.CStringT*)title, pszTitlte);
         // The text is kept even before the window exists. It is pushed to the window only once the
         // handle at +32 is set.
         if (p != null)
         {
             if (*(int*)((nint)p + 32L) != 0)
             {
-                WndSetWindowText((CWnd*)p, SimpleStringGetString((ATL.r*)title));
+                WndSetWindowText((CWnd*)p, SimpleStringGetString((ATL.CSimpleStringT*)title));
             }
         }
         return 1;
@@ -994,12 +994,12 @@ internal partial class Module1
             return 0;
         }
         CWaitAnimateDlg* message = (CWaitAnimateDlg*)((nint)p + 168L);
-        StringAssign((ATL.n*)message, ptszMessage);
+        StringAssign((ATL.CStringT*)message, ptszMessage);
         if (p != null)
         {
             if (*(int*)((nint)p + 32L) != 0)
             {
-                WndSetWindowText((CWnd*)((nint)p + 180L), SimpleStringGetString((ATL.r*)message));
+                WndSetWindowText((CWnd*)((nint)p + 180L), SimpleStringGetString((ATL.CSimpleStringT*)message));
             }
         }
         return 1;
@@ -1008,12 +1008,12 @@ internal partial class Module1
     internal static unsafe void LockViewerDlgDoDataExchange(CLockViewerDlg* p, CDataExchange* pDX)
     {
         DDX_Control(pDX, 1233, (CWnd*)((nint)p + 152L));
-        DDX_Text(pDX, 1142, (ATL.n*)((nint)p + 268L));
+        DDX_Text(pDX, 1142, (ATL.CStringT*)((nint)p + 268L));
     }
 
     internal static unsafe AFX_MSGMAP* LockViewerDlgGetMessageMap(CLockViewerDlg* p)
     {
-        return dzz();
+        return LockViewerDlgGetThisMessageMap();
     }
 
     internal static unsafe void eaa(CLockViewerDlg* p)
@@ -1026,14 +1026,14 @@ internal partial class Module1
 
     internal static unsafe void LockViewerDlgClose(CLockViewerDlg* p)
     {
-        // bof must be set before the unbounded wait. LockViewerTickThreadProc leaves its loop only after it sees bof
+        // g_bStopLockViewerTick must be set before the unbounded wait. LockViewerTickThreadProc leaves its loop only after it sees g_bStopLockViewerTick
         // nonzero, so waiting first would never return.
-        bof = 1;
+        g_bStopLockViewerTick = 1;
         WaitForSingleObject(*(void**)((nint)p + 276L), uint.MaxValue);
         *(int*)((nint)p + 276L) = 0;
         SendMessageW(*(HWND__**)((nint)p + 184L), 1126u, 0u, 0);
         SendMessageW(*(HWND__**)((nint)p + 184L), 1127u, 0u, 0);
-        eja((CCmdTarget*)p);
+        CmdTargetEndWaitCursor((CCmdTarget*)p);
         // The parent is enabled and focused before this dialog is destroyed.
         WndEnableWindow(WndFromHandle(GetParent(*(HWND__**)((nint)p + 32L))), 1);
         WndSetFocus(WndFromHandle(GetParent(*(HWND__**)((nint)p + 32L))));
@@ -1042,9 +1042,9 @@ internal partial class Module1
 
     internal static unsafe uint LockViewerTickThreadProc(void* pParam)
     {
-        if (bof == 0)
+        if (g_bStopLockViewerTick == 0)
         {
-            // Sends message 2012 to the dialog every 20 ms while its window exists. bof is checked
+            // Sends message 2012 to the dialog every 20 ms while its window exists. g_bStopLockViewerTick is checked
             // only after each sleep, so stopping can take up to one interval.
             while (true)
             {
@@ -1053,7 +1053,7 @@ internal partial class Module1
                     SendMessageW(*(HWND__**)((nint)pParam + 32L), 2012u, 0u, 0);
                 }
                 Sleep(20u);
-                if (bof != 0)
+                if (g_bStopLockViewerTick != 0)
                 {
                     break;
                 }
@@ -1125,12 +1125,12 @@ internal partial class Module1
 
     internal static void eau()
     {
-        bph = 0;
+        g_bDomainInitialized = 0;
     }
 
     internal static void eav()
     {
-        box = 0;
+        g_bDomainUninitialized = 0;
     }
 
     internal static void eaw()
@@ -1161,7 +1161,7 @@ internal partial class Module1
     [SecurityCritical]
     internal static unsafe void LanguageSupportInitializeDefaultDomain(b.LanguageSupport* p)
     {
-        StringGcRootAssign((en*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+        StringGcRootAssign((StringGcRoot*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
         eat();
     }
 
@@ -1170,7 +1170,7 @@ internal partial class Module1
     internal static unsafe void LanguageSupportInitializeUninitializer(b.LanguageSupport* p)
     {
         // The message is recorded first, so a failure while registering OnDomainUnload is reported with it.
-        StringGcRootAssign((en*)p, "The C++ module failed to load during registration for the unload events.\n");
+        StringGcRootAssign((StringGcRoot*)p, "The C++ module failed to load during registration for the unload events.\n");
         RegisterModuleUninitializer(new EventHandler(OnDomainUnload));
     }
 
@@ -1201,12 +1201,12 @@ internal partial class Module1
     [SecurityCritical]
     internal static void OnDomainUnload(object source, EventArgs arguments)
     {
-        // bph must be nonzero, and the exchange on box lets only the first unload event run the
+        // g_bDomainInitialized must be nonzero, and the exchange on g_bDomainUninitialized lets only the first unload event run the
         // body.
-        if (bph != 0 && Interlocked.Exchange(ref box, 1) == 0)
+        if (g_bDomainInitialized != 0 && Interlocked.Exchange(ref g_bDomainUninitialized, 1) == 0)
         {
             // Only the last domain to unload runs ebk, after its own exit callback.
-            bool lastDomain = Interlocked.Decrement(ref bps) == 0;
+            bool lastDomain = Interlocked.Decrement(ref g_nAppDomainCount) == 0;
             CallAppExitCallback();
             if (lastDomain)
             {
