@@ -111,7 +111,7 @@ partial class Module1
     /// </summary>
     unsafe internal static int TargetManagerReceiveLog(CTargetManager* p, CTargetInfo* ti, CDevice* pDev, int* bCanceled, ATL.CStringT* strStatus, ATL.CStringT* strInfo, int* nIconIndex, char* pszExportDir, char* pszJobLogSaveDir, tagUTIL_MFPINFO* mfpInfo, HWND__* hWndNotify)
     {
-        HWND = hWndNotify;
+        g_hWndNotify = hWndNotify;
         g_iLogFlush = 0;
         g_iter = 0;
         return TargetManagerReceiveLog(p, ti, pDev, bCanceled, strStatus, strInfo, nIconIndex, pszExportDir, pszJobLogSaveDir, mfpInfo);
@@ -122,7 +122,7 @@ partial class Module1
     /// </summary>
     unsafe internal static int ccp(CTargetManager* p, HWND__* hWndNotify)
     {
-        HWND = hWndNotify;
+        g_hWndNotify = hWndNotify;
         g_iter = 0;
         return ccp(p);
     }
